@@ -1,0 +1,35 @@
+using Core.Helper;
+using Core.Model;
+using Interface.ViewModel;
+using System.Windows;
+using System.Windows.Controls;
+
+namespace Interface.View.Dialogs {
+    /// <summary>
+    /// Interaction logic for Updater.xaml
+    /// </summary>
+    public partial class Updater : Window {
+
+        UpdaterVM UpdateVM;
+        /// <summary>
+        /// releaseInfo describes the update this dialog shows and can install.
+        /// </summary>
+        public Updater(ReleaseInfoModel releaseInfo, AppVM appVM) {
+            InitializeComponent();
+
+            // Built after InitializeComponent and handed this window, so the view model can act on
+            // the dialog.
+            UpdateVM = new UpdaterVM(releaseInfo, appVM, this);
+
+            this.DataContext = UpdateVM;
+        }
+
+        private void Button_Click(object sender, RoutedEventArgs e) {
+
+        }
+
+        private void Button_Click_1(object sender, RoutedEventArgs e) {
+
+        }
+    }
+}
