@@ -91,11 +91,11 @@ Public Class BBMessageBox
             Case System.Windows.Forms.MessageBoxButtons.YesNoCancel, MessageBoxButtons.AbortRetryIgnore
                 Select Case defaultButton
                     Case MessageBoxDefaultButton.Button1
-                        Button3.TabIndex = 0
+                        Button1.TabIndex = 0
                     Case MessageBoxDefaultButton.Button2
                         Button2.TabIndex = 0
                     Case MessageBoxDefaultButton.Button3
-                        Button1.TabIndex = 0
+                        Button3.TabIndex = 0
                 End Select
             ' With two buttons the first logical button is on Button2; the lowest tab index among
             ' the panel's buttons puts it first in tab order.

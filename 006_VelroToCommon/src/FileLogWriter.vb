@@ -77,7 +77,7 @@ Class FileLogWriter
                         Try
                             ' Delete log files older than x days
                             DeleteOldLogFiles("????-??-??")
-                            DeleteOldLogFiles("")
+                            DeleteOldLogFiles("????-??-??e")
                         Catch ex As Exception
                             WriteEmergencyLine(ex.ToString)
                         End Try

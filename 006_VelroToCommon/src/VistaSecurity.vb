@@ -8,6 +8,9 @@ Friend Enum DialogBoxResult
     Yes = 0
     No = 1
     Cancel = 2
+    Notification = 3
+    Confirmation = 4
+    Warning = 5
 End Enum
 
 

@@ -3,26 +3,75 @@ Imports System.Threading
 Namespace Settings
 
     Public NotInheritable Class IniFile
-        Private Declare Function GetPrivateProfileString _
-        Lib "kernel32" Alias "GetPrivateProfileStringA" ( _
+        ''' <summary>
+        ''' Managed stand-in for kernel32's GetPrivateProfileString: copies the key's value, or the
+        ''' default when the file, section or key is missing, cut to nSize - 1 characters.
+        ''' </summary>
+        Private Shared Function GetPrivateProfileString( _
             ByVal lpApplicationName As String, _
             ByVal lpKeyName As String, _
             ByVal lpDefault As String, _
-            ByVal lpReturnedString As String, _
+            ByRef lpReturnedString As String, _
             ByVal nSize As Integer, _
             ByVal lpFileName As String) As Integer
+            Dim value As String = lpDefault
+            If IO.File.Exists(lpFileName) Then
+                value = GetIniSettingW(lpFileName, lpApplicationName, lpKeyName, lpDefault)
+            End If
+            If value.Length > nSize - 1 Then value = value.Substring(0, nSize - 1)
+            lpReturnedString = value
+            Return value.Length
+        End Function
 
-        Private Declare Function WritePrivateProfileString _
-        Lib "kernel32" Alias "WritePrivateProfileStringA" ( _
+        ''' <summary>
+        ''' Managed stand-in for kernel32's WritePrivateProfileString: replaces the key's line in its
+        ''' section, or adds the key (and the section) when missing. Returns non-zero on success.
+        ''' </summary>
+        Private Shared Function WritePrivateProfileString( _
             ByVal lpApplicationName As String, _
             ByVal lpKeyName As String, _
             ByVal lpstring As String, _
             ByVal lpFileName As String) As Integer
+            Try
+                Dim lines As New List(Of String)
+                If IO.File.Exists(lpFileName) Then lines.AddRange(IO.File.ReadAllLines(lpFileName))
+                Dim entry As String = lpKeyName & "=" & lpstring
+                Dim sectionStart As Integer = lines.FindIndex(Function(l) String.Equals(l.Trim(), "[" & lpApplicationName & "]", StringComparison.OrdinalIgnoreCase))
+                If sectionStart < 0 Then
+                    lines.Add("[" & lpApplicationName & "]")
+                    lines.Add(entry)
+                Else
+                    Dim insertAt As Integer = sectionStart + 1
+                    For i As Integer = sectionStart + 1 To lines.Count - 1
+                        Dim line As String = lines(i).Trim()
+                        If line.StartsWith("[") Then Exit For
+                        If line.Length > 0 Then insertAt = i + 1
+                        If line.IndexOf("=") > -1 AndAlso String.Equals(line.Substring(0, line.IndexOf("=")).Trim(), lpKeyName, StringComparison.OrdinalIgnoreCase) Then
+                            lines(i) = entry
+                            entry = Nothing
+                            Exit For
+                        End If
+                    Next
+                    If entry IsNot Nothing Then lines.Insert(insertAt, entry)
+                End If
+                IO.File.WriteAllLines(lpFileName, lines)
+                Return 1
+            Catch ex As Exception
+                Return 0
+            End Try
+        End Function
 
         Private Shared syncRoot As New Object
 
         Private Shared ini As New Queue(Of IniEntry)
         Private Shared waitEvent As New AutoResetEvent(False)
+
+        Shared Sub New()
+            ' Starts the writer that drains the SaveIniSettingAsync queue
+            Dim writer As New Thread(AddressOf ini_poll_async)
+            writer.IsBackground = True
+            writer.Start()
+        End Sub
 
         Private Class IniEntry
             Friend Section, Key, Value, IniFile As String
@@ -133,7 +182,9 @@ Namespace Settings
                                             ByVal pKey As String, _
                                             ByVal pValue As String) As Boolean
             If ini IsNot Nothing Then
-                ini.Enqueue(New IniEntry(pIniFile, pSection, pKey, pValue))
+                SyncLock syncRoot
+                    ini.Enqueue(New IniEntry(pIniFile, pSection, pKey, pValue))
+                End SyncLock
                 waitEvent.Set()
             End If
         End Function
@@ -143,7 +194,9 @@ Namespace Settings
                                     ByVal pKey As String, _
                                     ByVal pValue As Single) As Boolean
             If ini IsNot Nothing Then
-                ini.Enqueue(New IniEntry(pIniFile, pSection, pKey, pValue.ToString(Globalization.CultureInfo.InvariantCulture)))
+                SyncLock syncRoot
+                    ini.Enqueue(New IniEntry(pIniFile, pSection, pKey, pValue.ToString(Globalization.CultureInfo.InvariantCulture)))
+                End SyncLock
                 waitEvent.Set()
             End If
         End Function

@@ -367,6 +367,27 @@ Namespace UI
         End Function
 
         ''' <summary>
+        ''' Sends an appbar message through SHAppBarMessage; the RECT goes in and comes back only
+        ''' when useRect is set.
+        ''' </summary>
+        Private Function ABSendMessage(ByVal abMessage As ABMsg, _
+                                       ByVal dockEdge As ABEdge, _
+                                       ByVal lParam As Int32, _
+                                       ByVal useRect As Boolean, _
+                                       ByRef rc As RECT) As UInt32
+            Dim abd As New APPBARDATA()
+            abd.cbSize = Marshal.SizeOf(abd)
+            abd.hwnd = Me.Handle
+            abd.uCallbackMessage = m_uMsg
+            abd.uEdge = dockEdge
+            abd.lParam = New IntPtr(lParam)
+            If useRect Then abd.rc = rc
+            Dim result As UInt32 = SHAppBarMessage(abMessage, abd)
+            If useRect Then rc = abd.rc
+            Return result
+        End Function
+
+        ''' <summary>
         ''' Records whether a full-screen application is open and updates the bar.
         ''' </summary>
         ''' <param name="bOpen">
