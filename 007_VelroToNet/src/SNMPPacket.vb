@@ -128,11 +128,11 @@ Public Class SNMPPacket
         ElseIf TypeOf value Is Integer Then
             bin.Write(CByte(ASN1Type.Integer))
             bin.Write(CByte(4))
-            bin.Write(CInt(value))
+            bin.Write(System.Net.IPAddress.HostToNetworkOrder(CInt(value)))
         ElseIf TypeOf value Is Short Then
             bin.Write(CByte(ASN1Type.Integer))
             bin.Write(CByte(2))
-            bin.Write(CShort(value))
+            bin.Write(System.Net.IPAddress.HostToNetworkOrder(CShort(value)))
         ElseIf TypeOf value Is System.Net.IPAddress Then
             bin.Write(CByte(ASN1Type.IPAddress))
             bin.Write(CByte(4))
@@ -169,7 +169,7 @@ Public Class SNMPPacket
 
             Case ASN1Type.Integer, ASN1Type.Gauge
                 Dim length = bin.ReadByte()
-                If length = 4 Then Return bin.ReadInt32
+                If length = 4 Then Return System.Net.IPAddress.NetworkToHostOrder(bin.ReadInt32)
                 If length = 3 Then
                     Dim bytes = bin.ReadBytes(3)
                     Dim vb3 = 65536 * bytes(0) + 256 * bytes(1) + bytes(2)

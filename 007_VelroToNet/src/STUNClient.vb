@@ -51,13 +51,14 @@ Public Class STUNClient
     Private Structure MessageAttribute
         Public AttributeType As AttributeType
         Public AttributeLength As UShort
-        Public data() As Byte
+        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=4)> Public data() As Byte
     End Structure
 #End Region
 #Region " Members "
     Private WithEvents _Udp As UdpClient
     Private _LocalEndPoint As IPEndPoint
     Private _StunServerA1P1 As IPEndPoint
+    Private _ChangedAddress As IPEndPoint
 
     Private _MappedAddress As New Dictionary(Of String, IPEndPoint)
     Private _ResponseReceived As New Threading.AutoResetEvent(False)
@@ -117,8 +118,8 @@ Public Class STUNClient
         'NAT 
         Dim Test2endpoint1 = DoTest(_StunServerA1P1, True, True, Nothing)
         If (Test2endpoint1 Is Nothing) Then
-            Dim Test3endpoint1 = DoTest(mappedendpoint, False, False, Nothing)
-            If (Test3endpoint1.ToString = Test1endpoint.ToString) Then
+            Dim Test3endpoint1 = DoTest(_ChangedAddress, False, False, Nothing)
+            If (Test3endpoint1.ToString <> Test1endpoint.ToString) Then
                 Log.WriteLine("Symmetric cone (very restrictive)")
                 'Symmetric cone (very restrictive)
                 Return NatType.SymmetricNAT
@@ -220,22 +221,14 @@ Public Class STUNClient
     End Sub
     Private Sub ProcessStunBindingResponse(hdr As MessageHeader, attributes As Dictionary(Of AttributeType, MessageAttribute))
         If (attributes.ContainsKey(AttributeType.MAPPED_ADDRESS)) Then
-            Dim att = attributes(AttributeType.MAPPED_ADDRESS)
-            Dim family As Byte = att.data(1)
-            If (family <> &H1) Then
-                Throw New NotSupportedException("Address family must always be 1")
+            If (attributes.ContainsKey(AttributeType.CHANGED_ADDRESS)) Then
+                _ChangedAddress = DecodeAddress(attributes(AttributeType.CHANGED_ADDRESS))
             End If
-
-            Dim port = New Byte(1) {}
-            Array.Copy(att.data, 2, port, 0, 2)
-            Array.Reverse(port)
-            Dim ipBytes = New Byte(3) {}
-            Array.Copy(att.data, 4, ipBytes, 0, 4)
 
             If (_MappedAddress.ContainsKey(hdr.TransactionId)) Then
                 Log.WriteWarning("Duplicated response received - the quoted transactionId already has a response")
             Else
-                Dim ep = New IPEndPoint(New IPAddress(BitConverter.ToUInt32(ipBytes, 0)), BitConverter.ToUInt16(port, 0))
+                Dim ep = DecodeAddress(attributes(AttributeType.MAPPED_ADDRESS))
                 _MappedAddress.Add(hdr.TransactionId, ep)
                 Log.WriteVerbose("STUN binding response indicates request came from {0}", ep)
             End If
@@ -244,6 +237,19 @@ Public Class STUNClient
         End If
 
     End Sub
+    Private Shared Function DecodeAddress(att As MessageAttribute) As IPEndPoint
+        Dim family As Byte = att.data(1)
+        If (family <> &H1) Then
+            Throw New NotSupportedException("Address family must always be 1")
+        End If
+
+        Dim port = New Byte(1) {}
+        Array.Copy(att.data, 2, port, 0, 2)
+        Array.Reverse(port)
+        Dim ipBytes = New Byte(3) {}
+        Array.Copy(att.data, 4, ipBytes, 0, 4)
+        Return New IPEndPoint(New IPAddress(BitConverter.ToUInt32(ipBytes, 0)), BitConverter.ToUInt16(port, 0))
+    End Function
     Private Sub ProcessStunErrorResponse(hdr As MessageHeader, attributes As Dictionary(Of AttributeType, MessageAttribute))
         If (attributes.ContainsKey(AttributeType.ERROR_CODE)) Then
             Log.WriteError("Error response received - no details")
@@ -308,7 +314,7 @@ Public Class STUNClient
     End Function
     Private Function DecodeMessageAttribute(data As Byte(), offset As Integer) As MessageAttribute
         Dim attribute = New MessageAttribute()
-        Dim body = New Byte(3) {}
+        Dim body = New Byte(Marshal.SizeOf(attribute) - 1) {}
         Array.Copy(data, offset, body, 0, 4)
 
         Dim pinned As GCHandle = GCHandle.Alloc(body, GCHandleType.Pinned)

@@ -57,27 +57,27 @@ Public Class TelnetClient
 
                 ' Control sequences are stripped before option parsing. Matching works per
                 ' chunk, so a sequence split across two reads stays in the text.
-                Dim strReceived As String = RemoveBinaryCommand(Encoding.Default.GetString(Me.bytMessageBuffer, 0, lngBytesReceived))
+                Dim strReceived As String = RemoveBinaryCommand(Encoding.GetEncoding(28591).GetString(Me.bytMessageBuffer, 0, lngBytesReceived))
                 ' A Telnet option command is IAC (255), a verb and an option byte. Only
                 ' commands at the very start of the chunk are consumed; anything after the
                 ' first other byte is kept as text.
-                While strReceived.StartsWith(CStr(Chr(255))) AndAlso strReceived.Length >= 3
+                While strReceived.StartsWith(CStr(ChrW(255))) AndAlso strReceived.Length >= 3
                     Dim cmd As String = strReceived.Substring(0, 3)
                     strReceived = strReceived.Remove(0, 3)
 
                     ' 253 is DO, 251 is WILL and 252 is WONT. Other verbs are consumed without
                     ' a reply or a log entry.
-                    Select Case Asc(cmd(1))
+                    Select Case AscW(cmd(1))
                         ' Every DO is refused, so the client never takes on an option.
                         Case 253
-                            _log.WriteVerbose("{0} - Received DO command {1} - responding WONT", ToString(), Asc(cmd(2)))
+                            _log.WriteVerbose("{0} - Received DO command {1} - responding WONT", ToString(), AscW(cmd(2)))
                             ' Respond with WONT for command sent
-                            SendTelnetString(CStr(Chr(255)) & CStr(Chr(252)) & cmd(2))
+                            SendTelnetString(CStr(ChrW(255)) & CStr(ChrW(252)) & cmd(2))
                         ' WILL and WONT are only logged; no DO or DONT is sent back.
                         Case 251
-                            _log.WriteVerbose("{0} - Received WILL command {1}", ToString(), Asc(cmd(2)))
+                            _log.WriteVerbose("{0} - Received WILL command {1}", ToString(), AscW(cmd(2)))
                         Case 252
-                            _log.WriteVerbose("{0} - Received WONT command {1}", ToString(), Asc(cmd(2)))
+                            _log.WriteVerbose("{0} - Received WONT command {1}", ToString(), AscW(cmd(2)))
                     End Select
                 End While
 
@@ -110,7 +110,7 @@ Public Class TelnetClient
 
     Private Sub SendTelnetString(ByVal strText As String)
         Dim bytBuffer() As Byte
-        bytBuffer = Encoding.Default.GetBytes(strText)
+        bytBuffer = Encoding.GetEncoding(28591).GetBytes(strText)
         Me.am_socket.Send(bytBuffer, 0, bytBuffer.Length, SocketFlags.None)
     End Sub
 
