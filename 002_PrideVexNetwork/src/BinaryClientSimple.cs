@@ -19,7 +19,7 @@ namespace PrideVex.Network
         private readonly IPEndPoint _remoteEndPoint;
         private byte[] _byReceived;
 
-        public BinaryClientSimple(TcpClient tcpclient, bool startListeningNow, int sendBufferSize)
+        public BinaryClientSimple(TcpClient tcpclient, bool startListeningNow = false, int sendBufferSize = 8192)
         {
             Thread.Sleep(200);
             _tcp = tcpclient;
@@ -93,7 +93,7 @@ namespace PrideVex.Network
             return _tcp != null && _tcp.Connected;
         }
 
-        public void StartListening(bool waitForDataFirst)
+        public void StartListening(bool waitForDataFirst = false)
         {
             if (waitForDataFirst)
                 WaitForData();

@@ -20,7 +20,7 @@ namespace PrideVex.Network
         public bool Start(string hostAddress, int hostPort)
         {
             IsRunning = false;
-            Log = new SwitchLog("RestApi", "RestApi", System.Diagnostics.TraceLevel.Info, PrideVex.Log.Instance);
+            Log = new SwitchLog("RestApi", "RestApi", System.Diagnostics.TraceLevel.Info, VelroTo.Common.Log.Instance);
 
             string baseAddress = $"http://{hostAddress}:{hostPort}";
             Log.WriteLine($@"Attempting to bind to {baseAddress}...");

@@ -43,7 +43,7 @@ namespace PrideVex.Network
             using (Sftp ftp = new Sftp(_host, _user, _pass))
             {
                 ftp.Connect();
-                ftp.Get($@"\{fileName}", out byte[] fileBytes);
+                ftp.Get(fileName, out byte[] fileBytes);
                 return Encoding.Default.GetString(fileBytes);
             }
         }
