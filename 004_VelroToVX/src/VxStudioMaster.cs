@@ -14,6 +14,9 @@ namespace VelroTo.VX
 
         public Guid DeviceLayoutGuid { get; private set; }
 
+        /// <summary>Lines whose port is in a line association; nothing fills it yet.</summary>
+        protected Dictionary<int, bool> m_portsInLineAssociation = new Dictionary<int, bool>();
+
         public VxStudioMaster(IPAddress address, string userName, string password, int studioID, Guid studioGuid, Guid deviceLayoutGuid)
             :
             base(address, userName, password, studioID, "Master", TimeSpan.FromSeconds(3.0))

@@ -632,8 +632,14 @@ namespace VelroTo.VX {
         }
 
 
+        /// <summary>
+        /// The unit closed the socket: the link is torn down and listeners are told, which starts
+        /// an auto-connecting client's retries.
+        /// </summary>
         private void _vxClient_Disconnected(object sender, EventArgs e) {
+            bool wasConnected = _isConnected;
             Disconnect();
+            if (wasConnected) RaiseConnectionStateChanged(false);
         }
 
         private void _vxClient_DataSent(object sender, Net.DataSentEventArgs e) {

@@ -184,7 +184,7 @@ namespace VelroTo.VX {
             if (isConnected)
                 SelectStudio(studioID);
             else
-                base.RaiseOnConnectionStateChanged(isConnected);
+                base.RaiseConnectionStateChanged(isConnected);
             return isConnected;
         }
         #endregion
@@ -415,7 +415,7 @@ namespace VelroTo.VX {
 
         #region Overridden Methods
         public override string ToString() {
-            return string.Format("VxTcpClient {0} (Studio {1} - {2})", IP, studioID, description);
+            return string.Format("VxTcpClient {0} (Studio {1} - {2})", Address, studioID, description);
         }
 
         public override void RaiseOnDataReceived(string data) {
@@ -556,12 +556,12 @@ namespace VelroTo.VX {
             return remotePhoneNumber;
         }
 
-        protected override void RaiseOnConnectionStateChanged(bool isConnected) {
+        protected override void RaiseConnectionStateChanged(bool isConnected) {
             // This runs before the base raises the event. Re-selection only sends if StudioSet was
             // cleared by the disconnect handler on the earlier drop.
             if (isConnected) //if we just connected, select the studio again.
                 SelectStudio(studioID);
-            base.RaiseOnConnectionStateChanged(isConnected);
+            base.RaiseConnectionStateChanged(isConnected);
         }
         #endregion
 
@@ -603,7 +603,7 @@ namespace VelroTo.VX {
                         //Retrieve and Set the type of the Address book entry
                         string vxTypeReply = SendMessageWaitResponse(string.Format("get studio.book#{0} type", returnedEntry.Id.ToString()),
                                 string.Format("indi studio.book#{0} type=", returnedEntry.Id.ToString()), "ack studio ", SendTimeout);
-                        returnedEntry.Level = (AddressBookEntryType)Enum.Parse(typeof(AddressBookEntryType), vxTypeReply);
+                        returnedEntry.Level = (AddressBookEntryType)Enum.Parse(typeof(AddressBookEntryType), vxTypeReply, true);
                     }
                 }
             }

@@ -1,0 +1,15 @@
+namespace VelroTo.VX {
+    /// <summary>An entry of a studio's address book.</summary>
+    public class AddressBookEntry {
+        public AddressBookEntry(int id, string name, string number) {
+            Id = id;
+            Name = name;
+            Number = number;
+        }
+
+        public int Id { get; private set; }
+        public string Name { get; set; }
+        public string Number { get; set; }
+        public AddressBookEntryType Level { get; set; }
+    }
+}
