@@ -88,7 +88,7 @@ Public Class StunTests
     <Fact>
     Public Sub DiscoversTheMappedAddressAndTheNatType()
         Using server As New Peer("/usr/sbin/stund", "-h 127.0.0.1 -a 127.0.0.2 -p 13478 -o 13479")
-            Thread.Sleep(500)
+            server.WaitForUdp(13478).WaitForUdp(13479)
             Using client As New STUNClient("localhost", 13478, IPAddress.Loopback)
                 Assert.Equal(IPAddress.Loopback, client.RequestMappedAddress().Address)
                 Assert.Equal(STUNClient.NatType.Open, client.Discover())
@@ -115,7 +115,7 @@ Public Class SnmpTests
         Dim agent As New IPEndPoint(IPAddress.Loopback, 16161)
 
         Using server As New Peer("/usr/sbin/snmpd", "-f -Lo -C -c " & config & " udp:127.0.0.1:16161"), client As New SNMPClient()
-            Thread.Sleep(1500)
+            server.WaitForUdp(16161)
             Dim replies As New Concurrent.BlockingCollection(Of SNMPPacket)
             AddHandler client.Received, Sub(s, e) replies.Add(e.Packet)
             Dim reply As SNMPPacket = Nothing
@@ -153,7 +153,17 @@ Public Class TelnetTests
             telnet.Connect()
             Try
                 telnet.WaitFor("Welcome to procServ")
-                telnet.SendAndWait("echo marker-$((6*7))", "marker-42")
+                ' On a busy machine the shell behind procServ may not be reading yet, so the
+                ' command is sent again until it answers.
+                telnet.Timeout = 2
+                For attempt As Integer = 1 To 5
+                    Try
+                        telnet.SendAndWait("echo marker-$((6*7))", "marker-42")
+                        Exit For
+                    Catch ex As TimeoutException
+                        If attempt = 5 Then Throw
+                    End Try
+                Next
                 Assert.Equal("echo marker-$((6*7))", telnet.FindStringBetween("SENDING DATA ====> ", vbCrLf, "none"))
                 Assert.Contains("marker-42", telnet.SessionLog)
 

@@ -56,6 +56,16 @@ Public Class Peer
         Throw New TimeoutException(Output)
     End Function
 
+    ''' <summary>Waits until the program has bound the UDP port (read from /proc/net/udp).</summary>
+    Public Function WaitForUdp(ByVal port As Integer) As Peer
+        Dim local As String = ":" & port.ToString("X4") & " "
+        For i As Integer = 1 To 100
+            If IO.File.ReadAllLines("/proc/net/udp").Any(Function(l) l.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)(1).EndsWith(local.Trim())) Then Return Me
+            Threading.Thread.Sleep(100)
+        Next
+        Throw New TimeoutException(Output)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _process.HasExited Then _process.Kill()
         _process.WaitForExit(5000)
