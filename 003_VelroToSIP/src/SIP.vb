@@ -57,6 +57,7 @@ Public Class SIPStyleUriParser
 	Public Shared Sub RegisterSIPUriParser()
 		' UriParser.Register throws when a scheme is registered twice, so only the first call
 		' registers.
+		SyncLock GetType(SIPStyleUriParser)
 		If Not sipCofigured Then
 			Dim syntax As GenericUriParserOptions = GenericUriParserOptions.GenericAuthority
 			' SIP addresses have no "//" authority, so an empty authority must be allowed.
@@ -73,6 +74,7 @@ Public Class SIPStyleUriParser
 			System.UriParser.Register(New SIPStyleUriParser(syntax), "sips", 5060)
 			sipCofigured = True
 		End If
+		End SyncLock
 	End Sub
 
        ''' <summary>Throws no exceptions</summary>

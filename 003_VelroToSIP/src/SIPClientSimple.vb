@@ -22,31 +22,31 @@ Public Class SIPClientSimple
     ''' The methods below forward to the base overloads with Auth as the first argument.
     ''' </summary>
     Public Function Invite(address As String, contentType As String, body As String, transferUid As String, line As Integer, service As String) As SIPSession
-        Return Invite(Auth, address, contentType, body, transferUid, line, service)
+        Return MyBase.Invite(Auth, address, contentType, body, transferUid, line, service)
     End Function
     Public Function Accept(session As SIPSession, contentType As String, body As String) As Boolean
-        Return Accept(Auth, session, contentType, body)
+        Return MyBase.Accept(Auth, session, contentType, body)
     End Function
     Public Function Cancel(session As SIPSession) As Boolean
-        Call Cancel(Auth, session)
+        Return MyBase.Cancel(Auth, session)
     End Function
     Public Function Options() As SIPResponse.ResponseStatusCodes
-        Return Options(Auth)
+        Return MyBase.Options(Auth)
     End Function
     Public Function Register(expiresSeconds As Integer) As SIPResponse.ResponseStatusCodes
-        Return Register(Auth, expiresSeconds)
+        Return MyBase.Register(Auth, expiresSeconds)
     End Function
     Public Function Refuse(session As SIPSession) As Boolean
-        Return Refuse(Auth, session)
+        Return MyBase.Refuse(Auth, session)
     End Function
     Public Function Bye(session As SIPSession) As Boolean
-        Return Bye(Auth, session)
+        Return MyBase.Bye(Auth, session)
     End Function
     Public Function ReInvite(session As SIPSession, contentType As String, body As String) As SIPResponse
-        Return ReInvite(Auth, session, contentType, body)
+        Return MyBase.ReInvite(Auth, session, contentType, body)
     End Function
     Public Function Refer(session As SIPSession, referTo As String) As Boolean
-        Return Refer(Auth, session, referTo)
+        Return MyBase.Refer(Auth, session, referTo)
     End Function
 
     Private _DoNotDisturb As Boolean

@@ -32,7 +32,7 @@ Public MustInherit Class SIPHeader
         Dim segments As String() = Split(Me.Value, ControlChars.CrLf)
         sb.Append(segments(0))
         For i As Integer = 1 To segments.Length - 1
-            sb.AppendLine()
+            sb.Append(ControlChars.CrLf)
             sb.Append(ControlChars.Tab)
             sb.Append(segments(i))
         Next

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' This class represents a SIP Message.
 ''' </summary>
-Public Class SIPMessage
+Partial Public Class SIPMessage
     ''' <summary>
     ''' Constructor.
     ''' </summary>
@@ -140,16 +140,16 @@ Public Class SIPMessage
         Dim sb As New System.Text.StringBuilder()
         For Each header As SIPHeader In Me.Headers
             If Not header Is Nothing Then
-                sb.AppendLine(header.ToString())
+                sb.Append(header.ToString()).Append(ControlChars.CrLf)
             End If
         Next
         ' Without a body no Content-Type line is written, only a zero length.
         If Body Is Nothing Then
             sb.AppendFormat("Content-Length: 0")
-            sb.AppendLine()
+            sb.Append(ControlChars.CrLf)
         Else
             sb.AppendFormat("Content-Type: {0}", ContentType)
-            sb.AppendLine()
+            sb.Append(ControlChars.CrLf)
             ' The double break is tested first, so only one trailing pair is removed. "v=0"
             ' followed by two CRLF becomes "v=0"; any further breaks stay.
             If Body.EndsWith(ControlChars.CrLf & ControlChars.CrLf) Then
@@ -160,11 +160,11 @@ Public Class SIPMessage
             ' The +2 counts the CRLF appended after the body. A body of "v=0" gives
             ' Content-Length 5.
             sb.AppendFormat("Content-Length: {0}", CStr(Body.Length + 2))
-            sb.AppendLine()
-            sb.AppendLine()
+            sb.Append(ControlChars.CrLf)
+            sb.Append(ControlChars.CrLf)
             sb.Append(Body)
         End If
-        sb.AppendLine()
+        sb.Append(ControlChars.CrLf)
         Return sb.ToString()
     End Function
 End Class

@@ -257,7 +257,7 @@ Public Class SIPSession
         End Get
         Set(ByVal value As String)
             Try
-                If (SIPClient.SDPLog.Level >= LogLevel.Verbose) Then
+                If (SIPClient.SDPLog.Level >= TraceLevel.Verbose) Then
                     SIPClient.SDPLog.WriteVerbose(String.Format("{0} - Remote SDP body set;" & vbCrLf & "{1}", Me.ToString, value))
                 End If
             Catch ex As Exception
@@ -293,7 +293,7 @@ Public Class SIPSession
             Return _LocalSDPBody
         End Get
         Set(ByVal value As String)
-            If (SIPClient.SDPLog.Level >= LogLevel.Verbose) Then
+            If (SIPClient.SDPLog.Level >= TraceLevel.Verbose) Then
                 SIPClient.SDPLog.WriteVerbose(String.Format("{0} - Local SDP body set;" & vbCrLf & "{1}", Me.ToString, value))
             End If
             _LocalSDPBody = value

@@ -122,6 +122,7 @@ Public Class SIPTransaction
         completed
         unknown
         terminated
+        cancelled
     End Enum
 
     ''' <summary>
@@ -228,7 +229,7 @@ Public Class SIPTransaction
                     ' ==============================================================================
 
                     TryCount += 1
-                    If (SIPClient.Log.Level >= LogLevel.Verbose) Then
+                    If (SIPClient.Log.Level >= TraceLevel.Verbose) Then
                         SIPClient.Log.WriteVerbose(String.Format("Sending request to {0} (try {1}, size {3}): " & vbCrLf & "{2}", SendTo.ToString, TryCount, message, sendBytes.Length))
                     Else
                         SIPClient.Log.WriteLine(String.Format("Sending request to {0} (try {1}, size {7}): {2} {3} - {4},{5},{6}", SendTo, TryCount, request.Method, request.RequestUri, request.CallIdHeader.Value, request.FromHeader.Value, request.ToHeader.Value, sendBytes.Length))
@@ -387,7 +388,7 @@ Public Class SIPTransaction
         ' ==============================================================================
 
         SIPClient.Log.WriteVerbose(String.Format("Sending request (without retry) to {0}: " & vbCrLf & "{2}", SendTo.ToString, Now, message))
-        If (SIPClient.Log.Level >= LogLevel.Verbose) Then
+        If (SIPClient.Log.Level >= TraceLevel.Verbose) Then
             SIPClient.Log.WriteVerbose(String.Format("Sending request (without retry) to {0} (size {2}): " & vbCrLf & "{1}", SendTo.ToString, message, sendBytes.Length))
         Else
             SIPClient.Log.WriteLine(String.Format("Sending request (without retry) to {0} (size {6}): {1} {2} - {3},{4},{5}", SendTo, request.Method, request.RequestUri, request.CallIdHeader.Value, request.FromHeader.Value, request.ToHeader.Value, sendBytes.Length))
@@ -470,7 +471,7 @@ Public Class SIPTransaction
         Dim message As String = response.GetMessage
 
         Dim sendBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(message)
-        If (SIPClient.Log.Level >= LogLevel.Verbose) Then
+        If (SIPClient.Log.Level >= TraceLevel.Verbose) Then
             SIPClient.Log.WriteVerbose(String.Format("Sending response to {0}: " & vbCrLf & "{2}", response.SendTo.ToString, Now, message))
         Else
             If (response.CallIdHeader IsNot Nothing) Then

@@ -235,7 +235,7 @@ Friend Class SIPTransactionLayer
 
 		' INVITE server transactions start in Proceeding and all others in Trying, following
 		' the RFC 3261 server state machines.
-		initialState = If(request.Method = SIPRequest.RequestMethod.Invite, SIPTransaction.TransactionState.Proceeding, SIPTransaction.TransactionState.Trying)
+		initialState = If(request.Method = SIPRequest.RequestMethod.Invite, SIPTransaction.TransactionState.provisional, SIPTransaction.TransactionState.active)
 
 		Dim transaction As New SIPTransaction(Me._UdpTransport, request, initialState)
 
@@ -386,7 +386,7 @@ Friend Class SIPTransactionLayer
 			End If
 			If response.StatusCode = SIPResponse.ResponseStatusCodes.SessionProgress AndAlso trans.Request.Method = SIPRequest.RequestMethod.Prack Then
 				SIPClient.Log.WriteLine("OK response to PRACK received, do not resend")
-				trans.StopTimerA()
+				trans.Abort()
 			End If
 			' Final responses reach this block, and so do 180 or 183 carrying SDP. Other
 			' provisional responses skip event, ACK and session handling.
@@ -405,9 +405,10 @@ Friend Class SIPTransactionLayer
 						sendACK(trans.Request, response)
 					End If
 
-					' Nothing is queued for 401 or 407.
+					' A 401 or 407 is answered by sending the INVITE again with the credentials.
 					If response.StatusCode = SIPResponse.ResponseStatusCodes.Unauthorized OrElse response.StatusCode = SIPResponse.ResponseStatusCodes.ProxyAuthenticationRequired Then
 						'Authenticate and resend
+						ThreadPool.QueueUserWorkItem(New WaitCallback(AddressOf resendAuthenticated), New TransactionResponsePair(trans, response))
 					Else
 						' The session may not be registered yet, so the lookup runs on the
 						' thread pool and polls instead of blocking the receive thread.
@@ -422,6 +423,24 @@ Friend Class SIPTransactionLayer
 		End If
 
 		SIPClient.Log.WriteVerbose(String.Format("END - Process Response received from {0}: {1} {2} - {3},{4},{5}", response.ReceivedFrom, response.StatusCode, response.ReasonPhrase, response.CallIdHeader.Value, response.FromHeader.Tag, response.ToHeader.Tag))
+	End Sub
+
+	''' <summary>
+	''' Sends a challenged INVITE again with the digest answer, in a new transaction, and makes it
+	''' the session's INVITE so that a later CANCEL matches it.
+	''' </summary>
+	Private Sub resendAuthenticated(ByVal state As Object)
+		Try
+			Dim trp As TransactionResponsePair = DirectCast(state, TransactionResponsePair)
+			Dim invite As SIPInviteRequest = TryCast(trp.Transaction.Request, SIPInviteRequest)
+			If invite Is Nothing OrElse invite.Auth Is Nothing Then Return
+			Dim resend As SIPInviteRequest = DirectCast(invite.Authenticated(trp.Response, invite.Auth), SIPInviteRequest)
+			Dim session As SIPSession = Me.FindSessionMatchRequest(invite)
+			If session IsNot Nothing Then session.SetValues(resend, session.Direction)
+			Me.CreateClientTransaction().SendRequest(invite.Auth, False, resend)
+		Catch ex As Exception
+			SIPClient.Log.WriteError("resendAuthenticated - {0}", ex.ToString())
+		End Try
 	End Sub
 
 	'<summary>
@@ -449,13 +468,13 @@ Friend Class SIPTransactionLayer
 			Dim prack As New SIPPrackRequest(trp.Session, trp.Transaction, trp.Response)
 			Dim rack As New SIPStandardHeader("RAck", String.Format("{0} {1}", rseql.Value, cseq.Value))
 			prack.Headers.Add(rack)
-			Dim inv As SIPInviteRequest = TryCast(trp.Session.Request, SIPInviteRequest)
+			Dim inv As SIPInviteRequest = TryCast(trp.Session.OriginalInvite, SIPInviteRequest)
 			If inv IsNot Nothing Then
 				' For an INVITE session the PRACK gets its own client transaction on the
 				' INVITE's leg. Otherwise it is sent once, out of transaction.
-				Me.CreateClientTransaction().SendRequest(inv.Leg, False, prack)
+				Me.CreateClientTransaction().SendRequest(inv.Auth, False, prack)
 			Else
-				SendRequestWithoutTransaction(trp.Session.Request.SentTo, prack)
+				SendRequestWithoutTransaction(trp.Session.OriginalInvite.SentTo, prack)
 			End If
 		End If
 	End Sub
@@ -469,14 +488,14 @@ Friend Class SIPTransactionLayer
 		Dim rseql As SIPHeader = trp.Response.GetHeader("RSEQ")
 		Dim cseq As SIPHeader = trp.Response.GetHeader("CSEQ")
 		If rseql IsNot Nothing And cseq IsNot Nothing Then
-			Dim prack As New SIPPrackRequest(trp.Session.Request, trp.Response)
+			Dim prack As New SIPPrackRequest(trp.Session.OriginalInvite, trp.Response)
 			Dim rack As New SIPStandardHeader("RAck", String.Format("{0} {1}", rseql.Value, cseq.Value))
 			prack.Headers.Add(rack)
-			Dim inv As SIPInviteRequest = TryCast(trp.Session.Request, SIPInviteRequest)
+			Dim inv As SIPInviteRequest = TryCast(trp.Session.OriginalInvite, SIPInviteRequest)
 			If inv IsNot Nothing Then
-				Me.CreateClientTransaction().SendRequest(inv.Leg, False, prack)
+				Me.CreateClientTransaction().SendRequest(inv.Auth, False, prack)
 			Else
-				SendRequestWithoutTransaction(trp.Session.Request.SentTo, prack)
+				SendRequestWithoutTransaction(trp.Session.OriginalInvite.SentTo, prack)
 			End If
 		End If
 	End Sub
@@ -644,7 +663,7 @@ Friend Class SIPTransactionLayer
 		SyncLock Me.SIPSessionsLock
 			For Each session As SIPSession In Me.SIPSessions
 				Dim dialog As SIPDialog = session.Dialogs(0)
-				If dialog.CallId = request.CallIdHeader.Value AndAlso dialog.LocalRecipient.Tag = request.ToHeader.Tag AndAlso dialog.RemoteRecipient.Tag = request.FromHeader.Tag OrElse (dialog.RemoteRecipient.Tag = request.ToHeader.Tag AndAlso dialog.LocalRecipient.Tag = request.FromHeader.Tag) Then
+				If dialog.CallId = request.CallIdHeader.Value AndAlso ((dialog.LocalRecipient.Tag = request.ToHeader.Tag AndAlso dialog.RemoteRecipient.Tag = request.FromHeader.Tag) OrElse (dialog.RemoteRecipient.Tag = request.ToHeader.Tag AndAlso dialog.LocalRecipient.Tag = request.FromHeader.Tag)) Then
 					Return session
 				End If
 			Next
@@ -699,7 +718,7 @@ Friend Class SIPTransactionLayer
 		Static keepAliveElapsed As Integer
 		Try
 			If Not Me.keepAliveEndPoint Is Nothing Then
-				If keepAliveElapsed > Me.UdpKeepAliveInterval Then
+				If keepAliveElapsed > Me.UdpKeepAliveInterval * 1000 Then
 					keepAliveElapsed = 0
 					Me.sendUdpKeepAlive()
 				End If

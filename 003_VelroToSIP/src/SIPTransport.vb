@@ -131,7 +131,7 @@ Public MustInherit Class SIPTransport
 
         ' The level is checked first so the message string is only built when it will be
         ' written.
-        If SIPClient.Log.Level >= SwitchLevel.Verbose Then
+        If SIPClient.Log.Level >= TraceLevel.Verbose Then
             SIPClient.Log.WriteVerbose(String.Format("SIP Transport received from {0}: {1}", remoteEp.ToString, str))
         End If
 

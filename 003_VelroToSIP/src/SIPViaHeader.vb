@@ -114,13 +114,13 @@ Partial Public Class SIPViaHeader
 
     Public ReadOnly Property Maddr As String
         Get
-            Return A("Maddr", Value)
+            Return GetParameter("maddr", Value)
         End Get
     End Property
 
     Public ReadOnly Property Received As String
         Get
-            Return A("Received", Value)
+            Return GetParameter("received", Value)
         End Get
     End Property
 

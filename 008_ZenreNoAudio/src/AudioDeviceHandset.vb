@@ -133,7 +133,7 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
                     ' invite failed (probably because handset isn't available)
                     Log.General.WriteWarning("{0} - failed to call handset", Me.ToString)
                 End If
-            ElseIf _HandsetSession.Direction = SIPSession.requestDirection.[in] Then
+            ElseIf _HandsetSession.Direction = SIPSession.requestDirection.received Then
                 ' The handset called in - accept its session, set by OnSessionCreated()
                 codecDef = _AudioControl.GetBestFitCodecDefinition(Me._DeviceSession.RemoteAudioDetails, _SupportedCodecs)
                 Me._HandsetSip.Accept(Me._Auth, _HandsetSession, "application/sdp", _AudioControl.GetSDPBody(codecDef.ConnectionEndpoint, CodecDefinition.SessionDirection.SendReceive, _AudioControl.DefaultCodec))
@@ -333,8 +333,8 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
         Try
             Log.General.WriteLine("Hangup handset")
             Select Case _HandsetSession.Dialogs(0).State
-                Case SIPDialog.DialogState.Created
-                    If _HandsetSession.Direction = SIPSession.requestDirection.out Then
+                Case SIPDialog.DialogState.early
+                    If _HandsetSession.Direction = SIPSession.requestDirection.sent Then
                         Me._HandsetSip.Cancel(Me._Auth, _HandsetSession)
                     Else
                         Me._HandsetSip.Refuse(Me._Auth, _HandsetSession)

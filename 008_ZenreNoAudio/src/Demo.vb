@@ -207,7 +207,7 @@ Public MustInherit Class Demo
 
 			Dim demoCall As DemoCall
 			For Each demoCall In s
-				If (demoCall.session.Direction = SIPSession.requestDirection.Received AndAlso demoCall.session.Dialogs(0).State = SIPDialog.DialogState.Invited) Then
+				If (demoCall.session.Direction = SIPSession.requestDirection.Received AndAlso demoCall.session.Dialogs(0).State = SIPDialog.DialogState.early) Then
 					' Checked once per tick, so a received call is answered somewhere between 3
 					' and about 4 seconds after it was created.
 					If (Now() - demoCall.session.CreatedTime).TotalSeconds > 3 Then

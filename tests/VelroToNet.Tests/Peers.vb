@@ -66,6 +66,12 @@ Public Class Peer
         Throw New TimeoutException(Output)
     End Function
 
+    ''' <summary>Waits up to 30 seconds for the program to end and returns its exit code.</summary>
+    Public Function ExitCode() As Integer
+        If Not _process.WaitForExit(30000) Then Throw New TimeoutException(Output)
+        Return _process.ExitCode
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _process.HasExited Then _process.Kill()
         _process.WaitForExit(5000)
