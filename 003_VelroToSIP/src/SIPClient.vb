@@ -220,7 +220,7 @@ Public Class SIPClient
                     RaiseEvent RegisterRequest(Me, registering)
                     Dim response As New SIPResponse(request, CType(registering.Result, SIPResponse.ResponseStatusCodes), SIPRequest.NewId())
                     If registering.Result < 300 Then response.Headers.Add(request.ContactHeader)
-                    ServerTransaction(request).SendResponse(response, request.ReceivedFrom)
+                    _Layer.CreateServerTransaction(request).SendResponse(response, request.ReceivedFrom)
                 Case SIPRequest.RequestMethod.Notify
                     Dim dialog As SIPDialog = _Layer.FindDialog(request)
                     If dialog IsNot Nothing Then dialog.NotiyReceived(request)
@@ -305,7 +305,7 @@ Public Class SIPClient
         If offering.AcceptBody IsNot Nothing Then session.LocalSDPBody = offering.AcceptBody
         Dim ok As New SIPResponse(request, SIPResponse.ResponseStatusCodes.OK, Nothing) With {.ContentType = offering.AcceptContentType, .Body = session.LocalSDPBody}
         ok.Headers.Add(ContactOf(request))
-        ServerTransaction(request).SendResponse(ok, request.ReceivedFrom)
+        _Layer.CreateServerTransaction(request).SendResponse(ok, request.ReceivedFrom)
     End Sub
 
     ''' <summary>200 OK for the CANCEL, 487 for the INVITE it cancels, and the session cancelled.</summary>
@@ -323,13 +323,8 @@ Public Class SIPClient
         If session IsNot Nothing Then session.OnSessionCancelled("Cancelled")
     End Sub
 
-    ''' <summary>The request's server transaction: the one of its first copy, or a new one.</summary>
-    Private Function ServerTransaction(ByVal request As SIPRequest) As SIPTransaction
-        Return If(_Layer.Find(request, request.Method), _Layer.CreateServerTransaction(request))
-    End Function
-
     Private Sub Respond(ByVal request As SIPRequest, ByVal status As SIPResponse.ResponseStatusCodes)
-        ServerTransaction(request).SendResponse(New SIPResponse(request, status, SIPRequest.NewId()), request.ReceivedFrom)
+        _Layer.CreateServerTransaction(request).SendResponse(New SIPResponse(request, status, SIPRequest.NewId()), request.ReceivedFrom)
     End Sub
 
     ''' <summary>Our Contact in answers to a request: the request URI it reached us by.</summary>
