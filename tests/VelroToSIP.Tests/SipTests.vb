@@ -4,9 +4,6 @@ Imports System.Threading
 Imports VelroTo.SIP
 Imports Xunit
 
-' One SIP call at a time: run side by side under Mono, one client's UDP answers come late.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>The account, the SDP and the sipp command line the SIP tests share.</summary>
 Module SipTest
     Public Const Offer As String = "v=0" & vbCrLf & "o=screener 1 1 IN IP4 127.0.0.1" & vbCrLf & "s=-" & vbCrLf & "c=IN IP4 127.0.0.1" & vbCrLf &

@@ -159,10 +159,12 @@ namespace VelroToVX.Tests
             using (var studio = Studio(1))
             {
                 Assert.True(studio.StudioSet);
+                // Connect returns once the selection's reply is matched; the receive thread applies
+                // it just after, and before it reads the reply to this later request.
+                Assert.Equal(3, studio.GetShowLines().Count);
                 Assert.Equal("Studio A", studio.CurrentStudioName);
                 Assert.Equal("Morning Show", studio.CurrentShowName);
                 Assert.Equal(3, studio.NumberOfLines);
-                Assert.Equal(3, studio.GetShowLines().Count);
                 Assert.Equal(2, studio.GetHybridList().Count);
                 Assert.Equal(new Dictionary<int, string> { [1] = "Morning Show", [2] = "Drive Time" }, studio.GetShows());
 
