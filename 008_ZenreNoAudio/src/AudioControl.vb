@@ -168,6 +168,13 @@ Public MustInherit Class AudioControl
         Public Details As String
         Public Channels As Integer
         Public InputTypes As Integer
+
+        ''' <summary>
+        ''' The values InputTypes holds; Wave is the key GetInputTypes offers by default.
+        ''' </summary>
+        Public Enum InputType
+            Wave = 1
+        End Enum
     End Structure
     Public Structure WaveOutDeviceInfo
         Public Details As String

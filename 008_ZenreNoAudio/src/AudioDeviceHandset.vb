@@ -128,7 +128,7 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
             Dim codecDef As CodecDefinition
             If _HandsetSession Is Nothing Then
                 codecDef = _AudioControl.GetBestFitCodecDefinition(Me._DeviceSession.RemoteAudioDetails, _SupportedCodecs)
-                Me._HandsetSession = Me._HandsetSip.Invite(Me._Auth, [String].Format("{0}@{1}", _HandsetUsername, _Auth.SipProxy), "application/sdp", _AudioControl.GetSDPBody(codecDef.ConnectionEndpoint, CodecDefinition.SessionDirection.SendReceive, _AudioControl.DefaultCodec), "", 0, "")
+                Me._HandsetSession = Me._HandsetSip.Invite(Me._Auth, [String].Format("{0}@{1}", _HandsetUsername, _Auth.SipProxy), "application/sdp", _AudioControl.GetSDPBody(codecDef.ConnectionEndpoint, CodecDefinition.SessionDirection.sendrecv, _AudioControl.DefaultCodec), "", 0, "")
                 If _HandsetSession Is Nothing Then
                     ' invite failed (probably because handset isn't available)
                     Log.General.WriteWarning("{0} - failed to call handset", Me.ToString)
@@ -136,7 +136,7 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
             ElseIf _HandsetSession.Direction = SIPSession.requestDirection.received Then
                 ' The handset called in - accept its session, set by OnSessionCreated()
                 codecDef = _AudioControl.GetBestFitCodecDefinition(Me._DeviceSession.RemoteAudioDetails, _SupportedCodecs)
-                Me._HandsetSip.Accept(Me._Auth, _HandsetSession, "application/sdp", _AudioControl.GetSDPBody(codecDef.ConnectionEndpoint, CodecDefinition.SessionDirection.SendReceive, _AudioControl.DefaultCodec))
+                Me._HandsetSip.Accept(Me._Auth, _HandsetSession, "application/sdp", _AudioControl.GetSDPBody(codecDef.ConnectionEndpoint, CodecDefinition.SessionDirection.sendrecv, _AudioControl.DefaultCodec))
             End If
 
         Catch ex As Exception
@@ -244,7 +244,7 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
 
     End Sub
 
-    Public Sub OnSessionCreated(ByVal e As SessionEventArgs)
+    Public Sub OnSessionCreated(ByVal e As VelroTo.SIP.SessionEventArgs)
         Me._HandsetSession = e.Session
 
         ' incoming call
@@ -359,7 +359,7 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
 
     End Property
 
-    Private Sub _HandsetSession_SessionEstablished(ByVal sender As Object, ByVal e As SessionEventArgs) Handles _HandsetSession.SessionEstablished
+    Private Sub _HandsetSession_SessionEstablished(ByVal sender As Object, ByVal e As VelroTo.SIP.SessionEventArgs) Handles _HandsetSession.SessionEstablished
 
         Dim codecDef As CodecDefinition = _AudioControl.GetBestFitCodecDefinition(e.Session.RemoteSDPBody, _SupportedCodecs)
 

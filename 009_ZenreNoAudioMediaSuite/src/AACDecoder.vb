@@ -20,16 +20,16 @@ Public Class AACDecoder
 		' AAC_LC uses neither SBR nor PS, AAC_LC_SBR uses SBR only, and AAC_PS uses both. Any
 		' other profile throws before Init runs.
 		Select Case codec.AACProfile
-			Case CodecDefinition.AACAudioType.AAC_LC
+			Case CodecDefinition.AACAudioType.LC
 				Me._Decoder.Tools.SBR.Enabled = False
 				Me._Decoder.Tools.PS.Enabled = False
 
-			Case CodecDefinition.AACAudioType.AAC_LC_SBR
+			Case CodecDefinition.AACAudioType.HE
 				Me._Decoder.Tools.SBR.Enabled = True
 				Me._Decoder.Tools.SBR.Priority = 1
 				Me._Decoder.Tools.PS.Enabled = False
 
-			Case CodecDefinition.AACAudioType.AAC_PS
+			Case CodecDefinition.AACAudioType.HE2
 				Me._Decoder.Tools.SBR.Enabled = True
 				Me._Decoder.Tools.SBR.Priority = 1
 				Me._Decoder.Tools.PS.Enabled = True

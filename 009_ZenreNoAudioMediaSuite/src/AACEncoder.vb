@@ -26,10 +26,10 @@ Public Class AACEncoder
 		' Only LC and LC with SBR are accepted here. AAC_PS throws, even though AACDecoder
 		' accepts it.
 		Select Case codec.AACProfile
-			Case CodecDefinition.AACAudioType.AAC_LC
+			Case CodecDefinition.AACAudioType.LC
 				_Enc.Profile = StreamCoders.Encoder.AACProfiles.LOW
 				_Enc.SBR = False
-			Case CodecDefinition.AACAudioType.AAC_LC_SBR
+			Case CodecDefinition.AACAudioType.HE
 				_Enc.Profile = StreamCoders.Encoder.AACProfiles.LOW
 				_Enc.SBR = True
 			Case Else

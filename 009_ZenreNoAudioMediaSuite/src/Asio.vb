@@ -87,7 +87,7 @@ Public Class Asio
         ' several drivers match, the last one is selected.
         Dim reg As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\ASIO", False)
         If reg Is Nothing = False Then
-            For Each driver In BlueWave.Interop.Asio.AsioDriver.InstalledDrivers
+            For Each driver As BlueWave.Interop.Asio.InstalledDriver In BlueWave.Interop.Asio.AsioDriver.InstalledDrivers
                 If driver.Name = driverName Then
                     _Driver = BlueWave.Interop.Asio.AsioDriver.SelectDriver(driver)
                 End If

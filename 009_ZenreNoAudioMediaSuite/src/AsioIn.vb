@@ -86,7 +86,7 @@ Public Class AsioIn
                 If _Running Then
                     AudioControl.LogWaveIn.WriteVerbose("{0} - buffer update - {1} samples", Me.ToString, _DriverChannel.BufferSize)
                     Select Case _DriverChannel.SampleType
-                        Case Asio.SampleType.Int32LSB
+                        Case Asio.SampleType.ASIOSTInt32LSB
                             Dim b As Byte()
                             For n As Integer = 0 To _DriverChannel.BufferSize - 1
                                 Dim v As Int32 = _DriverChannel.Buffer32(n)
@@ -97,7 +97,7 @@ Public Class AsioIn
                                 b = BitConverter.GetBytes(scaled)
                                 _Buffer.Add(New Byte() {b(0), b(1)})
                             Next
-                        Case Asio.SampleType.Int24LSB
+                        Case Asio.SampleType.ASIOSTInt24LSB
                             Dim b As Byte()
                             For n As Integer = 0 To _DriverChannel.BufferSize - 1
                                 Dim v As Int32 = _DriverChannel.Buffer24(n)
@@ -107,7 +107,7 @@ Public Class AsioIn
                                 b = BitConverter.GetBytes(scaled)
                                 _Buffer.Add(New Byte() {b(0), b(1)})
                             Next
-                        Case Asio.SampleType.Int16LSB
+                        Case Asio.SampleType.ASIOSTInt16LSB
                             Dim b As Byte()
                             For n As Integer = 0 To _DriverChannel.BufferSize - 1
                                 Dim v As Int16 = _DriverChannel.Buffer16(n)

@@ -56,7 +56,7 @@ Public Class AsioOut
             ' _Buffer is Nothing after CleanUp, and from then on the callback writes nothing.
             If _Buffer IsNot Nothing Then
                 Select Case _DriverChannel.SampleType
-                    Case Asio.SampleType.Int32LSB
+                    Case Asio.SampleType.ASIOSTInt32LSB
                         ' Two bytes are needed for each driver sample.
                         Dim b As Byte() = _Buffer.GetData(_DriverChannel.BufferSize * 2)
                         If b IsNot Nothing Then
@@ -76,7 +76,7 @@ Public Class AsioOut
                                 _DriverChannel.Buffer32(n) = 0
                             Next
                         End If
-                    Case Asio.SampleType.Int24LSB
+                    Case Asio.SampleType.ASIOSTInt24LSB
                         Dim b As Byte() = _Buffer.GetData(_DriverChannel.BufferSize * 2)
                         If b IsNot Nothing Then
                             For n As Integer = 0 To _DriverChannel.BufferSize - 1
@@ -92,7 +92,7 @@ Public Class AsioOut
                                 _DriverChannel.Buffer24(n) = 0
                             Next
                         End If
-                    Case Asio.SampleType.Int16LSB
+                    Case Asio.SampleType.ASIOSTInt16LSB
                         Dim b As Byte() = _Buffer.GetData(_DriverChannel.BufferSize * 2)
                         If b IsNot Nothing Then
                             For n As Integer = 0 To _DriverChannel.BufferSize - 1
@@ -155,7 +155,7 @@ Public Class AsioOut
             ' an empty queue at any other time means playback ran dry.
             If Not _Cleared AndAlso QSize <= 0 Then
                 AudioControl.LogWaveOut.WriteWarning(String.Format("{0} -  Enqueued {1} samples, queue empty", ToString, buffer.Length / _SampleSizeBytes))
-            ElseIf AudioControl.LogWaveOut.Level >= Log.MessageLevel.Verbose Then
+            ElseIf AudioControl.LogWaveOut.Level >= TraceLevel.Verbose Then
                 AudioControl.LogWaveOut.WriteVerbose(String.Format("{0} - Enqueued {1} samples, samples in queue {2}({4:0}ms)/{3} max", ToString, buffer.Length / _SampleSizeBytes, QSize, _MaxQueueSamples, QSize / 96))
             End If
             _Cleared = False

@@ -280,7 +280,7 @@ Public Class AudioControlMediaSuite
 
     Public Overrides Function CreateDemo() As ZenreNo.Audio.Demo
         ' The demo offers only G711 A-law and u-law.
-        Return New DemoMediaSuite(Me, Me._LocalIp, New List(Of CodecDefinition.Codecs)({CodecDefinition.Codecs.ALAW, CodecDefinition.Codecs.ULAW}))
+        Return New DemoMediaSuite(Me, Me._LocalIp, New List(Of CodecDefinition.Codecs)({CodecDefinition.Codecs.G711aLaw, CodecDefinition.Codecs.G711uLaw}))
     End Function
 
     Public Overrides Function GetWaveInDeviceChannels() As System.Collections.Generic.Dictionary(Of String, ZenreNo.Audio.AudioControl.WaveInDeviceInfo)
@@ -638,12 +638,12 @@ Public Class AudioControlMediaSuite
         If hd AndAlso handset = False Then
 
             List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("G722", CodecDefinition.CreateG722Codec(RTPAVPProfile.G722)))
-            List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("SPEEX NB", New CodecDefinition(CodecDefinition.Codecs.SPEEX, RTPAVPProfile.DYNAMIC_96, 8000, 64000, 1)))
-            List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("SPEEX WB", New CodecDefinition(CodecDefinition.Codecs.SPEEX, RTPAVPProfile.DYNAMIC_96, 16000, 128000, 1)))
+            List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("SPEEX NB", New CodecDefinition(CodecDefinition.Codecs.SPEEX, RTPAVPProfile.DynamicStart, 8000, 64000, 1)))
+            List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("SPEEX WB", New CodecDefinition(CodecDefinition.Codecs.SPEEX, RTPAVPProfile.DynamicStart, 16000, 128000, 1)))
             ' G726 at 32 kbit/s is sent with the G721 static payload type. 32000 bit/s over 8000
             ' samples/s gives 4 bits per sample.
             List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("G726 32k", New CodecDefinition(CodecDefinition.Codecs.G726, RTPAVPProfile.G721, 8000, 32000, 1)))
-            List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("G729a", New CodecDefinition(CodecDefinition.Codecs.G729, RTPAVPProfile.DYNAMIC_96, 8000, 8000, 1)))
+            List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("G729a", New CodecDefinition(CodecDefinition.Codecs.G729a, RTPAVPProfile.DynamicStart, 8000, 8000, 1)))
             List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("MP1 L2 48k 64kbps", New CodecDefinition(RTPAVPProfile.MPA, 2, 48000, 64000, 1)))
             List.Add(New KeyValuePair(Of String, ZenreNo.Audio.CodecDefinition)("MP1 L2 48k 128kbps", New CodecDefinition(RTPAVPProfile.MPA, 2, 48000, 128000, 1)))
         End If

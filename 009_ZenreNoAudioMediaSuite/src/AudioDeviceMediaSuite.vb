@@ -184,7 +184,7 @@ Public Class AudioDeviceMediaSuite
                 _Calls.Add(phonecall.PhonecallSessionGuid, call1)
                 AssociateCall(phonecall)
                 ' One silence filler per new call, running until the first RTP packet arrives.
-                Dim silenceThread As Thread = New Thread(AddressOf FillInputBuffer)
+                Dim silenceThread As Thread = New Thread(AddressOf FillInputBuffer) With {.IsBackground = True}
                 silenceThread.Start()
                 Log.General.WriteLine("Beginning to send silence to In buffer")
                 ' start the stream on the first call
@@ -315,7 +315,7 @@ Public Class AudioDeviceMediaSuite
                                 ' do not copy files around from pipe to pipe - rename the file to the recordGuid.net name
                                 ' and then raise the event
                                 Dim recordingGuid As Guid = Guid.NewGuid()
-                                Dim filename As String = String.Format("{0}\{1}.pcm", _RecordedAudioFolder, recordingGuid)
+                                Dim filename As String = IO.Path.Combine(_RecordedAudioFolder, recordingGuid.ToString() & ".pcm")
                                 ' File.Move fails if the target exists, so any file of that
                                 ' name is deleted first.
                                 IO.File.Delete(filename)

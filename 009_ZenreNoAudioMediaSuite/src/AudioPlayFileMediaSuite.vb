@@ -12,7 +12,7 @@ Public Class AudioPlayFileMediaSuite
 
 
     Public Event WaveOutLevel As EventHandler(Of WaveLevelEventArgs)
-    Private _PlayStream As FilePlayStream
+    Private WithEvents _PlayStream As FilePlayStream
     Private WithEvents _WaveOut As SoundOut
     Public Sub New(ByVal outDevice As String, ByVal outChannel As Integer, ByVal waveOutMaxBufferSize As TimeSpan, ByVal waveOutPrequeue As TimeSpan, ByVal asio As Asio)
 
@@ -90,6 +90,14 @@ Public Class AudioPlayFileMediaSuite
     End Sub
 
 #Region " Event Handers "
+    ''' <summary>
+    ''' A file that has played to its end is released off the streaming thread, so the next
+    ''' StartAudio plays again.
+    ''' </summary>
+    Private Sub _PlayStream_PlayEnd(ByVal sender As Object, ByVal e As EventArgs) Handles _PlayStream.PlayEnd
+        Threading.ThreadPool.QueueUserWorkItem(Sub(state) StopAudio())
+    End Sub
+
     Private Sub _WaveOut_Level(ByVal sender As Object, ByVal e As WaveLevelEventArgs) Handles _WaveOut.Level
         OnWaveOutLevel(e)
     End Sub

@@ -65,7 +65,7 @@ Public Class WaveEditPlayerMediaSuite
 
         ' The streaming thread starts here but blocks on _RunStream until a start method sets
         ' it. It runs until CleanUp aborts it.
-        _Streaming = New Thread(AddressOf RunStream)
+        _Streaming = New Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = Me.ToString & " streaming"
         _Streaming.Priority = ThreadPriority.Highest
         _Streaming.Start()

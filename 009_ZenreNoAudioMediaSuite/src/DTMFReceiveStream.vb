@@ -25,7 +25,7 @@ Public Class DTMFReceiveStream : Implements IDisposable
     Private _Name As String
     Public Event DTMFDetected As EventHandler(Of DTMFReceivedEventArgs)
 
-    Private _Resampler As ifResampler.libresampleInterface
+    Private _Resampler As libresampleInterface
 
 #End Region
 
@@ -35,14 +35,14 @@ Public Class DTMFReceiveStream : Implements IDisposable
 
         ' The worker starts here but blocks on _RunStream until StartStream is called, so
         ' nothing is read before then.
-        _Streaming = New Thread(AddressOf RunStream)
+        _Streaming = New Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = ToString() & " streaming"
         _Streaming.Priority = ThreadPriority.Highest
         _Streaming.Start()
 
         ' The ratio is 8000 / 48000 = 1/6. A 20 ms packet of 960 samples at 48 kHz becomes 160
         ' samples at 8 kHz, the rate the detectors are set to.
-        _Resampler = New ifResampler.libresampleInterface(8000 / 48000)
+        _Resampler = New libresampleInterface(8000 / 48000)
 
     End Sub
 
@@ -270,7 +270,7 @@ Public Class DTMFReceiveStream : Implements IDisposable
                 Dim outBuffer As Single() = _Resampler.Resample(inBuffer)
 
                 ' The detector takes 16-bit PCM bytes, so 160 samples become 320 bytes.
-                Dim playbackBuffer As Byte() = CodecBase.Helper.ConvertFloatTo16bitData(outBuffer)
+                Dim playbackBuffer As Byte() = Helper.ConvertFloatTo16bitData(outBuffer)
 
                 Try
                     If (pc.DtmfDetector IsNot Nothing) Then

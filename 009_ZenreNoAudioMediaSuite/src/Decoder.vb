@@ -39,19 +39,18 @@ Public MustInherit Class Decoder
 	''' </summary>
 	Public Shared Function CreateDecoder(ByVal codec As CodecDefinition) As Decoder
 		Select Case codec.Codec
-			Case CodecDefinition.Codecs.G711_ALAW, _
-			 CodecDefinition.Codecs.G711_ULAW, _
-			 CodecDefinition.Codecs.SPEEX_16k, _
-			 CodecDefinition.Codecs.SPEEX_32k, _
-			 CodecDefinition.Codecs.DVI4, _
-			 CodecDefinition.Codecs.GSM_FR
+			Case CodecDefinition.Codecs.G711aLaw, _
+			 CodecDefinition.Codecs.G711uLaw, _
+			 CodecDefinition.Codecs.G722, _
+			 CodecDefinition.Codecs.SPEEX, _
+			 CodecDefinition.Codecs.Opus
 				Return New SpeechDecoder(codec)
-			Case CodecDefinition.Codecs.MpegAudio
+			Case CodecDefinition.Codecs.MPA
 				Return New MPADecoder(codec)
 			Case CodecDefinition.Codecs.AAC
 				Return New AACDecoder(codec)
-			Case CodecDefinition.Codecs.PCM16u, _
-				CodecDefinition.Codecs.PCM16bu
+			Case CodecDefinition.Codecs.PCM, _
+				CodecDefinition.Codecs.PCMBigEndian
 				Return New PCMDecoder(codec)
 			Case Else
 				Throw New NotImplementedException

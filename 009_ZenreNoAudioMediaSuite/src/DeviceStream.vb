@@ -29,7 +29,7 @@ Friend Class DeviceStream
 	Private _ToneDataResampler As libresampleInterface
 
 	Private _CallRecordingBuffer As New Queue(Of CallRecordingBufferObjects)
-	Private _CallRecordingBufferThread As New Thread(AddressOf ProcessCallRecordingBuffer)
+	Private _CallRecordingBufferThread As New Thread(AddressOf ProcessCallRecordingBuffer) With {.IsBackground = True}
 	Private _CallRecordingBufferSignal As New AutoResetEvent(False)
 
 	Sub New(name As String, waveIn As SoundIn, waveOut As SoundOut, recordFile As String, prefetch As TimeSpan, maxWaveInMinBufferSize As TimeSpan)
@@ -44,7 +44,7 @@ Friend Class DeviceStream
 		' it.
 		_CallRecordingBufferThread.Start()
 
-		_Streaming = New Thread(AddressOf RunStream)
+		_Streaming = New Thread(AddressOf RunStream) With {.IsBackground = True}
 		_Streaming.Name = ToString & " streaming"
 		' Highest priority keeps each packet iteration close to its scheduled clock time.
 		_Streaming.Priority = ThreadPriority.Highest
@@ -177,7 +177,7 @@ Friend Class DeviceStream
 				_RecordFileStream = New FileStream(_RecordFileName, FileMode.Create, FileAccess.Write)
 
 				'Start the thread to read & write the buffers for the call recording
-				_CallRecordingBufferThread = New Thread(AddressOf ProcessCallRecordingBuffer)
+				_CallRecordingBufferThread = New Thread(AddressOf ProcessCallRecordingBuffer) With {.IsBackground = True}
 				_CallRecordingBufferThread.Start()
 			End If
 		Catch ex As Exception
@@ -466,6 +466,20 @@ Friend Class DeviceStream
 			_WaveIn.Stop()
 			If _WaveOut IsNot Nothing Then _WaveOut.Reset()
 
+			'Abort the call recording buffer thread if it is currently running; the packets it
+			'had not written yet go into the file before it closes
+			If _CallRecordingBufferThread IsNot Nothing Then
+				_CallRecordingBufferThread.Abort()
+				_CallRecordingBufferThread.Join()
+				_CallRecordingBufferThread = Nothing
+				While _RecordFileStream IsNot Nothing AndAlso _CallRecordingBuffer.Count > 0
+					Dim item As CallRecordingBufferObjects = _CallRecordingBuffer.Dequeue
+					Dim mixedBuffer As Byte() = Pan.GetJointStereo(16, item.WaveInBuffer, item.WaveOutBuffer)
+					_RecordFileStream.Write(mixedBuffer, 0, mixedBuffer.Length)
+				End While
+				_CallRecordingBuffer.Clear()
+			End If
+
 			'Tear down record file if required
 			If _RecordFileStream IsNot Nothing Then
 				_RecordFileStream.Flush()
@@ -481,13 +495,6 @@ Friend Class DeviceStream
 			If _ToneDataResampler IsNot Nothing Then
 				_ToneDataResampler.Dispose()
 				_ToneDataResampler = Nothing
-			End If
-
-			'Abort the call recording buffer thread if it is currently running
-			If _CallRecordingBufferThread IsNot Nothing Then
-				_CallRecordingBufferThread.Abort()
-				_CallRecordingBufferThread = Nothing
-				_CallRecordingBuffer.Clear()
 			End If
 
 			VelroTo.Common.Log.General.WriteLine("{0} - Wave in - discarded {1} bytes", ToString, _WaveInBuffer.DiscardedBytes)

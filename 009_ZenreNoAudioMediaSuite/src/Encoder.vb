@@ -49,19 +49,18 @@ Public MustInherit Class Encoder
 	''' </summary>
 	Public Shared Function CreateEncoder(ByVal codec As CodecDefinition) As Encoder
 		Select Case codec.Codec
-			Case CodecDefinition.Codecs.G711_ALAW, _
-				CodecDefinition.Codecs.G711_ULAW, _
-				CodecDefinition.Codecs.DVI4, _
-				CodecDefinition.Codecs.GSM_FR, _
-				CodecDefinition.Codecs.SPEEX_16k, _
-				CodecDefinition.Codecs.SPEEX_32k
+			Case CodecDefinition.Codecs.G711aLaw, _
+				CodecDefinition.Codecs.G711uLaw, _
+				CodecDefinition.Codecs.G722, _
+				CodecDefinition.Codecs.SPEEX, _
+				CodecDefinition.Codecs.Opus
 				Return New SpeechEncoder(codec)
-			Case CodecDefinition.Codecs.MpegAudio
+			Case CodecDefinition.Codecs.MPA
 				Return New MPAEncoder(codec)
 			Case CodecDefinition.Codecs.AAC
 				Return New AACEncoder(codec)
-			Case CodecDefinition.Codecs.PCM16u, _
-				CodecDefinition.Codecs.PCM16bu
+			Case CodecDefinition.Codecs.PCM, _
+				CodecDefinition.Codecs.PCMBigEndian
 				Return New PCMEncoder(codec)
 			Case Else
 				Throw New NotImplementedException

@@ -16,30 +16,22 @@ Public Class FileIn
 
     Private _PlayLoop As Boolean
 
-#Region "DllImports (Windows API)"
+#Region "Memory (managed stand-ins for kernel32's Global* functions, same signatures)"
 
-    <DllImport("kernel32", _
-    CharSet:=CharSet.Ansi, _
-    EntryPoint:="GlobalAlloc", _
-    ExactSpelling:=True, _
-    SetLastError:=True)> _
     Private Shared Function GlobalAlloc(ByVal wFlags As Integer, ByVal dwBytes As Integer) As IntPtr
+        Return Marshal.AllocHGlobal(dwBytes)
     End Function
 
-    <DllImport("kernel32", _
-    CharSet:=CharSet.Ansi, _
-    EntryPoint:="GlobalLock", _
-    ExactSpelling:=True, _
-    SetLastError:=True)> _
+    ''' <summary>
+    ''' Memory from GlobalAlloc here is fixed, so its handle is already its address.
+    ''' </summary>
     Private Shared Function GlobalLock(ByVal hmem As IntPtr) As IntPtr
+        Return hmem
     End Function
 
-    <DllImport("kernel32", _
-    CharSet:=CharSet.Ansi, _
-    EntryPoint:="GlobalFree", _
-    ExactSpelling:=True, _
-    SetLastError:=True)> _
     Private Shared Function GlobalFree(ByVal hmem As IntPtr) As Integer
+        Marshal.FreeHGlobal(hmem)
+        Return 0
     End Function
 
 #End Region

@@ -30,7 +30,7 @@ Friend Class FilePlayStream : Implements IDisposable
         _Filename = filename
         _WaveOut = waveOut
 
-        _Streaming = New Thread(AddressOf RunStream)
+        _Streaming = New Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = ToString() & " streaming"
         _Streaming.Priority = ThreadPriority.Highest
         _Streaming.Start()
@@ -89,7 +89,7 @@ Friend Class FilePlayStream : Implements IDisposable
         _FileIn = New FileIn(_Filename, playLoop)
         ' The ratio is the output rate over the file rate. For example, an 8 kHz file on a 48
         ' kHz device gives 6, so each input sample becomes about six.
-        _Resampler = New ifResampler.libresampleInterface(_WaveOut.SampleRate / _FileIn.SampleRate)
+        _Resampler = New libresampleInterface(_WaveOut.SampleRate / _FileIn.SampleRate)
 
         _WaveInClockTime = Now
 
@@ -99,7 +99,7 @@ Friend Class FilePlayStream : Implements IDisposable
     End Sub
 
 
-    Private _Resampler As ifResampler.libresampleInterface
+    Private _Resampler As libresampleInterface
 #End Region
 
 #Region "Streaming methods"
@@ -124,9 +124,9 @@ Friend Class FilePlayStream : Implements IDisposable
                         Else
                             ' The resampler works on floats, so samples are converted from
                             ' 16-bit and back to 16-bit for the device.
-                            Dim inFloat() As Single = CodecBase.Helper.Convert16bitToFloatData(inBuffer)
+                            Dim inFloat() As Single = Helper.Convert16bitToFloatData(inBuffer)
                             Dim outFloat As Single() = _Resampler.Resample(inFloat)
-                            Dim outBuffer As Byte() = CodecBase.Helper.ConvertFloatTo16bitData(outFloat)
+                            Dim outBuffer As Byte() = Helper.ConvertFloatTo16bitData(outFloat)
 
                             _WaveOut.Enqueue(outBuffer)
                         End If

@@ -22,7 +22,7 @@ Public Class FileSendStream
 
     Public Sub New(ByVal name As String)
         _Name = name
-        _Streaming = New System.Threading.Thread(AddressOf RunStream)
+        _Streaming = New System.Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
         ' ToString reads _Name, so the name must be set before this line.
         _Streaming.Name = Me.ToString & " streaming"
         _Streaming.Priority = Threading.ThreadPriority.Highest

@@ -46,7 +46,7 @@ Public Class FloatStreamBuffer
 					Data.Add(_BufferStore.Dequeue)
 				End While
 
-                Log.WriteVerbose("{0} - {1} more samples waiting in RTP in stream buffer", ToString, _BufferStore.Count)
+                AudioControl.Log.WriteVerbose("{0} - {1} more samples waiting in RTP in stream buffer", ToString, _BufferStore.Count)
 
 				Return Data.ToArray
 			Else

@@ -277,12 +277,12 @@ Public NotInheritable Class Helper
 						If supportedCodecs.Contains(CodecDefinition.Codecs.G722) AndAlso custom.Codec = CodecDefinition.Codecs.G722 Then
 							g722Fallback = custom
 						End If
-						If custom.Codec = CodecDefinition.Codecs.G711a OrElse custom.Codec = CodecDefinition.Codecs.G711u Then
-							If g722Fallback IsNot Nothing AndAlso g722Fallback.Codec <> CodecDefinition.Codecs.G722 Then
+						If custom.Codec = CodecDefinition.Codecs.G711aLaw OrElse custom.Codec = CodecDefinition.Codecs.G711uLaw Then
+							If g722Fallback Is Nothing Then
 								g722Fallback = custom
 							End If
 						End If
-						If supportedCodecs.Count = 1 AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.PCMBIG) AndAlso custom.Codec = CodecDefinition.Codecs.PCMBIG Then
+						If supportedCodecs.Count = 1 AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.PCMBigEndian) AndAlso custom.Codec = CodecDefinition.Codecs.PCMBigEndian Then
 							Return custom
 						End If
 					End If
@@ -297,10 +297,10 @@ Public NotInheritable Class Helper
 			' Not sure which RTP map was used. Assume the static format
 			If audioMedia.MediaFormats.Contains("9") AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.G722) Then
 				g722Fallback = CodecDefinition.CreateG722Codec(CType(9, RTPAVPProfile))
-			ElseIf audioMedia.MediaFormats.Contains("8") AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.G711a) Then
+			ElseIf audioMedia.MediaFormats.Contains("8") AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.G711aLaw) Then
 				' PCMA 8 kHz, 64 kbps
 				g722Fallback = CodecDefinition.CreateG711aCodec(CType(8, RTPAVPProfile))
-			ElseIf audioMedia.MediaFormats.Contains("0") AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.G711u) Then
+			ElseIf audioMedia.MediaFormats.Contains("0") AndAlso supportedCodecs.Contains(CodecDefinition.Codecs.G711uLaw) Then
 				' PCMU 8 kHz, 64 kbps
 				g722Fallback = CodecDefinition.CreateG711uCodec(CType(0, RTPAVPProfile))
 			End If
@@ -352,12 +352,12 @@ Public NotInheritable Class Helper
                 ' Select blocks and returns Nothing.
                 Select Case sampleRate
                     Case 8000UI
-                        Dim spx As New CodecDefinition(CodecDefinition.Codecs.Speex, CType(CUInt(p.KeyValue.Value), RTPAVPProfile), sampleRate, 15000, 1UI)
+                        Dim spx As New CodecDefinition(CodecDefinition.Codecs.SPEEX, CType(CUInt(p.KeyValue.Value), RTPAVPProfile), sampleRate, 15000, 1UI)
                         spx.ConnectionEndpoint = connectionEndpoint
                         spx.Direction = direction
                         Return spx
                     Case 16000UI
-                        Dim spx As New CodecDefinition(CodecDefinition.Codecs.Speex, CType(CUInt(p.KeyValue.Value), RTPAVPProfile), sampleRate, 42400, 1UI)
+                        Dim spx As New CodecDefinition(CodecDefinition.Codecs.SPEEX, CType(CUInt(p.KeyValue.Value), RTPAVPProfile), sampleRate, 42400, 1UI)
                         spx.ConnectionEndpoint = connectionEndpoint
                         spx.Direction = direction
                         Return spx
@@ -426,7 +426,7 @@ Public NotInheritable Class Helper
                 pcm.Direction = direction
                 Return pcm
             Case "PCMBIG"
-                Dim pcm As New CodecDefinition(CodecDefinition.Codecs.PCMBIG, CType(CUInt(p.KeyValue.Value), RTPAVPProfile), sampleRate, CInt(parts(2)) * 1000, CUInt(parts(3)))
+                Dim pcm As New CodecDefinition(CodecDefinition.Codecs.PCMBigEndian, CType(CUInt(p.KeyValue.Value), RTPAVPProfile), sampleRate, CInt(parts(2)) * 1000, CUInt(parts(3)))
                 pcm.ConnectionEndpoint = connectionEndpoint
                 pcm.Direction = direction
                 Return pcm
@@ -454,47 +454,47 @@ Public NotInheritable Class Helper
 									Case "1408" ' 1408 7000cc800
 										sr = 16000UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexity
+										type = CodecDefinition.AACAudioType.LC
 										bitrate = 24000
 									Case "1388" ' 1388 7100cc800
 										sr = 22050UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexity
+										type = CodecDefinition.AACAudioType.LC
 										bitrate = 24000
 									Case "1308" ' 1308 7800cc800
 										sr = 24000UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexity
+										type = CodecDefinition.AACAudioType.LC
 										bitrate = 24000
 									Case "1288" ' 1288 7900cc000 + Asc 2b8c00000
 										sr = 32000UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexity
+										type = CodecDefinition.AACAudioType.LC
 										bitrate = 64000
 									Case "1208" ' 1208 7b00cc000
 										sr = 44100UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexity
+										type = CodecDefinition.AACAudioType.LC
 										bitrate = 64000
 									Case "1188" ' 1188 7c00cc000
 										sr = 48000UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexity
+										type = CodecDefinition.AACAudioType.LC
 										bitrate = 64000
 									Case "2C0A8800" ' 2C0A8800 + Asc 22100800
 										sr = 32000UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexityHE
+										type = CodecDefinition.AACAudioType.HE
 										bitrate = 32000
 									Case "2B8A0800" ' 2B8A0800 + Asc 21080000
 										sr = 44100UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexityHE
+										type = CodecDefinition.AACAudioType.HE
 										bitrate = 32000
 									Case "2B098800" ' 2B098800 + Asc 21088000
 										sr = 48000UI
 										chanCount = 1UI
-										type = CodecDefinition.AACAudioType.LowComplexityHE
+										type = CodecDefinition.AACAudioType.HE
 										bitrate = 32000
 								End Select
                                 If sr > 0 Then
@@ -619,13 +619,13 @@ Public NotInheritable Class Helper
 			attrib.KeyValue = kvp
 
 			Select Case audioCodec.Codec
-				Case CodecDefinition.Codecs.G711a
+				Case CodecDefinition.Codecs.G711aLaw
 					Dim extra As New AttributeKeyValue()
 					extra.Key = "PCMA/8000"
 					attrib.KeyValueList.Add(extra)
 					audio.SubFields.Add(attrib)
 
-				Case CodecDefinition.Codecs.G711u
+				Case CodecDefinition.Codecs.G711uLaw
 					Dim extra As New AttributeKeyValue()
 					extra.Key = "PCMU/8000"
 					attrib.KeyValueList.Add(extra)
@@ -639,7 +639,7 @@ Public NotInheritable Class Helper
 					attrib.KeyValueList.Add(extra)
 					audio.SubFields.Add(attrib)
 
-				Case CodecDefinition.Codecs.Speex
+				Case CodecDefinition.Codecs.SPEEX
 					Dim extra As New AttributeKeyValue()
 					extra.Key = "speex/" & CStr(audioCodec.SampleRate)
 					attrib.KeyValueList.Add(extra)
@@ -659,7 +659,7 @@ Public NotInheritable Class Helper
 					attrib.KeyValueList.Add(extra)
 					audio.SubFields.Add(attrib)
 
-				Case CodecDefinition.Codecs.MP3
+				Case CodecDefinition.Codecs.MPA
 					Dim extra As New AttributeKeyValue()
 					' The real sample rate for MPA travels in the fmtp line below, not in this
 					' clock rate.
@@ -697,7 +697,7 @@ Public NotInheritable Class Helper
 					attrib.KeyValueList.Add(extra)
 					audio.SubFields.Add(attrib)
 
-				Case CodecDefinition.Codecs.PCMBIG
+				Case CodecDefinition.Codecs.PCMBigEndian
 					Dim extra As New AttributeKeyValue()
 					extra.Key = String.Format("PCMBIG/{0}/{1}/{2}", audioCodec.SampleRate, audioCodec.BitRate / 1000, audioCodec.Channels)
 					attrib.KeyValueList.Add(extra)
@@ -716,9 +716,9 @@ Public NotInheritable Class Helper
 					' profile leaves it at 0.
 					Dim framelen As Integer = 0
 					Select Case audioCodec.AACProfile
-						Case CodecDefinition.AACAudioType.LowComplexity
+						Case CodecDefinition.AACAudioType.LC
 							framelen = 1024
-						Case CodecDefinition.AACAudioType.LowComplexityHE
+						Case CodecDefinition.AACAudioType.HE
 							framelen = 2048
 					End Select
                     ' streamtype 5, profile-level-id 16 and mode AAC-hbr are exactly what the
@@ -760,9 +760,8 @@ Public NotInheritable Class Helper
 			Dim dirattrib As New SDPAttribute()
 			Dim diravalue As New AttributeKeyValue()
 			dirattrib.IsProperty = True
-			diravalue.Key = "direction"
+			diravalue.Key = direction.ToString()
 			dirattrib.KeyValue = diravalue
-			diravalue.Value = direction.ToString()
 			audio.SubFields.Add(dirattrib)
 		End If
 
@@ -789,10 +788,10 @@ Public NotInheritable Class Helper
 		If curSupport.Contains(CodecDefinition.Codecs.Opus) AndAlso Not curSupport.Contains(CodecDefinition.Codecs.G722) Then
             fallbacks.Add(CodecDefinition.CreateG722Codec(CType(9, RTPAVPProfile)))
         End If
-        If Not curSupport.Contains(CodecDefinition.Codecs.G711a) Then
+        If Not curSupport.Contains(CodecDefinition.Codecs.G711aLaw) Then
             fallbacks.Add(CodecDefinition.CreateG711aCodec(CType(8, RTPAVPProfile)))
         End If
-        If Not curSupport.Contains(CodecDefinition.Codecs.G711u) Then
+        If Not curSupport.Contains(CodecDefinition.Codecs.G711uLaw) Then
             fallbacks.Add(CodecDefinition.CreateG711uCodec(CType(0, RTPAVPProfile)))
         End If
         Return fallbacks.ToArray()
@@ -1035,7 +1034,7 @@ Public NotInheritable Class Helper
 
         Return result
     End Function
-    Public Shared Function GetWaveInDeviceChannels(ByVal asioDriver As Asio) As Dictionary(Of String, AudioControl.WaveInDeviceInfo)
+    Public Shared Function GetWaveInDeviceChannels(Optional ByVal asioDriver As Asio = Nothing) As Dictionary(Of String, AudioControl.WaveInDeviceInfo)
         Return GetWaveInDeviceChannels(asioDriver, Nothing)
     End Function
     ''' <summary>
@@ -1149,7 +1148,7 @@ Public NotInheritable Class Helper
         Return result
 
     End Function
-    Public Shared Function GetWaveOutDeviceChannels(ByVal asioDriver As Asio) As Dictionary(Of String, AudioControl.WaveOutDeviceInfo)
+    Public Shared Function GetWaveOutDeviceChannels(Optional ByVal asioDriver As Asio = Nothing) As Dictionary(Of String, AudioControl.WaveOutDeviceInfo)
         Return GetWaveOutDeviceChannels(asioDriver, Nothing)
     End Function
 

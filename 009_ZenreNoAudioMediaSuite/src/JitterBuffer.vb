@@ -44,13 +44,13 @@ Public Class JitterBuffer
 
 		' The level is checked first so the formatting arguments are not built when verbose
 		' logging is off.
-		If LogRtpIn.Level >= SwitchLog.LogLevel.Verbose Then LogRtpIn.WriteVerbose("{0} - packet received (Payload:{1}, Seq:{2}, SSRC:{3}, Timestamp:{4}, Length:{5})", ToString, packet.PayloadType, packet.SequenceNumber, packet.SSRC, packet.Timestamp, packet.DataSize)
+		If AudioControl.LogRtpIn.Level >= TraceLevel.Verbose Then AudioControl.LogRtpIn.WriteVerbose("{0} - packet received (Payload:{1}, Seq:{2}, SSRC:{3}, Timestamp:{4}, Length:{5})", ToString, packet.PayloadType, packet.SequenceNumber, packet.SSRC, packet.Timestamp, packet.DataSize)
 
         SyncLock _JitterBuffer
             ' The check is greater-than, so up to maxBuffers + 1 frames can be held. Dropped
             ' packets count as discarded frames.
             If _JitterBuffer.Count > _MaxBuffers Then
-                LogRtpIn.WriteWarning("{0} - packet received - not adding to jitter buffer - too many packets (Payload:{1}, Seq:{2}, SSRC:{3}, Timestamp:{4}, Length:{5})", ToString, packet.PayloadType, packet.SequenceNumber, packet.SSRC, packet.Timestamp, packet.DataSize)
+                AudioControl.LogRtpIn.WriteWarning("{0} - packet received - not adding to jitter buffer - too many packets (Payload:{1}, Seq:{2}, SSRC:{3}, Timestamp:{4}, Length:{5})", ToString, packet.PayloadType, packet.SequenceNumber, packet.SSRC, packet.Timestamp, packet.DataSize)
                 _DiscardedFrames += 1
             Else
                 Dim RtpFrame As RTPFrame = Nothing
@@ -83,10 +83,10 @@ Public Class JitterBuffer
         Dim GetFrame As Date = Now 'Debug - measure excessive time after lock aquired
 
         If _RtpClockStart = Nothing Then
-            LogRtpIn.WriteVerbose("{0} - No jitter buffers received yet.", ToString, _JitterBuffer.Count, _Prefetch.TotalMilliseconds)
+            AudioControl.LogRtpIn.WriteVerbose("{0} - No jitter buffers received yet.", ToString, _JitterBuffer.Count, _Prefetch.TotalMilliseconds)
             Return Nothing
         ElseIf _RtpClockStart + _Prefetch > Now Then
-            LogRtpIn.WriteVerbose("{0} - No jitter buffers available - prefetching. Frames in buffer:{1}. Jitter buffer prefetch:{2}ms", ToString, _JitterBuffer.Count, _Prefetch.TotalMilliseconds)
+            AudioControl.LogRtpIn.WriteVerbose("{0} - No jitter buffers available - prefetching. Frames in buffer:{1}. Jitter buffer prefetch:{2}ms", ToString, _JitterBuffer.Count, _Prefetch.TotalMilliseconds)
             Return Nothing
         End If
 
@@ -105,7 +105,7 @@ Public Class JitterBuffer
                 Dim FirstTimestamp As UInteger = _JitterBuffer.Keys(0)
                 RtpFrame = _JitterBuffer(FirstTimestamp)
 
-                LogRtpIn.WriteWarning("{0} - Discarding frame:{2} SSRC:{1} ({3} frames/{4}ms in jitter buffer - exceeds max size of {5}ms)", ToString, RtpFrame.Peek.SSRC, RtpFrame.LowestSequenceNumber, _JitterBuffer.Count, JitterSpan.TotalMilliseconds, _MaxJitter.TotalMilliseconds)
+                AudioControl.LogRtpIn.WriteWarning("{0} - Discarding frame:{2} SSRC:{1} ({3} frames/{4}ms in jitter buffer - exceeds max size of {5}ms)", ToString, RtpFrame.Peek.SSRC, RtpFrame.LowestSequenceNumber, _JitterBuffer.Count, JitterSpan.TotalMilliseconds, _MaxJitter.TotalMilliseconds)
 
                 _JitterBuffer.Remove(FirstTimestamp)
                 JitterSpan = GetJitterSpan()
@@ -117,7 +117,7 @@ Public Class JitterBuffer
                 Dim RtpFrame As RTPFrame = _JitterBuffer(ReturnTimestamp)
                 _JitterBuffer.Remove(ReturnTimestamp)
 
-                LogRtpIn.WriteVerbose("{0} - Frame retrieved from buffer (Size:{1}, Age:{2}). Remaining frames: {3}/{4}ms.", ToString, RtpFrame.TotalPayloadSize, RtpFrame.Age, _JitterBuffer.Count, JitterSpan.TotalMilliseconds)
+                AudioControl.LogRtpIn.WriteVerbose("{0} - Frame retrieved from buffer (Size:{1}, Age:{2}). Remaining frames: {3}/{4}ms.", ToString, RtpFrame.TotalPayloadSize, RtpFrame.Age, _JitterBuffer.Count, JitterSpan.TotalMilliseconds)
 
                 Return RtpFrame
             Else
@@ -165,7 +165,7 @@ Public Class JitterBuffer
     ''' </summary>
     Public Sub Reset()
         SyncLock _JitterBuffer
-            LogRtpIn.WriteVerbose("{0} - Clear jitter", ToString)
+            AudioControl.LogRtpIn.WriteVerbose("{0} - Clear jitter", ToString)
 
             _RtpClockStart = Nothing
 

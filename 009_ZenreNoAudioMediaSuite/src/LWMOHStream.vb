@@ -214,7 +214,7 @@ Friend Class LWMOHStream
 
 
             _Name = name
-            _Streaming = New System.Threading.Thread(AddressOf RunStream)
+            _Streaming = New System.Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
             _Streaming.Name = Me.ToString & " streaming"
             _Streaming.Priority = Threading.ThreadPriority.Highest
             _Streaming.Start()
@@ -370,6 +370,24 @@ Friend Class LWMOHStream
         Return String.Format("LWMOHStream {0}", _Name)
     End Function
 
+
+    ''' <summary>
+    ''' Joins the feed's multicast group and sets the loop running, the reverse of StopStream.
+    ''' The clock and the jitter buffer start afresh.
+    ''' </summary>
+    Public Sub StartStream()
+        SyncLock _StreamLock
+            Log.General.WriteLine("{0} - start stream", Me.ToString)
+            _WaveInClockTime = Nothing
+            _RtpMOHFeed.Reset()
+            If Not _Subscribed Then
+                Log.General.WriteLine("{0} - Subscribing to LW MOH stream - {1}", Me.ToString, _SourceIp)
+                _MultiCastRtp.JoinMulticastGroup(_SourceIp, AddressOf _RtpMOHFeed.RTPReceived)
+                _Subscribed = True
+            End If
+            _RunStream.Set()
+        End SyncLock
+    End Sub
 
     Public Sub StopStream()
         ' Runs under _StreamLock, so a running step finishes first. It only halts the loop and

@@ -61,7 +61,7 @@ Friend Class LWRTPIn
 			' No warning when there is no previous frame, or when the previous frame ended at
 			' 65535. RTP sequence numbers wrap to 0 after 65535, but this unsigned sum would
 			' expect 65536.
-			If RtpFrame.LowestSequenceNumber <> _SequenceNumber + 1 AndAlso _SequenceNumber <> Nothing AndAlso _SequenceNumber <> UInt16.MaxValue Then Log.WriteWarning("{0} - previous packet sequence number {1}. This packet sequence number {2}", ToString, _SequenceNumber, RtpFrame.LowestSequenceNumber)
+			If RtpFrame.LowestSequenceNumber <> _SequenceNumber + 1 AndAlso _SequenceNumber <> Nothing AndAlso _SequenceNumber <> UInt16.MaxValue Then AudioControl.Log.WriteWarning("{0} - previous packet sequence number {1}. This packet sequence number {2}", ToString, _SequenceNumber, RtpFrame.LowestSequenceNumber)
 			' Keeps the last sequence number in the frame. Example: a frame starting at 100
 			' with 3 packets stores 102, so 103 is expected next.
 			_SequenceNumber = RtpFrame.LowestSequenceNumber + RtpFrame.PacketCount - 1
@@ -71,9 +71,9 @@ Friend Class LWRTPIn
 				' Year 1 means no frame has been returned since construction or Reset. Losses
 				' under 10 are then logged as verbose only.
 				If _LastReceived.Year = 1 AndAlso _CurrentLoss < 10 Then
-					Log.WriteVerbose("{0} - temporary loss of RTP data received since {1}. Packets lost: {2}. (Total loss: {3})", ToString, _LastReceived, _CurrentLoss, _TotalLoss)
+					AudioControl.Log.WriteVerbose("{0} - temporary loss of RTP data received since {1}. Packets lost: {2}. (Total loss: {3})", ToString, _LastReceived, _CurrentLoss, _TotalLoss)
 				Else
-					Log.WriteWarning("{0} - temporary loss of RTP data received since {1}. Packets lost: {2}. (Total loss: {3})", ToString, _LastReceived, _CurrentLoss, _TotalLoss)
+					AudioControl.Log.WriteWarning("{0} - temporary loss of RTP data received since {1}. Packets lost: {2}. (Total loss: {3})", ToString, _LastReceived, _CurrentLoss, _TotalLoss)
 				End If
 
 			End If
@@ -95,7 +95,7 @@ Friend Class LWRTPIn
 			_JitterBuffer.Dispose()
 			_JitterBuffer = Nothing
 		Catch ex As Exception
-               If VelroTo.Common.Log.Instance Is Nothing = False Then Log.WriteError(ex.ToString)
+               If VelroTo.Common.Log.Instance Is Nothing = False Then AudioControl.Log.WriteError(ex.ToString)
            End Try
 
 	End Sub

@@ -30,7 +30,7 @@ Friend Class LWRecordStream
     Private _StudioBuffer As New ByteStreamBuffer("Studio Buffer", 144000, TimeSpan.FromMilliseconds(500), TimeSpan.FromMilliseconds(10000), TimeSpan.FromMilliseconds(5000))
     Private _CallerBuffer As New ByteStreamBuffer("Caller Buffer", 144000, TimeSpan.FromMilliseconds(500), TimeSpan.FromMilliseconds(10000), TimeSpan.FromMilliseconds(5000))
 
-    Private Shared _MultiCastRtp As MulticastRTPIn
+    Private _MultiCastRtp As MulticastRTPIn
     Private _Subscribed As Boolean
 
     Private _RecordingControl As Char
@@ -53,7 +53,7 @@ Friend Class LWRecordStream
             _RecordFileName = recordFile
             ' The worker starts here but blocks on _RunStream until the event is set, so it
             ' does not matter that the addresses below are assigned after Start.
-            _Streaming = New System.Threading.Thread(AddressOf RunStream)
+            _Streaming = New System.Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
             _Streaming.Name = Me.ToString & " streaming"
             _Streaming.Priority = Threading.ThreadPriority.Highest
             _Streaming.Start()
@@ -86,6 +86,24 @@ Friend Class LWRecordStream
         _RtpStudio.Reset()
         _RtpCaller.Reset()
     End Sub
+    ''' <summary>
+    ''' Joins both groups and sets the worker running, the reverse of StopStream. The clock and the
+    ''' jitter buffers start afresh, so time spent stopped is not made up.
+    ''' </summary>
+    Public Sub StartStream()
+        SyncLock _StreamLock
+            Log.General.WriteLine("{0} - Starting stream", Me.ToString)
+            _WaveInClockTime = Nothing
+            Me.ResetRTP()
+            If Not _Subscribed Then
+                _MultiCastRtp.JoinMulticastGroup(_StudioIp, AddressOf _RtpStudio.RTPReceived)
+                _MultiCastRtp.JoinMulticastGroup(_CallerIp, AddressOf _RtpCaller.RTPReceived)
+                _Subscribed = True
+            End If
+            _RunStream.Set()
+        End SyncLock
+    End Sub
+
     Public Sub StartRecording()
         If _RecordFileStream IsNot Nothing Then _RecordFileStream.Dispose()
         Try

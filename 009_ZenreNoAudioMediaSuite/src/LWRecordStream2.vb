@@ -54,6 +54,36 @@ Friend Class LWRecordStream2
 #End Region
 
 #Region "Public interface"
+    ''' <summary>
+    ''' Each feed gets its own receiver on the local address and its own jitter buffer; the
+    ''' worker starts at once and waits for StartStream.
+    ''' </summary>
+    Public Sub New(ByVal name As String, _
+                   ByVal studioIp As System.Net.IPAddress, _
+                   ByVal callerIp As System.Net.IPAddress, _
+                   ByVal localIp As System.Net.IPAddress, _
+                   ByVal recordFile As String)
+        Try
+            _Name = name
+            _StudioIp = studioIp
+            _CallerIp = callerIp
+            _LocalIp = localIp
+            _RecordFileName = recordFile
+            _RtpStudio = New LWRTPIn(studioIp, TimeSpan.FromMilliseconds(120), TimeSpan.FromMilliseconds(500))
+            _RtpCaller = New LWRTPIn(callerIp, TimeSpan.FromMilliseconds(120), TimeSpan.FromMilliseconds(500))
+            _MultiCastRtpStudio = New MulticastRTPIn2(localIp, studioIp, AddressOf _RtpStudio.RTPReceived)
+            _MultiCastRtpCaller = New MulticastRTPIn2(localIp, callerIp, AddressOf _RtpCaller.RTPReceived)
+
+            _Streaming = New System.Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
+            _Streaming.Name = Me.ToString & " streaming"
+            _Streaming.Priority = Threading.ThreadPriority.Highest
+            _Streaming.Start()
+        Catch
+            Me.CleanUp()
+            Throw
+        End Try
+    End Sub
+
     Public Sub StartStream()
         Log.General.WriteLine("{0} - Starting stream", Me.ToString)
         ' Clearing the clock has two effects. Writes are held back until the first real studio
@@ -242,6 +272,10 @@ Friend Class LWRecordStream2
 
 #Region "IDisposable Support"
     Private Sub CleanUpRtp()
+        If _MultiCastRtpStudio IsNot Nothing Then _MultiCastRtpStudio.Dispose() : _MultiCastRtpStudio = Nothing
+        If _MultiCastRtpCaller IsNot Nothing Then _MultiCastRtpCaller.Dispose() : _MultiCastRtpCaller = Nothing
+        If _RtpStudio IsNot Nothing Then _RtpStudio.Dispose() : _RtpStudio = Nothing
+        If _RtpCaller IsNot Nothing Then _RtpCaller.Dispose() : _RtpCaller = Nothing
     End Sub
     Private Sub CleanUp()
         Me.StopStream()

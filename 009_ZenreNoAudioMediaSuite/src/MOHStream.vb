@@ -87,7 +87,7 @@ Friend Class MOHStream
 
         _WaveInBuffer.Clear()
 
-        _Streaming = New Threading.Thread(AddressOf RunStream)
+        _Streaming = New Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = (ToString() & " streaming")
         _Streaming.Priority = Threading.ThreadPriority.Highest
         _Streaming.Start()

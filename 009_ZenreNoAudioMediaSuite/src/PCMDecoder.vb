@@ -13,8 +13,8 @@ Public Class PCMDecoder
 	
 	Public Sub New(ByVal codec As CodecDefinition)
 		Select Case codec.Codec
-			Case CodecDefinition.Codecs.PCM16u
-			Case CodecDefinition.Codecs.PCM16bu
+			Case CodecDefinition.Codecs.PCM
+			Case CodecDefinition.Codecs.PCMBigEndian
 				_BigEndian = True
 			Case Else
 				Throw New NotSupportedException

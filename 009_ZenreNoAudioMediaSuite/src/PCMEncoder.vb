@@ -17,12 +17,12 @@ Public Class PCMEncoder
 	Public Sub New(ByVal codec As CodecDefinition)
 		MyBase.New(CInt(codec.Payload))
 		Select Case codec.Codec
-			Case CodecDefinition.Codecs.PCM16u
+			Case CodecDefinition.Codecs.PCM
 				' 20 ms per packet. At 8000 Hz, 16-bit mono, that is 320 bytes.
 				Me._PacketSize = TimeSpan.FromMilliseconds(20)
 				Me._SampleRate = codec.SampleRate
 				Me._BitsPerSample = 16
-			Case CodecDefinition.Codecs.PCM16bu
+			Case CodecDefinition.Codecs.PCMBigEndian
 				Me._PacketSize = TimeSpan.FromMilliseconds(20)
 				Me._SampleRate = codec.SampleRate
 				Me._BitsPerSample = 16

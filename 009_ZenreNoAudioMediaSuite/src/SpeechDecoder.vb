@@ -2,7 +2,7 @@ Imports StreamCoders.Decoder
 Imports VelroTo.Common
 
 ''' <summary>
-''' Decodes the G.711, DVI4 and Speex payloads through the library's speech decoder.
+''' Decodes the G.711, G.722, Speex and Opus payloads through the library's speech decoder.
 ''' </summary>
 Public Class SpeechDecoder
 	Inherits Decoder
@@ -13,37 +13,33 @@ Public Class SpeechDecoder
 		_Decoder = New StreamCoders.Decoder.SpeechDecoder
 		Try
 			Select Case codec.Codec
-				Case CodecDefinition.Codecs.G711_ALAW
-					_Decoder.SetCodec(StreamCoders.SpeechCodecs.ALAW_G711)
+				Case CodecDefinition.Codecs.G711aLaw
+					_Decoder.SetCodec(StreamCoders.SpeechCodecs.G711Alaw)
 					' 64000 bit/s equals 8000 samples/s times 8 bits per G.711 sample.
 					_Decoder.Bitrate = 64000
-				Case CodecDefinition.Codecs.G711_ULAW
-					_Decoder.SetCodec(StreamCoders.SpeechCodecs.ULAW_G711)
+				Case CodecDefinition.Codecs.G711uLaw
+					_Decoder.SetCodec(StreamCoders.SpeechCodecs.G711Mulaw)
 					_Decoder.Bitrate = 64000
-				Case CodecDefinition.Codecs.DVI4
-					_Decoder.SetCodec(StreamCoders.SpeechCodecs.DVI4)
+				Case CodecDefinition.Codecs.G722
+					_Decoder.SetCodec(StreamCoders.SpeechCodecs.G722)
 					_Decoder.Bitrate = 64000
+				Case CodecDefinition.Codecs.Opus
+					' Decoded at the rate the encoder of the same call takes its input.
+					_Decoder.SetCodec(StreamCoders.SpeechCodecs.Opus)
+					_Decoder.SampleRate = CInt(codec.SampleRate)
+					_Decoder.Bitrate = codec.BitRate
 
-				Case CodecDefinition.Codecs.SPEEX_16k
+				Case CodecDefinition.Codecs.SPEEX
 					' The Speex variant is chosen by sample rate, and only 8000 and 16000 are
 					' accepted.
 					If codec.SampleRate = 8000 Then
-						_Decoder.SetCodec(StreamCoders.SpeechCodecs.SPEEX_ULBIT_8k)
+						_Decoder.SetCodec(StreamCoders.SpeechCodecs.Speex8)
 					ElseIf codec.SampleRate = 16000 Then
-						_Decoder.SetCodec(StreamCoders.SpeechCodecs.SPEEX_ULBIT_16k)
+						_Decoder.SetCodec(StreamCoders.SpeechCodecs.Speex16)
 					Else
 						Throw New NotSupportedException(String.Format("SPEEX sample rate {0} not supported", codec.SampleRate))
 					End If
 					_Decoder.Bitrate = codec.BitRate
-				Case CodecDefinition.Codecs.SPEEX_32k
-					_Decoder.SetCodec(StreamCoders.SpeechCodecs.SPEEX_16k)
-					_Decoder.Bitrate = codec.BitRate
-
-				Case CodecDefinition.Codecs.GSM_FR
-
-					_Decoder.SetCodec(StreamCoders.SpeechCodecs.GSM)
-					_Decoder.Bitrate = 8000
-					Throw New NotSupportedException
 			End Select
 			If _Decoder.Init() = False Then Throw New ApplicationException("Failed to initalise decoder")
 		Catch ex As Exception

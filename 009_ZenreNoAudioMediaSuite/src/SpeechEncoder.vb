@@ -29,12 +29,12 @@ Public Class SpeechEncoder
 			_Enc.OutputBitrate = codec.BitRate
 
 			Select Case codec.Codec
-				Case CodecDefinition.Codecs.Mulaw 'PCMU / G711 / ulaw
+				Case CodecDefinition.Codecs.G711uLaw 'PCMU / G711 / ulaw
 					_Enc.InputSampleRate = 8000
 					_Enc.SetCodec(StreamCoders.SpeechCodecs.G711Mulaw)
 					_Enc.PacketDuration = 20
 
-				Case CodecDefinition.Codecs.Alaw
+				Case CodecDefinition.Codecs.G711aLaw
 					_Enc.InputSampleRate = 8000
 					_Enc.SetCodec(StreamCoders.SpeechCodecs.G711Alaw)
 					_Enc.PacketDuration = 20
@@ -57,14 +57,10 @@ Public Class SpeechEncoder
 
 					_Enc.PacketDuration = 20
 
-				Case CodecDefinition.Codecs.GSM
-					_Enc.SetCodec(StreamCoders.SpeechCodecs.GSM_FR)
+				Case CodecDefinition.Codecs.Opus
+					' Opus takes the codec's own rate (8000 to 48000).
+					_Enc.SetCodec(StreamCoders.SpeechCodecs.Opus)
 					_Enc.PacketDuration = 20
-
-				Case CodecDefinition.Codecs.ILBC
-					_Enc.SetCodec(StreamCoders.SpeechCodecs.ILBC)
-					' iLBC uses 10 ms packets. Every other codec here uses 20 ms.
-					_Enc.PacketDuration = 10
 
 
 				Case Else
@@ -100,10 +96,10 @@ Public Class SpeechEncoder
 
 			Return Nothing
 		Catch ex As System.Runtime.InteropServices.SEHException
-			Log.WriteError("{0} (error code {1})", ex.ToString, ex.ErrorCode)
+			AudioControl.Log.WriteError("{0} (error code {1})", ex.ToString, ex.ErrorCode)
 			Return Nothing
 		Catch ex As Exception
-			Log.WriteError(ex.ToString)
+			AudioControl.Log.WriteError(ex.ToString)
 			Return Nothing
 		End Try
 	End Function
@@ -151,6 +147,9 @@ Public Class SpeechEncoder
 			Select Case _Codec
 				Case CodecDefinition.Codecs.G722
 					Return 8000
+				Case CodecDefinition.Codecs.Opus
+					' Opus RTP timestamps always run at 48 kHz, whatever the input rate.
+					Return 48000
 				Case Else
 					Return _Enc.InputSampleRate
 			End Select

@@ -9,12 +9,19 @@ Imports VelroTo.Common
 Public Class WavFileOut
     Implements IDisposable
 
-#Region "Native"
-    Private Declare Function GlobalAlloc Lib "kernel32" (ByVal wFlags As Integer, ByVal dwBytes As Integer) As IntPtr
+#Region "Native (managed stand-ins for kernel32's Global* functions, same signatures)"
+    Private Shared Function GlobalAlloc(ByVal wFlags As Integer, ByVal dwBytes As Integer) As IntPtr
+        Return Marshal.AllocHGlobal(dwBytes)
+    End Function
 
-    Private Declare Function GlobalLock Lib "kernel32" (ByVal hmem As IntPtr) As IntPtr
+    Private Shared Function GlobalLock(ByVal hmem As IntPtr) As IntPtr
+        Return hmem
+    End Function
 
-    Private Declare Function GlobalFree Lib "kernel32" (ByVal hmem As IntPtr) As Integer
+    Private Shared Function GlobalFree(ByVal hmem As IntPtr) As Integer
+        Marshal.FreeHGlobal(hmem)
+        Return 0
+    End Function
 #End Region
 
     Private _hmmio As IntPtr
@@ -49,7 +56,7 @@ Public Class WavFileOut
         ' fccType must be set before MMIO_CREATERIFF so the form type is written as WAVE.
         _mmckinfoRiff.fccType = SafeNativeMethods.mmioStringToFOURCC("WAVE", 0)
         Dim mmioError As mmio.MMIOERROR = SafeNativeMethods.mmioCreateChunk(_hmmio, _mmckinfoRiff, mmio.MMIO_CREATERIFF)
-        If (mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR) Then
+        If (mmioError <> mmio.MMSYSERR_NOERROR) Then
             SafeNativeMethods.mmioClose(_hmmio, 0)
             Throw New ApplicationException("Failed to create RIFF header")
 
@@ -59,7 +66,7 @@ Public Class WavFileOut
         ' The write below must match this declared size exactly, or construction fails.
         _mmckinfoFmt.ckSize = Marshal.SizeOf(format)
         mmioError = SafeNativeMethods.mmioCreateChunk(_hmmio, _mmckinfoFmt, 0)
-        If (mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR) Then
+        If (mmioError <> mmio.MMSYSERR_NOERROR) Then
             SafeNativeMethods.mmioClose(_hmmio, 0)
             Throw New ApplicationException("Failed to create fmt header")
         End If
@@ -73,7 +80,7 @@ Public Class WavFileOut
         ' Returns from fmt to the RIFF level so that data becomes a sibling of fmt rather than
         ' nested inside it.
         mmioError = SafeNativeMethods.mmioAscend(_hmmio, _mmckinfoFmt, 0)
-        If (mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR) Then
+        If (mmioError <> mmio.MMSYSERR_NOERROR) Then
             SafeNativeMethods.mmioClose(_hmmio, 0)
             Throw New ApplicationException("Failed to find RIFF chunk")
         End If
@@ -81,7 +88,7 @@ Public Class WavFileOut
         _mmckinfoData.ckid = SafeNativeMethods.mmioStringToFOURCC("data", 0)
         ' Left open on purpose. Its size is unknown until CloseFile ascends out of it.
         mmioError = SafeNativeMethods.mmioCreateChunk(_hmmio, _mmckinfoData, 0)
-        If (mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR) Then
+        If (mmioError <> mmio.MMSYSERR_NOERROR) Then
             SafeNativeMethods.mmioClose(_hmmio, 0)
             Throw New ApplicationException("Failed to write data header")
         End If
@@ -114,7 +121,7 @@ Public Class WavFileOut
         Dim mmckinfoSubchunk As New mmio.MMCKINFO()
         mmckinfoSubchunk.ckid = SafeNativeMethods.mmioStringToFOURCC("data", 0)
         Dim mmioError As mmio.MMIOERROR = SafeNativeMethods.mmioDescend(_hmmio, mmckinfoSubchunk, mmckinfoParentIn, mmio.MMIO_FIND.MMIO_FINDCHUNK)
-        If ((mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR)) Then
+        If ((mmioError <> mmio.MMSYSERR_NOERROR)) Then
             CloseFile()
             Throw New ApplicationException("data chunk not found")
         End If
@@ -129,12 +136,12 @@ Public Class WavFileOut
             ' The data chunk must be ascended before RIFF so both sizes are patched inside
             ' out. Errors here are logged, not rethrown.
             Dim mmioError As mmio.MMIOERROR = SafeNativeMethods.mmioAscend(_hmmio, _mmckinfoData, 0)
-            If (mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR) Then
+            If (mmioError <> mmio.MMSYSERR_NOERROR) Then
                 Throw New Exception("Failed to assend out of data chunk")
             End If
 
             mmioError = SafeNativeMethods.mmioAscend(_hmmio, _mmckinfoRiff, 0)
-            If (mmioError <> mmio.MMIOERROR.MMSYSERR_NOERROR) Then
+            If (mmioError <> mmio.MMSYSERR_NOERROR) Then
                 Throw New ApplicationException("Failed to ascent out of RIFF chunk")
             End If
         Catch ea As Exception

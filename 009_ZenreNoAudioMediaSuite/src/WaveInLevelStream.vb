@@ -20,7 +20,7 @@ Friend Class WaveInLevelStream
     Public Sub StartStream()
         If _Streaming IsNot Nothing Then Throw New ApplicationException("Already streaming")
 
-        _Streaming = New Threading.Thread(AddressOf RunStream)
+        _Streaming = New Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = (ToString() & " streaming")
         _Streaming.Priority = Threading.ThreadPriority.Highest
         _Streaming.Start()

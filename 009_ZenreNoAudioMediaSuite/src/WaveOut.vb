@@ -94,7 +94,7 @@ Partial Class WaveOut
                 'an underrun
                 AudioControl.LogWaveOut.WriteWarning(String.Format("{0} -  Enqueued {1} samples, queue empty, pos {2} ({3:0.000} sec)", ToString, buffer.Length / _SampleSizeBytes, _Wout.CurrentSampleOffset, _Wout.CurrentTimeOffset))
             Else
-                If AudioControl.LogWaveOut.Level >= Level.Verbose Then AudioControl.LogWaveOut.WriteVerbose(String.Format("{0} - Enqueued {1} samples, samples in queue {2}({4:0}ms)/{3} max, pos {5} ({6:0.000} sec)", ToString, buffer.Length / _SampleSizeBytes, samplesInQueue, _MaxQueueSamples, samplesInQueue / 96, _Wout.CurrentSampleOffset, _Wout.CurrentTimeOffset))
+                If AudioControl.LogWaveOut.Level >= TraceLevel.Verbose Then AudioControl.LogWaveOut.WriteVerbose(String.Format("{0} - Enqueued {1} samples, samples in queue {2}({4:0}ms)/{3} max, pos {5} ({6:0.000} sec)", ToString, buffer.Length / _SampleSizeBytes, samplesInQueue, _MaxQueueSamples, samplesInQueue / 96, _Wout.CurrentSampleOffset, _Wout.CurrentTimeOffset))
             End If
             _Cleared = False
 

@@ -196,62 +196,176 @@ Public NotInheritable Class mmio
     End Structure
 End Class
 
+''' <summary>
+''' Managed stand-ins for winmm's mmio functions, which Mono does not have, with the same
+''' signatures: a handle is a number standing for an open file stream, and RIFF chunks are found,
+''' created and closed as mmio does.
+''' </summary>
 Friend NotInheritable Class SafeNativeMethods
-    <DllImport("winmm.dll", EntryPoint:="mmioOpenA", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Public Shared Function mmioOpen(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef szFileName As String, ByRef lpmmioinfo As mmio.mmioinfo, ByVal dwOpenFlags As Integer) As IntPtr
+    Private Const MMIO_DIRTY As Integer = &H10000000
+    Private Shared _Files As New Dictionary(Of IntPtr, IO.FileStream)
+    Private Shared _NextHandle As Integer
+
+    Private Shared Function GetFile(ByVal hmmio As IntPtr) As IO.FileStream
+        SyncLock _Files
+            Return _Files(hmmio)
+        End SyncLock
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    Public Shared Function mmioOpen(ByRef szFileName As String, ByRef lpmmioinfo As mmio.mmioinfo, ByVal dwOpenFlags As Integer) As IntPtr
+        Try
+            Dim stream As IO.FileStream
+            If (dwOpenFlags And mmio.MMIO_CREATE) <> 0 Then
+                stream = New IO.FileStream(szFileName, IO.FileMode.Create, IO.FileAccess.ReadWrite)
+            ElseIf (dwOpenFlags And (mmio.MMIO_WRITE Or mmio.MMIO_READWRITE)) <> 0 Then
+                stream = New IO.FileStream(szFileName, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+            Else
+                stream = New IO.FileStream(szFileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+            End If
+            SyncLock _Files
+                _NextHandle += 1
+                _Files.Add(New IntPtr(_NextHandle), stream)
+                Return New IntPtr(_NextHandle)
+            End SyncLock
+        Catch ex As Exception
+            Return IntPtr.Zero
+        End Try
+    End Function
+
     Public Shared Function mmioClose(ByVal hmmio As IntPtr, ByVal uFlags As Integer) As Integer
+        Dim stream As IO.FileStream = Nothing
+        SyncLock _Files
+            If Not _Files.TryGetValue(hmmio, stream) Then Return mmio.MMSYSERR.MMSYSERR_INVALHANDLE
+            _Files.Remove(hmmio)
+        End SyncLock
+        stream.Dispose()
+        Return 0
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioDescend(ByVal hmmio As IntPtr, ByRef lpck As mmio.MMCKINFO, ByRef lpckParent As mmio.MMCKINFO, ByVal uFlags As mmio.MMIO_FIND) As mmio.MMIOERROR
+        Return Descend(GetFile(hmmio), lpck, lpckParent.dwDataOffset + lpckParent.ckSize, uFlags)
     End Function
 
-    ''' <summary>
-    ''' This second declaration of mmioDescend passes the parent as an Integer, so 0 sends a
-    ''' null parent. The search for the RIFF chunk then starts at the current file position with
-    ''' no enclosing chunk.
-    ''' </summary>
-    <DllImport("winmm.dll", EntryPoint:="mmioDescend", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioDescendParent(ByVal hmmio As IntPtr, ByRef lpck As mmio.MMCKINFO, ByVal x As Integer, ByVal uFlags As mmio.MMIO_FIND) As mmio.MMIOERROR
-    End Function
-
-    <DllImport("winmm.dll", EntryPoint:="mmioStringToFOURCCA", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Public Shared Function mmioStringToFOURCC(<MarshalAs(UnmanagedType.VBByRefStr)> ByRef sz As String, ByVal uFlags As Integer) As Integer
+        Dim stream As IO.FileStream = GetFile(hmmio)
+        Return Descend(stream, lpck, stream.Length, uFlags)
     End Function
 
     ''' <summary>
-    ''' This variant of mmioRead writes straight into a WAVEFORMATEX, so the read size must not
-    ''' exceed its marshaled size.
+    ''' Reads chunk headers from the current position up to the end given, stops at the one asked
+    ''' for and leaves the file at its data (after the form type of a RIFF or LIST chunk).
     ''' </summary>
-    <DllImport("winmm.dll", EntryPoint:="mmioRead", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    Private Shared Function Descend(ByVal stream As IO.FileStream, ByRef lpck As mmio.MMCKINFO, ByVal parentEnd As Long, ByVal uFlags As mmio.MMIO_FIND) As mmio.MMIOERROR
+        Dim reader As New IO.BinaryReader(stream)
+        While stream.Position + 8 <= parentEnd
+            Dim ckid As Integer = reader.ReadInt32()
+            Dim ckSize As Integer = reader.ReadInt32()
+            Dim dataOffset As Long = stream.Position
+            Dim fccType As Integer = 0
+            Dim listChunk As Boolean = ckid = mmioStringToFOURCC("RIFF", 0) OrElse ckid = mmioStringToFOURCC("LIST", 0)
+            If listChunk AndAlso ckSize >= 4 Then fccType = reader.ReadInt32()
+            Dim found As Boolean
+            Select Case uFlags
+                Case mmio.MMIO_FIND.MMIO_FINDRIFF
+                    found = ckid = mmioStringToFOURCC("RIFF", 0) AndAlso fccType = lpck.fccType
+                Case mmio.MMIO_FIND.MMIO_FINDLIST
+                    found = ckid = mmioStringToFOURCC("LIST", 0) AndAlso fccType = lpck.fccType
+                Case Else
+                    found = ckid = lpck.ckid
+            End Select
+            If found Then
+                lpck.ckid = ckid
+                lpck.ckSize = ckSize
+                lpck.fccType = fccType
+                lpck.dwDataOffset = CInt(dataOffset)
+                lpck.dwFlags = 0
+                If listChunk AndAlso uFlags = mmio.MMIO_FIND.MMIO_FINDCHUNK Then stream.Position = dataOffset
+                Return 0
+            End If
+            ' Chunks are word aligned, so an odd size is followed by a pad byte.
+            stream.Position = dataOffset + ckSize + (ckSize And 1)
+        End While
+        Return mmio.MMIOERROR.MMIOERR_CHUNKNOTFOUND
+    End Function
+
+    ''' <summary>
+    ''' Four characters, padded with spaces, packed low byte first: "fmt" gives "fmt ".
+    ''' </summary>
+    Public Shared Function mmioStringToFOURCC(ByRef sz As String, ByVal uFlags As Integer) As Integer
+        Dim text As String = sz.PadRight(4).Substring(0, 4)
+        Return AscW(text(0)) Or (AscW(text(1)) << 8) Or (AscW(text(2)) << 16) Or (AscW(text(3)) << 24)
+    End Function
+
     Public Shared Function mmioReadFmt(ByVal hmmio As IntPtr, ByRef pch As mmio.WAVEFORMATEX, ByVal cch As Integer) As Integer
+        Dim bytes(Marshal.SizeOf(pch) - 1) As Byte
+        Dim count As Integer = GetFile(hmmio).Read(bytes, 0, Math.Min(cch, bytes.Length))
+        Dim handle As GCHandle = GCHandle.Alloc(bytes, GCHandleType.Pinned)
+        Try
+            pch = CType(Marshal.PtrToStructure(handle.AddrOfPinnedObject(), GetType(mmio.WAVEFORMATEX)), mmio.WAVEFORMATEX)
+        Finally
+            handle.Free()
+        End Try
+        Return count
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioRead(ByVal hmmio As IntPtr, ByVal pch As IntPtr, ByVal cch As Integer) As Integer
+        Dim bytes(cch - 1) As Byte
+        Dim count As Integer = GetFile(hmmio).Read(bytes, 0, cch)
+        Marshal.Copy(bytes, 0, pch, count)
+        Return count
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
+    ''' <summary>
+    ''' Moves past the end of the chunk, first writing its size when it was created here.
+    ''' </summary>
     Public Shared Function mmioAscend(ByVal hmmio As IntPtr, ByRef lpck As mmio.MMCKINFO, ByVal uFlags As UInteger) As mmio.MMIOERROR
+        Dim stream As IO.FileStream = GetFile(hmmio)
+        If (lpck.dwFlags And MMIO_DIRTY) <> 0 Then
+            lpck.ckSize = CInt(stream.Position - lpck.dwDataOffset)
+            Dim endPosition As Long = stream.Position
+            stream.Position = lpck.dwDataOffset - 4
+            stream.Write(BitConverter.GetBytes(lpck.ckSize), 0, 4)
+            stream.Position = endPosition
+            If (lpck.ckSize And 1) <> 0 Then stream.WriteByte(0)
+            lpck.dwFlags = lpck.dwFlags And Not MMIO_DIRTY
+        Else
+            stream.Position = lpck.dwDataOffset + lpck.ckSize + (lpck.ckSize And 1)
+        End If
+        Return 0
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioSeek(ByVal hmmio As IntPtr, ByVal lOffset As Integer, ByVal iOrigin As mmio.SEEK) As Integer
+        Return CInt(GetFile(hmmio).Seek(lOffset, CType(iOrigin, IO.SeekOrigin)))
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioCreateChunk(ByVal hmmio As IntPtr, ByRef lpck As mmio.MMCKINFO, ByVal uFlags As UInteger) As mmio.MMIOERROR
+        Dim stream As IO.FileStream = GetFile(hmmio)
+        If (uFlags And mmio.MMIO_CREATERIFF) <> 0 Then lpck.ckid = mmioStringToFOURCC("RIFF", 0)
+        stream.Write(BitConverter.GetBytes(lpck.ckid), 0, 4)
+        stream.Write(BitConverter.GetBytes(lpck.ckSize), 0, 4)
+        lpck.dwDataOffset = CInt(stream.Position)
+        If (uFlags And mmio.MMIO_CREATERIFF) <> 0 Then stream.Write(BitConverter.GetBytes(lpck.fccType), 0, 4)
+        lpck.dwFlags = MMIO_DIRTY
+        Return 0
     End Function
 
-    <DllImport("winmm.dll", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioWrite(ByVal hmmio As IntPtr, ByVal pch As IntPtr, ByVal length As Integer) As mmio.MMIOERROR
+        Dim bytes(length - 1) As Byte
+        Marshal.Copy(pch, bytes, 0, length)
+        GetFile(hmmio).Write(bytes, 0, length)
+        Return CType(length, mmio.MMIOERROR)
     End Function
 
-    <DllImport("winmm.dll", EntryPoint:="mmioWrite", ExactSpelling:=True, CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Public Shared Function mmioWriteFmt(ByVal hmmio As IntPtr, ByRef pch As mmio.WAVEFORMATEX, ByVal length As Integer) As Integer
+        Dim bytes(Marshal.SizeOf(pch) - 1) As Byte
+        Dim handle As GCHandle = GCHandle.Alloc(bytes, GCHandleType.Pinned)
+        Try
+            Marshal.StructureToPtr(pch, handle.AddrOfPinnedObject(), False)
+        Finally
+            handle.Free()
+        End Try
+        GetFile(hmmio).Write(bytes, 0, length)
+        Return length
     End Function
 
     Private Sub New()

@@ -1,5 +1,5 @@
 using PrideVex.Network;
-using VelroTo.Common.Log;
+using VelroTo.Common;
 using VelroTo.VX;
 using Core.Model;
 using System;

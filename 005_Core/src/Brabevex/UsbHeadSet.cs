@@ -41,7 +41,7 @@ namespace Core.Brabevex
 
                 List<CodecDefinition.Codecs> acceptableRemoteCodecs = new List<CodecDefinition.Codecs>();
 
-                acceptableRemoteCodecs.Add(CodecDefinition.Codecs.OPUS);
+                acceptableRemoteCodecs.Add(CodecDefinition.Codecs.Opus);
                 // If this constructor throws, _audio stays null. Dispose relies on the
                 // null-conditional calls below to cope with that.
                 _audio = new AudioDeviceMediaSuite('A', "VX voice device", _soundCardIn, 0, _soundCardOut, 0, null,
@@ -74,12 +74,12 @@ namespace Core.Brabevex
                     // The local RTP port is always 40000, whatever port the remote end uses.
                     IPEndPoint localEndPoint = new IPEndPoint(ReceiveAudioIP, 40000);
                     IPEndPoint remoteEndPoint = new IPEndPoint(ConnectionDetails.IPAddress, port);
-                    CodecDefinition OpusCodec = new CodecDefinition(CodecDefinition.Codecs.OPUS,
-                        RTPAVPProfile.Dynamic_ID_109_or_more, uint.Parse("8000"), 16000, uint.Parse("1"));
+                    CodecDefinition OpusCodec = new CodecDefinition(CodecDefinition.Codecs.Opus,
+                        RTPAVPProfile.Opus, uint.Parse("8000"), 16000, uint.Parse("1"));
 
-                    string localSDPBody = Helper.GetSDPBody(localEndPoint, CodecDefinition.SessionDirection.SendReceive,
+                    string localSDPBody = Helper.GetSDPBody(localEndPoint, CodecDefinition.SessionDirection.sendrecv,
                         OpusCodec);
-                    string remoteSDPBody = Helper.GetSDPBody(remoteEndPoint, CodecDefinition.SessionDirection.SendReceive,
+                    string remoteSDPBody = Helper.GetSDPBody(remoteEndPoint, CodecDefinition.SessionDirection.sendrecv,
                         OpusCodec);
                     // This is set after both SDP bodies are built, so only the codec object passed
                     // on carries the remote endpoint.
@@ -128,12 +128,12 @@ namespace Core.Brabevex
             base.Studio_OnLineStateChanged(sender, e);
             try
             {
-                if (e.LineState == VxStudioLineStateChangedEventArgs.VxLineState.CallBusy)
+                if (e.LineState == VxStudioLineStateChangedEventArgs.VxLineState.ON_HANDSET)
                 {
                     switch (e.CallState)
                     {
-                        case VxStudioLineStateChangedEventArgs.VxCallState.NotOnHook:
-                        case VxStudioLineStateChangedEventArgs.VxCallState.OnConsultationHold:
+                        case VxStudioLineStateChangedEventArgs.VxCallState.ESTABLISHED:
+                        case VxStudioLineStateChangedEventArgs.VxCallState.RINGING_OUT:
 
                             // While the call is busy in one of these states, a port of 0 means the
                             // stream should end.

@@ -47,7 +47,7 @@ namespace Core.Brabevex
             ReceiveAudioIP = receiveAudioIP;
             _brabevexModel = brabevexModel;
 
-            Studio = new VxStudio(ConnectionDetails.IPAddress, ConnectionDetails.User, ConnectionDetails.Pass, studioID);
+            Studio = new VxStudio(ConnectionDetails.IPAddress, ConnectionDetails.User, ConnectionDetails.Pass, studioID, "desc", TimeSpan.FromSeconds(5));
             // The handlers are virtual, so subclass overrides receive these events from the moment
             // of construction.
             Studio.OnLineStateChanged += Studio_OnLineStateChanged;
@@ -118,7 +118,7 @@ namespace Core.Brabevex
             // A line is tracked only while it is Active with a Busy or Ringing call. Any
             // non-Active state untracks it. Active with any other call state leaves the list
             // unchanged.
-            if ((e.LineState == VxStudioLineStateChangedEventArgs.VxLineState.Active) && (e.CallState == VxStudioLineStateChangedEventArgs.VxCallState.Busy || e.CallState == VxStudioLineStateChangedEventArgs.VxCallState.Ringing))
+            if ((e.LineState == VxStudioLineStateChangedEventArgs.VxLineState.ON_HANDSET) && (e.CallState == VxStudioLineStateChangedEventArgs.VxCallState.ESTABLISHED || e.CallState == VxStudioLineStateChangedEventArgs.VxCallState.RINGING_OUT))
             {
                 LineModel newLine = new LineModel(_brabevexModel, e.Line, e.LineState, GetPhoneNumber(e.Remote), e.Hybrid, "", new CallDetailsModel(), "", e.Direction, e.OwnerIP);
                 // A repeat event for a position already tracked is only logged, so the list never
@@ -131,7 +131,7 @@ namespace Core.Brabevex
                 else
                     logger.WriteWarning("Line {0} is already in the associated lines", e.Line);
             }
-            else if ((e.LineState != VxStudioLineStateChangedEventArgs.VxLineState.Active))
+            else if ((e.LineState != VxStudioLineStateChangedEventArgs.VxLineState.ON_HANDSET))
             {
                 if (this.AssociatedLines.RemoveAll(l => l.Position == e.Line) > 0)
                     logger.WriteLine("Removing line {0} from associated lines", e.Line);
@@ -163,7 +163,7 @@ namespace Core.Brabevex
             foreach (var item in AssociatedLines)
             {
                 logger.WriteLine("Holding line " + item.Position);
-                Studio.HoldLine(item.Position);
+                Studio.HoldLine(item.Position, false);
             }
         }
 

@@ -408,7 +408,7 @@ namespace Core.Model
 			foreach (var line in linesStates)
 			{
 				var VxLineState = (VxStudioLineStateChangedEventArgs.VxLineState)Enum.Parse(typeof(VxStudioLineStateChangedEventArgs.VxLineState), line[0].Trim());
-				if (VxLineState != VxStudioLineStateChangedEventArgs.VxLineState.NotAvailable)
+				if (VxLineState != VxStudioLineStateChangedEventArgs.VxLineState.NONE)
 				{
 					var number = line[1].Trim();
 					var extension = line[2].Trim();
@@ -699,8 +699,8 @@ namespace Core.Model
 
 		public void UpdateVoiceDevice(LicenseType license)
 		{
-			// Any license above Basic enables the voice device.
-			_phoneSystem.UpdateVoiceDevice(license > LicenseType.Basic);
+			// Any license above Lite enables the voice device.
+			_phoneSystem.UpdateVoiceDevice(license > LicenseType.Lite);
 		}
 
 		public void Dispose()

@@ -123,10 +123,9 @@ namespace Core.Model
 
         public void CheckAutoRecording()
         {
-            // This starts recording only for the two automatic modes and only when not already
-            // recording, so repeated calls do not restart a recording in progress.
-            if( ( AllowRecording == RecordingMode.ScreenerConverstation ||
-                 AllowRecording == RecordingMode.ScreenedCallersOnly ) &&
+            // This starts recording only in automatic mode and only when not already recording,
+            // so repeated calls do not restart a recording in progress.
+            if( AllowRecording == RecordingMode.Automatic &&
                 Recording == false )
             {
                 StartRecording();
@@ -135,7 +134,7 @@ namespace Core.Model
 
         public void StartRecording()
         {
-            if( AllowRecording != RecordingMode.Disabled )
+            if( AllowRecording != RecordingMode.None )
             {
                 if( _recorder != null )
                 {

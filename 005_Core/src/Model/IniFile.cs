@@ -5,17 +5,27 @@ using System.Text;
 namespace Core.Model
 {
     /// <summary>
-    /// This is a thin wrapper over the Win32 profile-string API. Every call opens the file at path,
+    /// This is a thin wrapper over the profile-string functions. Every call opens the file at path,
     /// and values longer than 254 characters are cut short on reading.
     /// </summary>
     public class IniFile
     {
         public string path;
 
-        [DllImport("kernel32", EntryPoint = "WritePrivateProfileString")]
-        private static extern long WritePrivateProfileString(string section, string key, string val, string filePath);
-        [DllImport("kernel32", EntryPoint = "GetPrivateProfileString")]
-        private static extern int GetPrivateProfileString(string section, string key, string def, StringBuilder retVal, int size, string filePath);
+        // Managed stand-ins for kernel32's profile-string functions, which Mono does not have,
+        // with the same signatures; the file work is done by 006's managed INI code.
+        private static long WritePrivateProfileString(string section, string key, string val, string filePath)
+        {
+            return VelroTo.Common.Settings.IniFile.SaveIniSetting(filePath, section, key, val) ? 1 : 0;
+        }
+
+        private static int GetPrivateProfileString(string section, string key, string def, StringBuilder retVal, int size, string filePath)
+        {
+            string value = VelroTo.Common.Settings.IniFile.GetIniSetting(filePath, section, key, def);
+            if (value.Length > size - 1) value = value.Substring(0, size - 1);
+            retVal.Clear().Append(value);
+            return value.Length;
+        }
 
         public IniFile(string iniFilePath)
         {

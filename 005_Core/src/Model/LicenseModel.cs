@@ -22,7 +22,7 @@ namespace Core.Model
 
         public LicenseModel(LicenseDTO dto, string secureLicense)
         {
-            Type = dto.Type;
+            Type = (LicenseType)dto.Type;
             Expiry = dto.Expiry;
             SecureLicense = secureLicense;
         }

@@ -89,22 +89,23 @@ namespace Core.Model
 
             switch (vxLineState)
             {
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.Idle:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.IDLE:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.NONE:
                     State = LineModelState.Idle;
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.IncomingCall:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.RINGING_IN:
                     State = LineModelState.RingingIn;
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.HoldOnLine:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_HOLD:
                     State = LineModelState.Held;
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.OnAir:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_AIR:
                     State = LineModelState.OnAir; //my line
                     CallLog.OnAir = true;
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.InUse: //active in use elsewhere
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.InHold: //active on hold here or elsewhere
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.InCue: //active in cue here
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.USED_EW: //active in use elsewhere
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.SEIZED_EW: //seized for a call elsewhere
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_HANDSET_EW: //on a handset elsewhere
                     VelroTo.Common.Log.General.WriteVerbose("state '{0}' with number {1} on line position {2}", vxLineState.ToString(), number, position);
 
                     // Only a Vx system can tell whose line it is. A line whose owner IP matches
@@ -121,20 +122,21 @@ namespace Core.Model
                     }
 
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.OutgoingCall:
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.Offering://outgoing call being offered to another studio
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.SEIZED:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_HANDSET://on a handset of this studio
                     State = LineModelState.Active;
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.Screening:
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_HOLD_READY:
                     State = LineModelState.Screened;
                     break;
                 // Locked maps to OnAir with the lock flag set. HybridModel.ConferenceMode depends
                 // on this flag.
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.Locked: //another studio has locked a line for onair - can be same phone as on air 
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_AIR_LOCKED: //another studio has locked a line for onair - can be same phone as on air 
                     State = LineModelState.OnAir;
                     Locked = true;
                     break;
-                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.NoConnect: //receiving party is busy
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.BUSY: //receiving party is busy
+                case VelroTo.VX.VxStudioLineStateChangedEventArgs.VxLineState.ON_AIR_BUSY:
                     State = LineModelState.Busy;
                     break;
                 default:

@@ -1,6 +1,6 @@
 using System;
 using System.Linq;
-using VelroTo.Common.Log;
+using VelroTo.Common;
 using XScreenCloud.DTO;
 
 namespace Core.Model

@@ -1,4 +1,3 @@
-using Core.Controller;
 using System;
 
 namespace Core.Model

@@ -1,7 +1,7 @@
 using System;
 using System.Net;
 using Core.Tools;
-using VelroTo.Common.Log;
+using VelroTo.Common;
 using System.Collections.Generic;
 using XScreenCloud.DTO;
 using System.Net.NetworkInformation;

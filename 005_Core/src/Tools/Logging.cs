@@ -175,19 +175,19 @@ namespace Core.Tools
                 if (loggingMatch != null)
                 {
                     // With no time window, or inside it, the requested level applies; outside the
-                    // window only Debug and more severe lines are sent. A window with only one end
+                    // window only Info and more severe lines are sent. A window with only one end
                     // set lets no line match it.
                     if (loggingMatch.LogStart == null && loggingMatch.LogUntil == null || (log.DateTimeUTC >= loggingMatch.LogStart && log.DateTimeUTC <= loggingMatch.LogUntil))
                         logRequired = (int)log.LoggingLevel <= (int)loggingMatch.LogLevel;
                     else
-                        logRequired = (int)log.LoggingLevel <= (int)LoggingLevel.Debug;
+                        logRequired = (int)log.LoggingLevel <= (int)LoggingLevel.Info;
                 }
                 else
                 //Send Unknown-category all the time
                     if (log.Logger == Logger.Unknown)
                     logRequired = true;
                 else
-                    logRequired = (int)log.LoggingLevel <= (int)LoggingLevel.Debug;
+                    logRequired = (int)log.LoggingLevel <= (int)LoggingLevel.Info;
             }
 
             return logRequired;
@@ -266,15 +266,15 @@ namespace Core.Tools
             switch (loggerStr)
             {
                 case "RTP In":
-                    return Logger.RTPIn;
+                    return Logger.AudioRtpIn;
                 case "RTP Out":
-                    return Logger.RTPOut;
+                    return Logger.AudioRtpOut;
                 case "Wave In":
-                    return Logger.WaveIn;
+                    return Logger.AudioWaveIn;
                 case "Wave Out":
-                    return Logger.WaveOut;
+                    return Logger.AudioWaveOut;
                 case "Livewire":
-                    return Logger.Livewire;
+                    return Logger.Multicast;
             }
 
             // Otherwise spaces are removed and the text is matched against the enum names.
