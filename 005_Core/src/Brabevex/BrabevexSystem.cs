@@ -812,7 +812,8 @@ namespace Core.Brabevex
 		private CancellationTokenSource _vsetListenerToken;
 
 		/// <summary>
-		/// Only the headset and the vset are released. Repeated calls do nothing.
+		/// Releases the headset and the vset, stops the vset listener and the event queue, and
+		/// closes the studio and system connections. Repeated calls do nothing.
 		/// </summary>
 		protected virtual void Dispose(bool disposing)
 		{
@@ -829,6 +830,12 @@ namespace Core.Brabevex
 				{
 					VSet.Dispose();
 				}
+				_vsetListenerToken?.Cancel();
+				_vsetListener?.Stop();
+				_isRunning = false;
+				_trigger.Set();
+				VxStudio?.Dispose();
+				VxSystem?.Dispose();
 			}
 			_disposed = true;
 		}

@@ -120,11 +120,11 @@ namespace Core.Brabevex
         private static int ToLivewireChannel(string ipAddressString)
         {
             // Returns 0 for text that does not parse and for 239.x addresses other than 239.192
-            // and 239.193.
+            // and 239.193. A destination's ":5004" port is not part of the address.
             int liveWireChannel = 0;
 
             IPAddress addr;
-            if (IPAddress.TryParse(ipAddressString, out addr))
+            if (IPAddress.TryParse(ipAddressString.Split(':')[0], out addr))
             {
                 byte[] addressBytes = addr.GetAddressBytes();
 
