@@ -453,6 +453,13 @@ namespace Core.Brabevex
 			foreach (var lineData in lineInfo)
 			{
 				var line = SplitList(lineData);
+				// The unit's quotes are gone by now, so a comma in the comment (field 7) splits it;
+				// the fields between it and the last one (the direction) are joined back into it.
+				if (line.Count > 9)
+				{
+					line[7] = string.Join(", ", line.GetRange(7, line.Count - 8));
+					line.RemoveRange(8, line.Count - 9);
+				}
 				if (line.Count > 4)
 				{
 					line[3] = GetPhoneNumber(line[3]);

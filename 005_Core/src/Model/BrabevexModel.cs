@@ -261,6 +261,14 @@ namespace Core.Model
 					updatedLine.FixedFaderLine = true;
 					updatedLine.HybridPosition = stateChangedLine.HybridPosition;
 				}
+				// A hybrid that keeps the line holds the new snapshot, so its lock and state are
+				// current.
+				foreach (var hybrid in Hybrids)
+				{
+					int held = hybrid.AssociatedLines.IndexOf(stateChangedLine);
+					if (held > -1)
+						hybrid.AssociatedLines[held] = updatedLine;
+				}
 				Lines[latestLIndex] = updatedLine;
 				RaiseRefreshALineChange(updatedLine);
 
@@ -305,8 +313,8 @@ namespace Core.Model
 				callTime = (int)Math.Round(DateTime.Now.Subtract(line.CallAnswered.Value).TotalSeconds);
 				callEnded = true;
 			}
-			
-			var showName = "TODO";
+
+			var showName = ShowName;
 
 			var callRecordDTO = new PhoneCallRecordDTO(callTime, direction, showName, line.Position, callEnded, onAir, line.CallDetails.Name, line.CallDetails.Number, line.CallDetails.Location, line.CallDetails.Comment, line.CallDetails.SelectedDisposition.ID, (int)line.CallDetails.Gender, (int)line.CallDetails.CautionDetails.CautionLevel, line.CallDetails.CautionDetails.CautionComment);
 

@@ -111,7 +111,8 @@ namespace Core.Model
 		}
 
 		/// <summary>
-		/// Lines other than the last are padded with spaces to at least 155 px. Every line is then
+		/// Lines other than the last are padded with spaces to at least 155 px, or until a space
+		/// no longer widens the text (Mono does not measure trailing spaces). Every line is then
 		/// trimmed one character at a time until it fits within 155 px.
 		/// </summary>
 		public string AddPadding(string text, bool lastLine = false)
@@ -124,7 +125,10 @@ namespace Core.Model
 				while (sizeText.Width < boxSize)
 				{
 					text += " ";
+					int width = sizeText.Width;
 					sizeText = TextRenderer.MeasureText(text, font);
+					if (sizeText.Width == width)
+						break;
 				}
 
 			while (sizeText.Width > boxSize)

@@ -183,7 +183,7 @@ namespace Core.Model
 
         public void HoldAllLines()
         {
-            foreach (LineModel line in AssociatedLines)
+            foreach (LineModel line in AssociatedLines.ToArray())
             {
                 line.PlaceOnHold();
             }
@@ -191,7 +191,7 @@ namespace Core.Model
 
         public void DropAllLines()
         {
-            foreach (LineModel line in AssociatedLines)
+            foreach (LineModel line in AssociatedLines.ToArray())
             {
                 _brabevexModel.DropLine(line.Position);
             }
@@ -199,7 +199,7 @@ namespace Core.Model
 
         public void LockLines()
         {
-            foreach (LineModel line in AssociatedLines)
+            foreach (LineModel line in AssociatedLines.ToArray())
             {
                 _brabevexModel.LockLine(line);
             }
@@ -207,7 +207,7 @@ namespace Core.Model
 
         public void UnlockLines()
         {
-            foreach (LineModel line in AssociatedLines)
+            foreach (LineModel line in AssociatedLines.ToArray())
             {
                 _brabevexModel.UnlockLine(line);
             }
