@@ -51,5 +51,15 @@ namespace Core.Model
             ScheduleName = dto.ScheduleName;
             Repeat = dto.Repeat;
         }
+
+        /// <summary>
+        /// The schedule as the cloud takes it, for the unit, studio and show it belongs to.
+        /// </summary>
+        public ScheduleDTO DTO(string brabevexMac, string studioName, string showName)
+        {
+            if (ID == null)
+                return new ScheduleDTO(brabevexMac, studioName, showName, StartTime, ScheduleName, Repeat);
+            return new ScheduleDTO(ID.Value, brabevexMac, studioName, showName, StartTime, ScheduleName, Repeat);
+        }
     }
 }
