@@ -48,9 +48,11 @@ namespace Core.Brabevex.Recording
             _multicastAddressCaller = ToLivewireAddress(multicastChannelCaller);
             _localIpLw = localIP;
             // Both sockets bind the same local port 5004. ReuseAddress, set before Bind, lets the
-            // second bind succeed.
-            _localEpStudio = new IPEndPoint(IPAddress.Parse(_localIpLw), 5004);
-            _localEpCaller = new IPEndPoint(IPAddress.Parse(_localIpLw), 5004);
+            // second bind succeed. Linux delivers a group's packets only to sockets bound to the
+            // group (or any) address, not to the interface address that Windows takes.
+            bool unix = Environment.OSVersion.Platform == PlatformID.Unix;
+            _localEpStudio = new IPEndPoint(unix ? _multicastAddressStudio : IPAddress.Parse(_localIpLw), 5004);
+            _localEpCaller = new IPEndPoint(unix ? _multicastAddressCaller : IPAddress.Parse(_localIpLw), 5004);
 
             _udpClientStudio = new UdpClient { DontFragment = true, ExclusiveAddressUse = false };
             _udpClientStudio.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
