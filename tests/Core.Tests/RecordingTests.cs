@@ -63,7 +63,9 @@ namespace Core.Tests
                 RecordingModel recording = Assert.Single(line.CallLog.Recordings);
                 Assert.Equal(recording.FileLocation, Assert.Single(saved.Recordings).FileLocation);
                 Assert.Equal("5551234", saved.Number);
-                CheckWave(recording.FileLocation);
+                int bytes = CheckWave(recording.FileLocation);
+                Assert.Equal(bytes / 192000, recording.Length); // whole seconds of 48 kHz 16-bit stereo
+                Assert.Equal(recording.Length, saved.Recordings[0].Length);
             }
         }
 
@@ -97,20 +99,20 @@ namespace Core.Tests
             return saved;
         }
 
-        /// <summary>Plays 0.5 s of both streams, 5 ms a packet, then waits for Core to write them.</summary>
+        /// <summary>Plays 1.2 s of both streams, 5 ms a packet, then waits for Core to write a second of them.</summary>
         private void PlayLivewire()
         {
             using (var udp = new UdpClient(new IPEndPoint(Address, 0)))
             {
                 udp.Client.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastInterface, Address.GetAddressBytes());
-                for (int n = 0; n < 100; n++)
+                for (int n = 0; n < 240; n++)
                 {
                     udp.Send(Packet(n, CallerSample), 12 + 1440, new IPEndPoint(VxHybridRecorder.ToLivewireAddress(CallerChannel), 5004));
                     udp.Send(Packet(n, StudioSample), 12 + 1440, new IPEndPoint(VxHybridRecorder.ToLivewireAddress(StudioChannel), 5004));
-                    System.Threading.Thread.Sleep(1);
+                    System.Threading.Thread.Sleep(4);
                 }
             }
-            WaitFor(() => Directory.GetFiles(_folder, "*.pcm").Select(f => new FileInfo(f).Length).FirstOrDefault() >= 25 * 1920, "recorded audio");
+            WaitFor(() => Directory.GetFiles(_folder, "*.pcm").Select(f => new FileInfo(f).Length).FirstOrDefault() >= 192000, "recorded audio");
         }
 
         /// <summary>An RTP packet of 240 stereo 24-bit frames, every left sample the given value.</summary>
@@ -131,7 +133,7 @@ namespace Core.Tests
         }
 
         /// <summary>A 48 kHz 16-bit stereo WAV, left the studio's samples, right the caller's.</summary>
-        private static void CheckWave(string path)
+        private static int CheckWave(string path)
         {
             byte[] wav = File.ReadAllBytes(path);
             Assert.Equal("RIFF", System.Text.Encoding.ASCII.GetString(wav, 0, 4));
@@ -140,12 +142,13 @@ namespace Core.Tests
             Assert.Equal(16, BitConverter.ToInt16(wav, 34));
             int length = BitConverter.ToInt32(wav, 40);
             Assert.Equal(wav.Length - 44, length);
-            Assert.True(length >= 25 * 1920, "recorded bytes: " + length);
+            Assert.True(length >= 192000, "recorded bytes: " + length);
             for (int i = 44; i < wav.Length; i += 4)
             {
                 Assert.Equal(StudioSample, BitConverter.ToInt16(wav, i));
                 Assert.Equal(CallerSample, BitConverter.ToInt16(wav, i + 2));
             }
+            return length;
         }
 
         public override void Dispose()

@@ -166,10 +166,9 @@ namespace Core.Brabevex.Recording
                 {
                     using (FileStream pcmMono = new FileStream(_recordingTempFileStereo, FileMode.Open))
                     {
-                        // Computes the length in seconds. Stereo 16-bit at 48 kHz is 192000 bytes
-                        // per second; dividing by 8·48000 and then doubling rounds down to an even
-                        // number of seconds. Example: 1,920,000 bytes gives 5 * 2 = 10.
-                        length = (int)(pcmMono.Length / 8 / 48000) * 2;
+                        // Computes the length in whole seconds. Stereo 16-bit at 48 kHz is 192000
+                        // bytes per second. Example: 1,920,000 bytes gives 10.
+                        length = (int)(pcmMono.Length / 4 / 48000);
 
                         //// tworze plik WAV z chwilowego PCM
                         using (FileStream fsResultFile = new FileStream(fileName, FileMode.Create, FileAccess.Write))
