@@ -66,6 +66,7 @@ namespace Core.Tests
                 int bytes = CheckWave(recording.FileLocation);
                 Assert.Equal(bytes / 192000, recording.Length); // whole seconds of 48 kHz 16-bit stereo
                 Assert.Equal(recording.Length, saved.Recordings[0].Length);
+                Assert.InRange(saved.Recordings[0].StartTimeUTC, DateTime.UtcNow.AddSeconds(-30), DateTime.UtcNow);
             }
         }
 
