@@ -17,7 +17,7 @@ namespace Core.Tests
     /// </summary>
     public class DeskPhoneTests : UnitFixture
     {
-        private readonly string _namespace = "core2-vset-" + Process.GetCurrentProcess().Id;
+        private readonly string _namespace = "core-tests-vset-" + Process.GetCurrentProcess().Id;
 
         public DeskPhoneTests() : base("127.0.0.31")
         {
