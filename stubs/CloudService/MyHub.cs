@@ -1,8 +1,10 @@
 // Stand-in for the program's cloud service, which cannot be had here (see CloudService.cs); not the
 // real service's code. This is the SignalR 2 hub "MyHub" that 005_Core's Cloud/SignalR.cs calls. Each
-// connection joins its account's group (the account comes from the sign-in cookie) and is greeted
-// with WelcomeToTheCloud(true). Adds, updates and deletes are kept by the service and pushed to the
-// account's other connections; caller lookups are worked out from the call records held.
+// connection joins its account's group (the account comes from the sign-in cookie) and the group of
+// the studio and show it names, and is greeted with WelcomeToTheCloud(true). Adds, updates and
+// deletes are kept by the service and pushed to the account's other connections; a private directory
+// entry (one naming a studio) is listed to and pushed to the connections on its studio and show only.
+// Caller lookups are worked out from the call records held.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -25,10 +27,17 @@ namespace CloudService
 
         private dynamic Others => Clients.OthersInGroup(Account);
 
+        private string ShowGroup(string studio, string show) => Account + "/" + studio + "/" + show;
+
+        private bool Visible(DirectoryEntryDTO entry) => string.IsNullOrEmpty(entry.StudioName)
+            || entry.StudioName == Context.QueryString["studio"] && entry.ShowName == Context.QueryString["show"];
+
         public override async Task OnConnected()
         {
             await Groups.Add(Context.ConnectionId, Account);
-            Console.WriteLine("Hub connection {0} for {1}, client {2}", Context.ConnectionId, Account, Context.QueryString["clientMacAddress"]);
+            await Groups.Add(Context.ConnectionId, ShowGroup(Context.QueryString["studio"], Context.QueryString["show"]));
+            Console.WriteLine("Hub connection {0} for {1}, client {2}, studio {3}, show {4}", Context.ConnectionId, Account,
+                Context.QueryString["clientMacAddress"], Context.QueryString["studio"], Context.QueryString["show"]);
             await Clients.Caller.WelcomeToTheCloud(true);
             await base.OnConnected();
         }
@@ -113,14 +122,15 @@ namespace CloudService
                 entry.DirectoryEntryID = _service.NewId();
                 _service.Directory.Add(entry);
             }
-            Others.ReceiveNewDirectoryEntry(entry);
+            (string.IsNullOrEmpty(entry.StudioName) ? Others : Clients.OthersInGroup(ShowGroup(entry.StudioName, entry.ShowName)))
+                .ReceiveNewDirectoryEntry(entry);
             return entry.DirectoryEntryID;
         }
 
         public List<DirectoryEntryDTO> ListDirectoryEntries()
         {
             lock (_service.Sync)
-                return _service.Directory.ToList();
+                return _service.Directory.Where(Visible).ToList();
         }
 
         public bool DeleteDirectoryEntry(int id)
