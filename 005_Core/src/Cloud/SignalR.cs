@@ -106,7 +106,7 @@ namespace Core.Cloud
             request.ContentType = "application/x-www-form-urlencoded";
             request.CookieContainer = new CookieContainer();
 
-            string authDetails = $"UserName={user}&Password={password}";
+            string authDetails = $"UserName={WebUtility.UrlEncode(user)}&Password={WebUtility.UrlEncode(password)}";
             string clientDetails = $"ClientMac={clientMac}&ClientName={Environment.MachineName}&ClientVersion={clientVersion.ToString()}&OS={Environment.OSVersion.ToString()}";
             string brabevexDetails = $"BrabevexMac={brabevexMac}&BrabevexFirmware={brabevexFirmware}&BrabevexName={brabevexName}&BrabevexIP={ipAddress}&SystemType={systemType}";
             string otherClientMacsString = string.Join("~", otherClientMacs);
@@ -433,13 +433,13 @@ namespace Core.Cloud
                 }
             });
 
-            HubProxy.On<bool>("WelcomeToTheCloud", ImWelcome =>
+            HubProxy.On<bool>("WelcomeToTheCloud", async ImWelcome =>
             {
                 if (ImWelcome)
                 {
                     Log.WriteLine("Welcome to cloud");
-                    GetLatestLists();
-                    ConnectedAndReadyReceived(this, new EventArgs());
+                    await GetLatestLists();
+                    ConnectedAndReadyReceived?.Invoke(this, new EventArgs());
                 }
             });
 
@@ -490,7 +490,7 @@ namespace Core.Cloud
             });
         }
 
-        private async void GetLatestLists()
+        private async Task GetLatestLists()
         {
             Log.WriteLine("Requesting latest call logs, directories, schedules and logging.");
             await ListCallLogs();
