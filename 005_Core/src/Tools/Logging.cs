@@ -29,7 +29,7 @@ namespace Core.Tools
             DateTime? lastReceived = logsRequested.LastLogReceived;
             // Only top-level *.log files in the shared application data folder are read; a missing
             // folder throws here, back to the caller.
-            string[] logfiles = Directory.GetFiles(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), @"Studio Systems\XScreen2"), "*.log", SearchOption.TopDirectoryOnly);
+            string[] logfiles = Directory.GetFiles(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), @"VelroTo\XScreen2"), "*.log", SearchOption.TopDirectoryOnly);
             // Sorting by path makes files named by date come out in date order.
             Array.Sort(logfiles);
 
@@ -232,7 +232,8 @@ namespace Core.Tools
 
                                 // An unknown logger name is kept in the message text so it is not
                                 // lost.
-                                if (ParseLogger(lineParts[3].Trim()) == Logger.Unknown)
+                                logDesc.Logger = ParseLogger(lineParts[3].Trim());
+                                if (logDesc.Logger == Logger.Unknown)
                                     logDesc.Message = "Unknown Logger: " + lineParts[3].Trim();
 
                                 // Adds one character for each of the four '-' delimiters to find
