@@ -289,6 +289,17 @@ namespace Core.Tests
         }
 
         [Fact]
+        public void CollectsAMultiLineEntryWholeWhenItIsTheLastInTheLog()
+        {
+            string mark = Guid.NewGuid().ToString("N");
+            Log.General.WriteError("Failed " + mark + "\r\nat Core.Cloud.SignalR.ListCallLogs()");
+            LoggingLineDTO entry = null;
+            for (DateTime deadline = DateTime.Now.AddSeconds(10); entry == null && DateTime.Now < deadline; Thread.Sleep(100))
+                entry = Logging.GetLogs(new ClientLogRequestDetailsDTO()).FirstOrDefault(l => l.Message.Contains(mark));
+            Assert.Contains("at Core.Cloud.SignalR.ListCallLogs()", entry?.Message);
+        }
+
+        [Fact]
         public async Task FindsDownloadsAndHandsOnANewRelease()
         {
             var cloud = new SignalR(ServerType.LOCAL);

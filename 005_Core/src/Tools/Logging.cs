@@ -107,10 +107,11 @@ namespace Core.Tools
                                 string fieldsToFollow = line;
                                 int followingfields = 0;
                                 // Following lines that start with a space are joined onto the
-                                // current line so a multi-line entry becomes one DTO.
-                                for (int l2 = l + 1; l2 < lines.Length; l2++)
+                                // current line so a multi-line entry becomes one DTO; the end of
+                                // the file ends an entry as the next entry's line does.
+                                for (int l2 = l + 1; l2 <= lines.Length; l2++)
                                 {
-                                    string followingLine = lines[l2];
+                                    string followingLine = l2 < lines.Length ? lines[l2] : "";
                                     // Lines starting with a space continue the previous log line
                                     if (followingLine.StartsWith(" "))
                                     {
