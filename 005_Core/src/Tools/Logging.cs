@@ -29,7 +29,7 @@ namespace Core.Tools
             DateTime? lastReceived = logsRequested.LastLogReceived;
             // Only top-level *.log files in the shared application data folder are read; a missing
             // folder throws here, back to the caller.
-            string[] logfiles = Directory.GetFiles(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), @"Studio Systems\XScreen2"), "*.log", SearchOption.TopDirectoryOnly);
+            string[] logfiles = Directory.GetFiles(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), @"VelroTo\XScreen2"), "*.log", SearchOption.TopDirectoryOnly);
             // Sorting by path makes files named by date come out in date order.
             Array.Sort(logfiles);
 
@@ -107,10 +107,11 @@ namespace Core.Tools
                                 string fieldsToFollow = line;
                                 int followingfields = 0;
                                 // Following lines that start with a space are joined onto the
-                                // current line so a multi-line entry becomes one DTO.
-                                for (int l2 = l + 1; l2 < lines.Length; l2++)
+                                // current line so a multi-line entry becomes one DTO; the end of
+                                // the file ends an entry as the next entry's line does.
+                                for (int l2 = l + 1; l2 <= lines.Length; l2++)
                                 {
-                                    string followingLine = lines[l2];
+                                    string followingLine = l2 < lines.Length ? lines[l2] : "";
                                     // Lines starting with a space continue the previous log line
                                     if (followingLine.StartsWith(" "))
                                     {
@@ -232,7 +233,8 @@ namespace Core.Tools
 
                                 // An unknown logger name is kept in the message text so it is not
                                 // lost.
-                                if (ParseLogger(lineParts[3].Trim()) == Logger.Unknown)
+                                logDesc.Logger = ParseLogger(lineParts[3].Trim());
+                                if (logDesc.Logger == Logger.Unknown)
                                     logDesc.Message = "Unknown Logger: " + lineParts[3].Trim();
 
                                 // Adds one character for each of the four '-' delimiters to find
