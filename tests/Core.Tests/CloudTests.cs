@@ -294,7 +294,8 @@ namespace Core.Tests
             string mark = Guid.NewGuid().ToString("N");
             Log.General.WriteError("Failed " + mark + "\r\nat Core.Cloud.SignalR.ListCallLogs()");
             LoggingLineDTO entry = null;
-            for (DateTime deadline = DateTime.Now.AddSeconds(10); entry == null && DateTime.Now < deadline; Thread.Sleep(100))
+            // The log writer may not have written the whole entry yet when its first line is there.
+            for (DateTime deadline = DateTime.Now.AddSeconds(10); entry?.Message.Contains("ListCallLogs()") != true && DateTime.Now < deadline; Thread.Sleep(100))
                 entry = Logging.GetLogs(new ClientLogRequestDetailsDTO()).FirstOrDefault(l => l.Message.Contains(mark));
             Assert.Contains("at Core.Cloud.SignalR.ListCallLogs()", entry?.Message);
         }

@@ -20,12 +20,15 @@ namespace Core.Tests
         protected readonly SettingsModel Settings;
         private VxStudio _farEnd;
 
+        /// <summary>The program's folder for its log and INI (010's Program.Main, ConfigModel).</summary>
+        protected static readonly string ProgramFolder =
+            Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "VelroTo\\XScreen2");
+
         static UnitFixture()
         {
-            string folder = Path.Combine(Path.GetTempPath(), "CoreTests", Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(folder);
-            VelroTo.Common.Log.CreateInstance(folder, "CoreTests ", 7);
-            Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "VelroTo", "XScreen2"));
+            Directory.CreateDirectory(ProgramFolder);
+            if (VelroTo.Common.Log.Instance?.LogFileFolder != ProgramFolder)
+                VelroTo.Common.Log.CreateInstance(ProgramFolder, "XScreen2 ", 7);
         }
 
         protected UnitFixture(string address, VxUnit.UnitType type = VxUnit.UnitType.Vx)

@@ -212,21 +212,12 @@ namespace Core.Engine
         #region Events joined to the cloud
 
         /// <summary>
-        /// A finished call goes to the call log, and its recordings are filed against it.
+        /// A finished call goes to the call log, with the recordings made of it.
         /// </summary>
         private async void BrabevexModel_CallLogPendingSave(object sender, CallLogDTOArgs e)
         {
             foreach (PhoneCallRecordDTO call in e.CallLogs)
-            {
-                int? id = await CloudCommunication.SendCallLog(call);
-                if (id == null)
-                    continue;
-                foreach (RecordingDTO recording in call.Recordings)
-                {
-                    recording.PhoneCallRecordID = id;
-                    await CloudCommunication.SendRecordingDetails(recording);
-                }
-            }
+                await CloudCommunication.SendCallLog(call);
         }
 
         /// <summary>
@@ -235,11 +226,14 @@ namespace Core.Engine
         /// </summary>
         private async void BrabevexModel_PhoneNumberChanged(object sender, PhoneNumberArg e)
         {
-            if (e.Number.Length < RegionalSettingsModel.MinimumLookupLength || e.LinePosition >= BrabevexModel.Lines.Count)
+            if (e.Number.Length < RegionalSettingsModel.MinimumLookupLength)
                 return;
-            LineModel line = BrabevexModel.Lines[e.LinePosition];
             string fullNumber = RegionalSettingsModel.GetFullNumber(e.Number);
             CallerDetailsDTO caller = await CloudCommunication.LookupCallerInfo(fullNumber, true, RegionalSettingsModel.InternationalNumber(fullNumber));
+            // The line as it is now: each of its events replaces the model's snapshot of it.
+            if (e.LinePosition >= BrabevexModel.Lines.Count)
+                return;
+            LineModel line = BrabevexModel.Lines[e.LinePosition];
             if (caller.LastPhoneCall?.PhoneCallRecordID != null)
                 line.CallerStats = new CallerStatsModel(caller.LastPhoneCall.StartTimeUTC.ToLocalTime(), caller.TotalCalls, caller.Last7Days);
             if (line.CallDetails.Location.Length == 0 && !string.IsNullOrEmpty(caller.Location))

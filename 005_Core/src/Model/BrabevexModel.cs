@@ -249,6 +249,7 @@ namespace Core.Model
 				{
 					//retain existing call details
 					updatedLine.CallDetails = stateChangedLine.CallDetails;
+					updatedLine.CallerStats = stateChangedLine.CallerStats;
 				}
 				// The extension always comes from the stored line, and the snapshot's value is
 				// dropped.
@@ -294,7 +295,7 @@ namespace Core.Model
 			var latestLines = GetLatestLineStates(lineStates);
 			Lines = latestLines;
 			RaiseRefreshLinesChange();
-			RefreshStudioHybrids();
+			RefreshStudioHybrids(Settings.AutoRecord ? RecordingMode.Automatic : RecordingMode.Manual);
 			RaiseShowChange();
 		}
 

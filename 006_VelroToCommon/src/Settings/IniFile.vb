@@ -33,28 +33,31 @@ Namespace Settings
             ByVal lpstring As String, _
             ByVal lpFileName As String) As Integer
             Try
-                Dim lines As New List(Of String)
-                If IO.File.Exists(lpFileName) Then lines.AddRange(IO.File.ReadAllLines(lpFileName))
-                Dim entry As String = lpKeyName & "=" & lpstring
-                Dim sectionStart As Integer = lines.FindIndex(Function(l) String.Equals(l.Trim(), "[" & lpApplicationName & "]", StringComparison.OrdinalIgnoreCase))
-                If sectionStart < 0 Then
-                    lines.Add("[" & lpApplicationName & "]")
-                    lines.Add(entry)
-                Else
-                    Dim insertAt As Integer = sectionStart + 1
-                    For i As Integer = sectionStart + 1 To lines.Count - 1
-                        Dim line As String = lines(i).Trim()
-                        If line.StartsWith("[") Then Exit For
-                        If line.Length > 0 Then insertAt = i + 1
-                        If line.IndexOf("=") > -1 AndAlso String.Equals(line.Substring(0, line.IndexOf("=")).Trim(), lpKeyName, StringComparison.OrdinalIgnoreCase) Then
-                            lines(i) = entry
-                            entry = Nothing
-                            Exit For
-                        End If
-                    Next
-                    If entry IsNot Nothing Then lines.Insert(insertAt, entry)
-                End If
-                IO.File.WriteAllLines(lpFileName, lines)
+                ' One write at a time, as the Windows function does it.
+                SyncLock writeLock
+                    Dim lines As New List(Of String)
+                    If IO.File.Exists(lpFileName) Then lines.AddRange(IO.File.ReadAllLines(lpFileName))
+                    Dim entry As String = lpKeyName & "=" & lpstring
+                    Dim sectionStart As Integer = lines.FindIndex(Function(l) String.Equals(l.Trim(), "[" & lpApplicationName & "]", StringComparison.OrdinalIgnoreCase))
+                    If sectionStart < 0 Then
+                        lines.Add("[" & lpApplicationName & "]")
+                        lines.Add(entry)
+                    Else
+                        Dim insertAt As Integer = sectionStart + 1
+                        For i As Integer = sectionStart + 1 To lines.Count - 1
+                            Dim line As String = lines(i).Trim()
+                            If line.StartsWith("[") Then Exit For
+                            If line.Length > 0 Then insertAt = i + 1
+                            If line.IndexOf("=") > -1 AndAlso String.Equals(line.Substring(0, line.IndexOf("=")).Trim(), lpKeyName, StringComparison.OrdinalIgnoreCase) Then
+                                lines(i) = entry
+                                entry = Nothing
+                                Exit For
+                            End If
+                        Next
+                        If entry IsNot Nothing Then lines.Insert(insertAt, entry)
+                    End If
+                    IO.File.WriteAllLines(lpFileName, lines)
+                End SyncLock
                 Return 1
             Catch ex As Exception
                 Return 0
@@ -62,6 +65,7 @@ Namespace Settings
         End Function
 
         Private Shared syncRoot As New Object
+        Private Shared writeLock As New Object
 
         Private Shared ini As New Queue(Of IniEntry)
         Private Shared waitEvent As New AutoResetEvent(False)
