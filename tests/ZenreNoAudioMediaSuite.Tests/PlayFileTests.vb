@@ -17,13 +17,10 @@ Public Class PlayFileTests
             writer.Write("RIFF".ToCharArray())
             writer.Write(36 + 9600)
             writer.Write("WAVEfmt ".ToCharArray())
-            writer.Write(16)
-            writer.Write(CShort(1))
-            writer.Write(CShort(1))
-            writer.Write(16000)
-            writer.Write(32000)
-            writer.Write(CShort(2))
-            writer.Write(CShort(16))
+            ' PCM, mono, 16000 Hz, 32000 bytes/s, 2-byte blocks of 16 bits; then the data chunk.
+            For Each value As Integer In {16, 1 + (1 << 16), 16000, 32000, 2 + (16 << 16)}
+                writer.Write(value)
+            Next
             writer.Write("data".ToCharArray())
             writer.Write(9600)
             For n As Integer = 0 To 4799

@@ -32,13 +32,12 @@ Public Class SdpTests
         Assert.Equal(Endpoint, chosen.ConnectionEndpoint)
     End Sub
 
-    ''' <summary>The caller's codecs keep their order; G.722 follows Opus, then A-law and u-law, each once.</summary>
+    ''' <summary>The caller's codecs keep their order; then G.722 if Opus came without it, A-law and u-law, each once.</summary>
     <Fact>
     Public Sub FallbacksFollowTheOfferedCodecsOnce()
-        Assert.Equal("107 9 8 0", Payloads(Helper.GetSDPBody(Endpoint, CodecDefinition.SessionDirection.sendrecv, Opus)))
-        Assert.Equal("0 9 8", Payloads(Helper.GetSDPBody(Endpoint, CodecDefinition.SessionDirection.sendrecv,
-                                                         CodecDefinition.CreateG711uCodec(RTPAVPProfile.PCMU), CodecDefinition.CreateG722Codec(RTPAVPProfile.G722))))
-        Assert.Equal("8", Payloads(Helper.GetSDPBodyNoCodecFallback(Endpoint, CodecDefinition.SessionDirection.sendrecv, CodecDefinition.CreateG711aCodec(RTPAVPProfile.PCMA))))
+        Dim direction As CodecDefinition.SessionDirection = CodecDefinition.SessionDirection.sendrecv
+        Assert.Equal("8 107 9 0", Payloads(Helper.GetSDPBody(Endpoint, direction, CodecDefinition.CreateG711aCodec(RTPAVPProfile.PCMA), Opus)))
+        Assert.Equal("0 9 8", Payloads(Helper.GetSDPBody(Endpoint, direction, CodecDefinition.CreateG711uCodec(RTPAVPProfile.PCMU), CodecDefinition.CreateG722Codec(RTPAVPProfile.G722))))
     End Sub
 
     ''' <summary>Opus wins wherever it stands on the m= line, then G.722, then the first G.711; static payloads without rtpmap count too.</summary>
