@@ -1,7 +1,10 @@
+using Core;
+using Core.Brabevex;
+using Core.Cloud;
 using Core.Engine;
 using Core.Model;
-using Core.Util;
 using Interface.View;
+using Interface.View.Dialogs;
 using Interface.ViewModel;
 using System;
 using System.Collections.Generic;
@@ -11,15 +14,416 @@ using System.Timers;
 using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Data;
+using System.Windows.Input;
 using VelroTo.Common;
-using VelroTo.VX.Mex.DataModel.Identifier;
-using VelroTo.VX.Mex.Message;
 using System.Linq;
 using System.Windows.Threading;
 using System.Security.Policy;
 
 namespace Interface.ViewModel
 {
+    /// <summary>
+    /// The program's main view model. It makes the engine (asking for the phone system's address
+    /// while it cannot be reached), holds the view models of the lines, hybrids, call log,
+    /// directory, scheduler, chat and settings, and follows the engine's phone-system and cloud
+    /// events on the UI dispatcher. Studio and show are chosen with the list dialog; after the
+    /// first show the desk signs in to the cloud and the licence sets the Lite or Full modes.
+    /// </summary>
+    public class AppVM : ViewModelBase
+    {
+        public MainModel mainModel;
+
+        public event EventHandler RestartAppChanged;
+        public event EventHandler CloseAppEvent;
+
+        public static readonly DependencyProperty LinesProperty = DependencyProperty.Register("Lines", typeof(ObservableCollection<LineVM>), typeof(AppVM));
+        public ObservableCollection<LineVM> Lines { get => (ObservableCollection<LineVM>)GetValue(LinesProperty); set => SetValue(LinesProperty, value); }
+
+        public static readonly DependencyProperty LinesSelectedIndexProperty = DependencyProperty.Register("LinesSelectedIndex", typeof(int), typeof(AppVM), new PropertyMetadata(-1));
+        public int LinesSelectedIndex { get => (int)GetValue(LinesSelectedIndexProperty); set => SetValue(LinesSelectedIndexProperty, value); }
+
+        public static readonly DependencyProperty HybridsProperty = DependencyProperty.Register("Hybrids", typeof(ObservableCollection<HybridVM>), typeof(AppVM));
+        public ObservableCollection<HybridVM> Hybrids { get => (ObservableCollection<HybridVM>)GetValue(HybridsProperty); set => SetValue(HybridsProperty, value); }
+
+        /// <summary>
+        /// The hybrid a line is taken on air to; choosing one makes it the engine's selected hybrid.
+        /// </summary>
+        public static readonly DependencyProperty HybridsSelectedIndexProperty = DependencyProperty.Register("HybridsSelectedIndex", typeof(int), typeof(AppVM),
+            new PropertyMetadata(-1, (s, e) => ((AppVM)s).SelectHybrid((int)e.NewValue)));
+        public int HybridsSelectedIndex { get => (int)GetValue(HybridsSelectedIndexProperty); set => SetValue(HybridsSelectedIndexProperty, value); }
+
+        public static readonly DependencyProperty CallLogListProperty = DependencyProperty.Register("CallLogList", typeof(CallLogListVM), typeof(AppVM));
+        public CallLogListVM CallLogList { get => (CallLogListVM)GetValue(CallLogListProperty); set => SetValue(CallLogListProperty, value); }
+
+        public static readonly DependencyProperty SelectedCallLogProperty = DependencyProperty.Register("SelectedCallLog", typeof(CallLogVM), typeof(AppVM));
+        public CallLogVM SelectedCallLog { get => (CallLogVM)GetValue(SelectedCallLogProperty); set => SetValue(SelectedCallLogProperty, value); }
+
+        public static readonly DependencyProperty DirectoryTabProperty = DependencyProperty.Register("DirectoryTab", typeof(DirectoryTabVM), typeof(AppVM));
+        public DirectoryTabVM DirectoryTab { get => (DirectoryTabVM)GetValue(DirectoryTabProperty); set => SetValue(DirectoryTabProperty, value); }
+
+        public static readonly DependencyProperty SchedulerProperty = DependencyProperty.Register("Scheduler", typeof(SchedulerVM), typeof(AppVM));
+        public SchedulerVM Scheduler { get => (SchedulerVM)GetValue(SchedulerProperty); set => SetValue(SchedulerProperty, value); }
+
+        public static readonly DependencyProperty ChatProperty = DependencyProperty.Register("Chat", typeof(ChatVM), typeof(AppVM));
+        public ChatVM Chat { get => (ChatVM)GetValue(ChatProperty); set => SetValue(ChatProperty, value); }
+
+        public static readonly DependencyProperty SettingsProperty = DependencyProperty.Register("Settings", typeof(SettingsVM), typeof(AppVM));
+        public SettingsVM Settings { get => (SettingsVM)GetValue(SettingsProperty); set => SetValue(SettingsProperty, value); }
+
+        public static readonly DependencyProperty UserModeProperty = DependencyProperty.Register("UserMode", typeof(Mode), typeof(AppVM), new PropertyMetadata(Mode.Producer));
+        public Mode UserMode { get => (Mode)GetValue(UserModeProperty); set => SetValue(UserModeProperty, value); }
+
+        public static readonly DependencyProperty CloudConnectedProperty = DependencyProperty.Register("CloudConnected", typeof(bool), typeof(AppVM), new PropertyMetadata(false));
+        public bool CloudConnected { get => (bool)GetValue(CloudConnectedProperty); set => SetValue(CloudConnectedProperty, value); }
+
+        public static readonly DependencyProperty UserModeCommandProperty = DependencyProperty.Register("UserModeCommand", typeof(MvvmCommand), typeof(AppVM));
+        public MvvmCommand UserModeCommand { get => (MvvmCommand)GetValue(UserModeCommandProperty); set => SetValue(UserModeCommandProperty, value); }
+
+        public static readonly DependencyProperty ShowSettingsCommandProperty = DependencyProperty.Register("ShowSettingsCommand", typeof(MvvmCommand), typeof(AppVM));
+        public MvvmCommand ShowSettingsCommand { get => (MvvmCommand)GetValue(ShowSettingsCommandProperty); set => SetValue(ShowSettingsCommandProperty, value); }
+
+        public View.Dialogs.Settings SettingsDialog;
+        public RegionalSettings RegionalSettingsDialog;
+
+        /// <summary>
+        /// Calls are dialled on the USB headset when it is enabled and the licence is above Lite,
+        /// as the engine chooses the voice device; otherwise on the desk phone.
+        /// </summary>
+        public bool UsbHeadsetMode
+        {
+            get { return mainModel.BrabevexModel.USBHeadsetEnabled && FullLicense; }
+        }
+
+        private bool FullLicense
+        {
+            get { return mainModel.License > LicenseType.Lite; }
+        }
+
+        /// <summary>
+        /// False until the first show is chosen: until then a cancelled choice ends the program.
+        /// </summary>
+        private bool _started;
+
+        public AppVM()
+        {
+            while (mainModel == null)
+            {
+                try
+                {
+                    mainModel = new MainModel();
+                }
+                catch (Exception ex)
+                {
+                    Log.General.WriteError("Cannot connect to the phone system. {0}", ex.Message);
+                    if (!AskPhoneSystem())
+                        throw new UserAbortedException();
+                }
+            }
+
+            Lines = new ObservableCollection<LineVM>();
+            Hybrids = new ObservableCollection<HybridVM>();
+            CallLogList = new CallLogListVM(this, mainModel.Config.TwentyFourHourClock);
+            DirectoryTab = new DirectoryTabVM(this);
+            Scheduler = new SchedulerVM(this);
+            Chat = new ChatVM(mainModel.Chat);
+            Settings = new SettingsVM(mainModel.Settings, this);
+
+            BrabevexModel brabevex = mainModel.BrabevexModel;
+            brabevex.RefreshLinesChanged += (s, e) => OnDispatcher(() => LinesChanged(s as LineModel));
+            brabevex.RefreshHybridsChanged += (s, e) => OnDispatcher(RefreshHybrids);
+            brabevex.ShowChanged += (s, e) => OnDispatcher(Settings.RefreshStudioShowNames);
+            brabevex.NewChatMessageReceived += (s, e) => OnDispatcher(() => Chat.ReceiveMessage(e));
+            brabevex.RefreshVoiceDevices += (s, e) => OnDispatcher(RefreshVoiceDevices);
+            brabevex.RefreshOnAirNextChanged += (s, e) => OnDispatcher(() =>
+            {
+                foreach (LineVM line in Lines)
+                    line.OnAirNext = line.Position == brabevex.OnAirNextLinePosition;
+            });
+
+            SignalR cloud = mainModel.CloudCommunication;
+            cloud.NewCallLogReceived += (s, e) => OnDispatcher(() =>
+            {
+                CallLogList.Add(e.CallLogs.Select(dto => new CallLogModel(dto, mainModel.Settings.ClientMac)).ToList());
+                // Calls added under a Lite licence are trimmed as the mode does.
+                if (!FullLicense)
+                    CallLogList.SwitchModes(false);
+            });
+            cloud.UpdatedCallLogReceived += (s, e) => OnDispatcher(() =>
+                CallLogList.Update(e.CallLogs.Select(dto => new CallLogModel(dto, mainModel.Settings.ClientMac)).ToList()));
+            cloud.NewDirectoryEntryReceived += (s, e) => OnDispatcher(() =>
+            {
+                DirectoryTab.Add(e.DirectoryEntries.Select(dto => new DirectoryEntryModel(dto)).ToList());
+                if (!FullLicense)
+                    DirectoryTab.SwitchModes(false);
+            });
+            cloud.DeleteDirectoryReceived += (s, e) => OnDispatcher(() => DirectoryTab.Remove(e.Parameter));
+            cloud.NewScheduleEntryReceived += (s, e) => OnDispatcher(() => Scheduler.Add(e.ScheduleEntries));
+            cloud.DeleteScheduleReceived += (s, e) => OnDispatcher(() => Scheduler.Remove(e.Parameter));
+            cloud.PropertyChanged += (s, e) => OnDispatcher(() => CloudConnected = cloud.Connected);
+            mainModel.ReleaseChecked += (s, e) => OnDispatcher(() =>
+            {
+                if (mainModel.Release != null && mainModel.Release.UpgradeAvailable)
+                    new Updater(mainModel.Release, this).ShowDialog();
+            });
+
+            UserModeCommand = new MvvmCommand(parameter =>
+            {
+                UserMode = (Mode)Enum.Parse(typeof(Mode), parameter.ToString());
+                UserModeButtonCheck();
+            });
+            ShowSettingsCommand = new MvvmCommand(parameter =>
+            {
+                SettingsDialog?.Close();
+                SettingsDialog = new View.Dialogs.Settings(Settings);
+                SettingsDialog.Show();
+            });
+        }
+
+        /// <summary>
+        /// The engine raises its events on its own threads; the view models are used on the UI's.
+        /// </summary>
+        private void OnDispatcher(Action action)
+        {
+            Dispatcher.BeginInvoke(action);
+        }
+
+        #region Studio, show, phone system and sign-in
+
+        /// <summary>
+        /// Asks for the studio and selects it. False when the phone system refuses it, or when the
+        /// choice is cancelled after the start.
+        /// </summary>
+        public bool ChangeStudio()
+        {
+            Dictionary<string, string> studios = mainModel.BrabevexModel.GetStudioDict();
+            ListDialog dialog = new ListDialog("Select studio", studios, studios.FirstOrDefault(s => s.Value == mainModel.BrabevexModel.StudioName).Key ?? "");
+            dialog.ShowDialog();
+            if (dialog.Cancelled)
+                return Cancelled();
+            bool changed = mainModel.ChangeStudio(int.Parse(dialog.SelectedListItem));
+            Settings.RefreshStudioShowNames();
+            return changed;
+        }
+
+        /// <summary>
+        /// Asks for the show and selects it. The first show chosen signs the desk in to the cloud;
+        /// each one is followed by the check on the other desks in the studio.
+        /// </summary>
+        public bool ChangeShow()
+        {
+            Dictionary<string, string> shows = mainModel.BrabevexModel.GetShowDict().ToDictionary(s => s.Key.ToString(), s => s.Value);
+            ListDialog dialog = new ListDialog("Select show", shows, shows.FirstOrDefault(s => s.Value == mainModel.BrabevexModel.ShowName).Key ?? "");
+            dialog.ShowDialog();
+            if (dialog.Cancelled)
+                return Cancelled();
+            if (!mainModel.ChangeShow(int.Parse(dialog.SelectedListItem)))
+                return false;
+            if (!_started)
+            {
+                _started = true;
+                SignIn();
+            }
+            CheckClientLimit();
+            return true;
+        }
+
+        private bool Cancelled()
+        {
+            if (!_started)
+                throw new UserAbortedException();
+            return false;
+        }
+
+        /// <summary>
+        /// Asks for the phone system's connection details; the program restarts on them.
+        /// </summary>
+        public void ChangePhoneSystem()
+        {
+            if (AskPhoneSystem())
+                RestartAppChanged?.Invoke(this, EventArgs.Empty);
+        }
+
+        private static bool AskPhoneSystem()
+        {
+            return new ConnectionDetails().ShowDialog() == true;
+        }
+
+        /// <summary>
+        /// Signs in with the stored token, else with the account the dialog asks for; the licence
+        /// then sets the Lite or Full modes.
+        /// </summary>
+        private void SignIn()
+        {
+            if (mainModel.SignIn().LoginState != LoginState.Success)
+            {
+                AccountLogin login = new AccountLogin(mainModel.CloudCommunication, mainModel.BrabevexModel, mainModel.Settings.ClientMac, mainModel.Settings.OtherClientMacs);
+                if (login.ShowDialog() == true)
+                    mainModel.SignedIn(login.AccountDetails.Response);
+            }
+            DirectoryTab.SwitchModes(FullLicense);
+            CallLogList.SwitchModes(FullLicense);
+            Settings.LiteMode = !FullLicense;
+        }
+
+        /// <summary>
+        /// A licence of Lite or less serves one desk in a studio: with others connected the client
+        /// limit dialog offers another phone system, another studio, or closing.
+        /// </summary>
+        private void CheckClientLimit()
+        {
+            if (FullLicense || mainModel.BrabevexModel.OtherConnectedClients.Count == 0)
+                return;
+            ClientLimit dialog = new ClientLimit(this);
+            dialog.ShowDialog();
+            switch (dialog.Tag as int?)
+            {
+                case 1:
+                    ChangePhoneSystem();
+                    break;
+                case 2:
+                    if (ChangeStudio())
+                        ChangeShow();
+                    break;
+                default:
+                    CloseApp();
+                    break;
+            }
+        }
+
+        public void CloseApp()
+        {
+            CloseAppEvent?.Invoke(this, EventArgs.Empty);
+        }
+
+        #endregion
+
+        #region Lines and hybrids
+
+        /// <summary>
+        /// A line model is one line's new state; null is a refresh of every line. Line view models
+        /// copy their model once, so each change makes a new one.
+        /// </summary>
+        private void LinesChanged(LineModel changed)
+        {
+            int selected = LinesSelectedIndex;
+            int hybridOffset = mainModel.BrabevexModel.HybridOffset;
+            if (changed == null)
+            {
+                foreach (LineVM line in Lines)
+                    line.Dispose();
+                Lines.Clear();
+                foreach (LineModel model in mainModel.BrabevexModel.Lines)
+                    Lines.Add(new LineVM(model, hybridOffset, this));
+            }
+            else
+            {
+                int index = Lines.ToList().FindIndex(l => l.Position == changed.Position);
+                if (index < 0)
+                    return;
+                LineVM old = Lines[index];
+                Lines[index] = new LineVM(changed, hybridOffset, this);
+                old.Dispose();
+            }
+            LinesSelectedIndex = selected;
+            foreach (HybridVM hybrid in Hybrids)
+                hybrid.UpdateModel(hybrid.Model);
+            CommandManager.InvalidateRequerySuggested();
+        }
+
+        private void RefreshHybrids()
+        {
+            foreach (HybridVM hybrid in Hybrids)
+                hybrid.Dispose();
+            Hybrids.Clear();
+            int displayOrder = 1;
+            foreach (HybridModel model in mainModel.BrabevexModel.Hybrids)
+                Hybrids.Add(new HybridVM(this, displayOrder++, model));
+            int selected = Hybrids.ToList().FindIndex(h => h.Model == mainModel.BrabevexModel.SelectedHybrid);
+            HybridsSelectedIndex = selected > -1 ? selected : Hybrids.Count > 0 ? 0 : -1;
+            SelectHybrid(HybridsSelectedIndex);
+        }
+
+        private void SelectHybrid(int index)
+        {
+            if (index < 0 || index >= Hybrids.Count)
+                return;
+            mainModel.BrabevexModel.SelectedHybrid = Hybrids[index].Model;
+            for (int i = 0; i < Hybrids.Count; i++)
+                Hybrids[i].IsSelected = i == index;
+        }
+
+        private void RefreshVoiceDevices()
+        {
+            foreach (LineVM line in Lines)
+            {
+                line.VsetAvailable = mainModel.BrabevexModel.VSet?.IsAvailable == true;
+                line.EvaluateButtonCanExecutes();
+            }
+            CommandManager.InvalidateRequerySuggested();
+        }
+
+        /// <summary>
+        /// Dials a number (from the directory) on the first idle line, on the desk's voice device.
+        /// </summary>
+        public void DialFromFreeLine(string number)
+        {
+            LineModel freeLine = mainModel.BrabevexModel.Lines.FirstOrDefault(l => l.State == LineModelState.Idle);
+            VoiceDevice device = UsbHeadsetMode ? (VoiceDevice)mainModel.BrabevexModel.USBHeadset : mainModel.BrabevexModel.VSet;
+            if (freeLine == null || device == null)
+            {
+                Log.General.WriteWarning("Cannot dial {0}: no free line or no voice device.", number);
+                return;
+            }
+            device.Dial(number, freeLine);
+        }
+
+        /// <summary>
+        /// The line buttons' enabling depends on the user mode, so they are asked again.
+        /// </summary>
+        public void UserModeButtonCheck()
+        {
+            CommandManager.InvalidateRequerySuggested();
+        }
+
+        #endregion
+
+        #region Call log, recordings and regional settings
+
+        public void CallLogSelectedIndexChanged(CallLogVM callLog)
+        {
+            SelectedCallLog = callLog;
+        }
+
+        /// <summary>
+        /// The recordings filed against the calls in the call log.
+        /// </summary>
+        public void ShowRecordingManager()
+        {
+            List<RecordingModel> recordings = CallLogList.CallLogsView.SourceCollection.Cast<CallLogVM>().SelectMany(c => c.Model.Recordings).ToList();
+            new RecordingManager(new AudioRecordingManagerVM(recordings, mainModel.Config.TwentyFourHourClock)).Show();
+        }
+
+        public void ShowRegionalSettings()
+        {
+            RegionalSettingsDialog?.Close();
+            RegionalSettingsDialog = new RegionalSettings(this);
+            RegionalSettingsDialog.Show();
+        }
+
+        #endregion
+
+        public override void Dispose()
+        {
+            foreach (LineVM line in Lines)
+                line.Dispose();
+            foreach (HybridVM hybrid in Hybrids)
+                hybrid.Dispose();
+            SettingsDialog?.Close();
+            RegionalSettingsDialog?.Close();
+            mainModel.Dispose();
+            base.Dispose();
+        }
+    }
     public class RecordingListVM : ViewModelBase
     {
         public List<RecordingVM> Recordings

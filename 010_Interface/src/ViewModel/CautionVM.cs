@@ -1,8 +1,6 @@
 using System.Collections.ObjectModel;
 using System.Windows;
-using Core.Common;
 using Core.Model;
-using Interface.Common;
 
 namespace Interface.ViewModel
 {
@@ -96,7 +94,7 @@ namespace Interface.ViewModel
         bool ret = true;
         if(_lineModel != null)
         {
-          ret = _lineModel.State != default(eLineState);
+          ret = _lineModel.State != default(LineModelState);
         }
         return ret;
       });

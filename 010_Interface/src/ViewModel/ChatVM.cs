@@ -1,8 +1,6 @@
 using System.Collections.ObjectModel;
 using System.Windows;
-using Core.Common;
 using Core.Model;
-using Interface.Common;
 
 namespace Interface.ViewModel
 {

@@ -183,7 +183,7 @@ namespace Interface.ViewModel
 
             // Only global systems may save studio-private entries. Elsewhere the private option is
             // hidden and the new entry is forced to be public.
-            if (mainVM.mainModel.BrabevexModel.SystemType == Core.Brabevex.BrabevexSystemType.Global)
+            if (mainVM.mainModel.BrabevexModel.SystemType == Core.Brabevex.BrabevexSystemType.Vx)
             {
                 ShowGlobalPrivate = true;
             }
@@ -341,7 +341,7 @@ namespace Interface.ViewModel
             WaitingForDirectories = true;
             SelectedIndex = -1;
             NewEntry = new DirectoryEntryVM();
-            NewEntry.IsPrivate = MainVM.mainModel.BrabevexModel.SystemType == Core.Brabevex.BrabevexSystemType.Global;
+            NewEntry.IsPrivate = MainVM.mainModel.BrabevexModel.SystemType == Core.Brabevex.BrabevexSystemType.Vx;
         }
 
         #endregion

@@ -143,9 +143,9 @@ namespace Interface.ViewModel
             // pointing at this view model.
             model.RecordingChanged += Model_RecordingChanged;
             Recording = model.Recording;
-            // Anything above RecordingState.Off counts as permission for manual recording, so this
-            // relies on Off sorting lowest in that enum.
-            AllowManualRecording = model.AllowRecording > RecordingState.Off;
+            // Anything above RecordingMode.None counts as permission for manual recording, so this
+            // relies on None sorting lowest in that enum.
+            AllowManualRecording = model.AllowRecording > RecordingMode.None;
         }
         /// <summary>
         /// Raised by the model, possibly off the UI thread; Invoke marshals the update because
@@ -165,7 +165,7 @@ namespace Interface.ViewModel
                 // Hold and drop are blocked while conference mode locks the lines and while there
                 // is no call. The command that is passed as the parameter also gets its button
                 // state set directly.
-                Boolean enabled = !ConferenceMode && Model.State != HybridModelState.Quiet;
+                Boolean enabled = !ConferenceMode && Model.State != HybridModelState.Idle;
                 var cmd = parameter2 as MvvmCommand;
                 if (cmd != null)
                     cmd.IsButtonEnabled = enabled;
@@ -175,7 +175,7 @@ namespace Interface.ViewModel
             HybridDropCommand = new MvvmCommand(
             (parameter) => { Model.DropAllLines(); },
             (parameter2) => {
-                Boolean enabled = !ConferenceMode && Model.State != HybridModelState.Quiet;
+                Boolean enabled = !ConferenceMode && Model.State != HybridModelState.Idle;
                 var cmd = parameter2 as MvvmCommand;
                 if (cmd != null)
                     cmd.IsButtonEnabled = enabled;
@@ -220,7 +220,7 @@ namespace Interface.ViewModel
             HybridShowDialPadCommand = new MvvmCommand((parameter) => {
                 // The pad only opens while the hybrid is quiet. Pressing again when it is already
                 // open always closes it, whatever the state.
-                DialPad.ShowDialPad = !DialPad.ShowDialPad && Model.State == HybridModelState.Quiet;
+                DialPad.ShowDialPad = !DialPad.ShowDialPad && Model.State == HybridModelState.Idle;
             }, null);
 
             // parameter is the dialled string passed in by the dial pad; a null parameter throws

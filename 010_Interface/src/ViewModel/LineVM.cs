@@ -366,7 +366,7 @@ namespace Interface.ViewModel
         private void SetupCommands()
         {
             // On an idle line this toggles the dial pad and marks the next dial for a hybrid. In
-            // any other state, a standby line is put on hold first and then taken on air on the
+            // any other state, an Active line is put on hold first and then taken on air on the
             // selected hybrid, in that order.
             AnswerOnAirCommand = new MvvmCommand(parameter =>
             {
@@ -381,7 +381,7 @@ namespace Interface.ViewModel
                 }
                 else
                 {
-                    if (Model.State == LineModelState.Standby)
+                    if (Model.State == LineModelState.Active)
                     {
                         Model.PlaceOnHold();
                     }
@@ -393,15 +393,15 @@ namespace Interface.ViewModel
             },
                 parameter2 =>
                 {
-                    // Queued and Idle lines are allowed in every mode. Waiting, OffHold and
-                    // Standby are refused in Talent mode. A locked line is never allowed.
+                    // Screened and Idle lines are allowed in every mode. RingingIn, Held and
+                    // Active are refused in Talent mode. A locked line is never allowed.
                     var isEnabled = false;
-                    // Allow transmission of a line that is in Wating (Talent Mode) or Standby
-                    if ((Model.State == LineModelState.Waiting && _mainAppVM.UserMode != Mode.Talent) ||
-                        (Model.State == LineModelState.OffHold && _mainAppVM.UserMode != Mode.Talent) ||
-                        Model.State == LineModelState.Queued ||
+                    // Allow transmission of a line that is ringing in, held (not Talent Mode) or Active
+                    if ((Model.State == LineModelState.RingingIn && _mainAppVM.UserMode != Mode.Talent) ||
+                        (Model.State == LineModelState.Held && _mainAppVM.UserMode != Mode.Talent) ||
+                        Model.State == LineModelState.Screened ||
                         Model.State == LineModelState.Idle ||
-                        (Model.State == LineModelState.Standby && _mainAppVM.UserMode != Mode.Talent))
+                        (Model.State == LineModelState.Active && _mainAppVM.UserMode != Mode.Talent))
                     {
                         if (!Model.Locked)
                         {
@@ -416,7 +416,7 @@ namespace Interface.ViewModel
                     return isEnabled;
                 });
 
-            // Waiting, OnAir and Queued lines can be held even when locked; Standby only when
+            // RingingIn, OnAir and Screened lines can be held even when locked; Active only when
             // unlocked. Every other state, Idle included, is refused.
             PlaceOnHoldCommand = new MvvmCommand(parameter =>
             {
@@ -428,8 +428,8 @@ namespace Interface.ViewModel
                     // Can be placed on hold if its on the bridge in some fashion
                     var isEnabled = false;
 
-                    // A locked line in standby cannot be placed on hold
-                    if (Model.State == LineModelState.Waiting || Model.State == LineModelState.OnAir || Model.State == LineModelState.Queued || (Model.State == LineModelState.Standby && !Model.Locked))
+                    // A locked Active line cannot be placed on hold
+                    if (Model.State == LineModelState.RingingIn || Model.State == LineModelState.OnAir || Model.State == LineModelState.Screened || (Model.State == LineModelState.Active && !Model.Locked))
                     {
                         isEnabled = Model.State != LineModelState.Idle;
                     }
@@ -439,7 +439,7 @@ namespace Interface.ViewModel
                     return isEnabled;
                 });
 
-            // Idle opens the pad to dial a number. Standby opens it in DTMF mode so each key sends
+            // Idle opens the pad to dial a number. Active opens it in DTMF mode so each key sends
             // a tone. The listed call states hand the line to the VSet. Any other state changes
             // nothing except the selected line.
             VsetCommand = new MvvmCommand(parameter =>
@@ -454,14 +454,14 @@ namespace Interface.ViewModel
                         DialPad.DTMF = false;
                         DialPad.ShowDialPad = !DialPad.ShowDialPad;
                         break;
-                    case LineModelState.Waiting:
-                    case LineModelState.OffHold:
+                    case LineModelState.RingingIn:
+                    case LineModelState.Held:
                     case LineModelState.OnAir:
-                    case LineModelState.Queued:
-                    case LineModelState.Connected:
+                    case LineModelState.Screened:
+                    case LineModelState.InUseElseWhere:
                         Model.VsetTakeLine();
                         break;
-                    case LineModelState.Standby:
+                    case LineModelState.Active:
                         DialPad.DTMF = true;
                         DialPad.ShowDialPad = !DialPad.ShowDialPad;
                         break;
@@ -480,14 +480,14 @@ namespace Interface.ViewModel
                         DialPad.DTMF = false;
                         DialPad.ShowDialPad = !DialPad.ShowDialPad;
                         break;
-                    case LineModelState.Waiting:
-                    case LineModelState.OffHold:
+                    case LineModelState.RingingIn:
+                    case LineModelState.Held:
                     case LineModelState.OnAir:
-                    case LineModelState.Queued:
-                    case LineModelState.Connected:
+                    case LineModelState.Screened:
+                    case LineModelState.InUseElseWhere:
                         Model.USBHHeadsetTakeLine();
                         break;
-                    case LineModelState.Standby:
+                    case LineModelState.Active:
                         DialPad.DTMF = true;
                         DialPad.ShowDialPad = !DialPad.ShowDialPad;
                         break;
@@ -549,7 +549,7 @@ namespace Interface.ViewModel
                     return enabled;
                 });
 
-            // Only Standby and Planned lines can be dropped. Unlike the other commands, no button
+            // Only Active and RingingOut lines can be dropped. Unlike the other commands, no button
             // state is pushed here.
             DropCommand = new MvvmCommand(parameter =>
             {
@@ -558,7 +558,7 @@ namespace Interface.ViewModel
                parameter2 =>
                {
                     // Can only drop if the line is already on the bridge
-                    var enabled = Model.State == LineModelState.Standby || Model.State == LineModelState.Planned;
+                    var enabled = Model.State == LineModelState.Active || Model.State == LineModelState.RingingOut;
                    return enabled;
                });
 
@@ -567,7 +567,7 @@ namespace Interface.ViewModel
             AnswerOnAirToFixedCommand = new MvvmCommand(parameter =>
             {
                 // When trying to go on air the line has to be selected (line is always selected for this logic)
-                if (Model.State == LineModelState.Standby)
+                if (Model.State == LineModelState.Active)
                 {
                     Model.PlaceOnHold();
                 }
@@ -579,11 +579,11 @@ namespace Interface.ViewModel
                 {
                     var isEnabled = false;
 
-                    // Allow transmission of a line that is in Wating (Talent Mode) or Standby
-                    if ((Model.State == LineModelState.Waiting && _mainAppVM.UserMode != Mode.Talent) ||
-                        (Model.State == LineModelState.OffHold && _mainAppVM.UserMode != Mode.Talent) ||
-                        Model.State == LineModelState.Queued ||
-                        (Model.State == LineModelState.Standby && _mainAppVM.UserMode != Mode.Talent))
+                    // Allow transmission of a line that is ringing in, held (not Talent Mode) or Active
+                    if ((Model.State == LineModelState.RingingIn && _mainAppVM.UserMode != Mode.Talent) ||
+                        (Model.State == LineModelState.Held && _mainAppVM.UserMode != Mode.Talent) ||
+                        Model.State == LineModelState.Screened ||
+                        (Model.State == LineModelState.Active && _mainAppVM.UserMode != Mode.Talent))
                     {
                         if (!Model.Locked)
                         {

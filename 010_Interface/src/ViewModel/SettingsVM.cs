@@ -1,7 +1,7 @@
 #region Assemblies
 
 using Core.Model;
-using VelroTo.Common.Log;
+using VelroTo.Common;
 using System;
 using System.Collections.Generic;
 using System.Windows;

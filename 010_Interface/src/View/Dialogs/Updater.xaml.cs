@@ -1,4 +1,3 @@
-using Core.Helper;
 using Core.Model;
 using Interface.ViewModel;
 using System.Windows;
