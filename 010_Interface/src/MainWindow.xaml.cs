@@ -35,7 +35,7 @@ namespace Interface
             }
             catch (Exception ex)
             {
-                Log.General.WriteError("FATAL - Main window crash", ex);
+                Log.General.WriteError("FATAL - Main window crash {0}", ex);
                 MessageBox.Show("Application must close. Please check log.", "Fatal error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
@@ -55,16 +55,18 @@ namespace Interface
                 new UpdaterComms();
 
                 // The show is only changed after the studio change succeeded. A failure of either
-                // closes the window.
+                // closes the window and ends loading, so DataContext stays unset.
                 if (!_mainVM.ChangeStudio())
                 {
                     MessageBox.Show("Brabevex unit is not responding to studio selection. Please try restarting the Brabevex unit.");
                     Close();
+                    return;
                 }
                 else if (!_mainVM.ChangeShow())
                 {
                     MessageBox.Show("Brabevex unit is not responding to show selection. Please try restarting the Brabevex unit.");
                     Close();
+                    return;
                 }
 
                 _mainVM.mainModel.RecordingCleanUp();
@@ -121,7 +123,7 @@ namespace Interface
 
         private void Dispatcher_UnhandledException(object sender, DispatcherUnhandledExceptionEventArgs e)
         {
-            Log.General.WriteError("FATAL - Application must close.", e.Exception);
+            Log.General.WriteError("FATAL - Application must close. {0}", e.Exception);
             MessageBox.Show("Application must close. Please check log.", "Fatal error", MessageBoxButton.OK, MessageBoxImage.Error);
             // Environment.Exit ends the process here rather than returning to the dispatcher.
             Environment.Exit(0);

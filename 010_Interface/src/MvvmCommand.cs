@@ -26,7 +26,15 @@ namespace Interface
         public static readonly DependencyProperty TagProperty =
             DependencyProperty.Register("Tag", typeof(object), typeof(MvvmCommand), new UIPropertyMetadata(null));
 
-        public event EventHandler CanExecuteChanged;
+        /// <summary>
+        /// Bound controls ask CanExecute again whenever WPF suggests a requery: after input, on a
+        /// focus change, or on CommandManager.InvalidateRequerySuggested.
+        /// </summary>
+        public event EventHandler CanExecuteChanged
+        {
+            add { CommandManager.RequerySuggested += value; }
+            remove { CommandManager.RequerySuggested -= value; }
+        }
 
         /// <summary>
         /// Defaults to false. The action constructor sets it to true; the parameterless constructor
@@ -144,8 +152,8 @@ namespace Interface
         #endregion  
 
         /// <summary>
-        /// Runs the predicate and clears IsPressed. Nothing here raises CanExecuteChanged, so bound
-        /// controls are not told to requery.
+        /// Runs the predicate and clears IsPressed. Bound controls requery through
+        /// CanExecuteChanged, not through this.
         /// </summary>
         public void EvaluateCanExecute()
         {

@@ -513,10 +513,12 @@ namespace Interface.ViewModel
             {
                 if (_dialForHybrid)
                 {
-                    // Dialling from PC (Hybrid)
-                    if (Model.HybridPosition < _mainAppVM.Hybrids.Count)
+                    // Dialling from PC (Hybrid): the line's own hybrid (positions count from 1, after
+                    // the offset, as in OnDeviceLetter), or the selected hybrid for a line on none
+                    var index = Model.HybridPosition > 0 ? Model.HybridPosition - 1 - _hybridOffset : _mainAppVM.HybridsSelectedIndex;
+                    if (index >= 0 && index < _mainAppVM.Hybrids.Count)
                     {
-                        var hybrid = _mainAppVM.Hybrids[Model.HybridPosition];
+                        var hybrid = _mainAppVM.Hybrids[index];
                         hybrid.Model.DialFromHybrid(parameter.ToString(), Model);
                     }
                     _dialForHybrid = false;

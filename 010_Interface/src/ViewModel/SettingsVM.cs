@@ -271,7 +271,7 @@ namespace Interface.ViewModel
                     // The model is written and saved only when at least one field differs from it.
                     if (soundchanged || _model.Chatname.CompareTo(Chatname) != 0 || _model.PhoneSystemIP.ToString().CompareTo(PhoneSystemIP) != 0 ||
                         _model.TwentyFourHourClock != SelectedClockFormat.StartsWith("24") || _model.LocalIPAddress.CompareTo(LocalIPAddress) != 0 ||
-                        _model.AutoRecord.CompareTo(autoRecordFlag) != 0)
+                        _model.AutoRecord.CompareTo(autoRecordFlag) != 0 || _model.RecordingFolder.CompareTo(RecordingLocation) != 0)
                     {
                         _model.SoundCardIn = SelectedSoundIn;
                         _model.SoundCardOut = SelectedSoundOut;
@@ -287,6 +287,7 @@ namespace Interface.ViewModel
                         _model.TwentyFourHourClock = SelectedClockFormat.StartsWith("24");
                         _model.LocalIPAddress = LocalIPAddress;
                         _model.AutoRecord = autoRecordFlag;
+                        _model.RecordingFolder = RecordingLocation;
                         _model.Save();
 
                         // The voice device is refreshed only when an input or output sound card

@@ -29,6 +29,7 @@ namespace Interface.View.Dialogs
         {
             InitializeComponent();
             RegionalDetails = new RegionalSettingsVM(appVM);
+            RegionalDetails.LoadSettings(appVM.mainModel.RegionalSettingsModel);
             // Bindings resolve against the view model itself, not against the RegionalDetails
             // property on this window.
             this.DataContext = RegionalDetails;
