@@ -90,8 +90,10 @@ namespace Interface.ViewModel
 		#region METHODS
 		private void CreateCommands()
 		{
+			// The picked time is written to the owner's property that TargetField names.
 			SetTime = new MvvmCommand((object p) =>
 			{
+				Owner.GetType().GetProperty(TargetField).SetValue(Owner, SelectedTime);
 			});
 
 			AlterTimeCommand = new MvvmCommand((object para) =>

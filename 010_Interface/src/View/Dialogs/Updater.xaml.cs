@@ -23,12 +23,18 @@ namespace Interface.View.Dialogs {
             this.DataContext = UpdateVM;
         }
 
+        /// <summary>
+        /// Install: the release is downloaded and handed to the updater program.
+        /// </summary>
         private void Button_Click(object sender, RoutedEventArgs e) {
-
+            UpdateVM.Install();
         }
 
+        /// <summary>
+        /// Later: the dialog closes and the program runs on.
+        /// </summary>
         private void Button_Click_1(object sender, RoutedEventArgs e) {
-
+            Close();
         }
     }
 }
