@@ -27,6 +27,9 @@ namespace Interface
             try
             {
                 _application = new Application();
+                // This Application is not App, so App.xaml's resources are never read: the icons
+                // and chat styles the converters look up are loaded here.
+                _application.Resources = (ResourceDictionary)Application.LoadComponent(new Uri("/Interface;component/Resources.xaml", UriKind.Relative));
                 // Both hooks log and exit. Whichever runs first ends the process, so the other is
                 // not reached.
                 _application.Dispatcher.UnhandledException += Dispatcher_UnhandledException;
