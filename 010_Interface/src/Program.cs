@@ -27,9 +27,6 @@ namespace Interface
             try
             {
                 _application = new Application();
-                // This Application is not App, so App.xaml's resources are never read: the icons
-                // and chat styles the converters look up are loaded here.
-                _application.Resources = (ResourceDictionary)Application.LoadComponent(new Uri("/Interface;component/Resources.xaml", UriKind.Relative));
                 // Both hooks log and exit. Whichever runs first ends the process, so the other is
                 // not reached.
                 _application.Dispatcher.UnhandledException += Dispatcher_UnhandledException;
@@ -59,6 +56,10 @@ namespace Interface
                     MessageBox.Show("XScreen is already running!", "XScreen 2");
                     return;
                 }
+
+                // This Application is not App, so App.xaml's resources are never read: the icons
+                // and chat styles the converters look up are loaded here.
+                _application.Resources = (ResourceDictionary)Application.LoadComponent(new Uri("/Interface;component/Resources.xaml", UriKind.Relative));
 
                 MainWindow mainWindow = new MainWindow();
                 // Shown only if LoadApp finished. A window that closed itself during loading is

@@ -267,7 +267,8 @@ namespace Interface.ViewModel
 
         /// <summary>
         /// A licence of Lite or less serves one desk in a studio: with others connected the client
-        /// limit dialog offers another phone system, another studio, or closing.
+        /// limit dialog offers another phone system (the program restarts on it), another studio
+        /// (whose show choice checks again), or closing. A choice not carried through asks again.
         /// </summary>
         private void CheckClientLimit()
         {
@@ -278,11 +279,14 @@ namespace Interface.ViewModel
             switch (dialog.Tag as int?)
             {
                 case 1:
-                    ChangePhoneSystem();
+                    if (AskPhoneSystem())
+                        RestartAppChanged?.Invoke(this, EventArgs.Empty);
+                    else
+                        CheckClientLimit();
                     break;
                 case 2:
-                    if (ChangeStudio())
-                        ChangeShow();
+                    if (!(ChangeStudio() && ChangeShow()))
+                        CheckClientLimit();
                     break;
                 default:
                     CloseApp();
