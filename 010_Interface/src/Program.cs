@@ -57,6 +57,10 @@ namespace Interface
                     return;
                 }
 
+                // This Application is not App, so App.xaml's resources are never read: the icons
+                // and chat styles the converters look up are loaded here.
+                _application.Resources = (ResourceDictionary)Application.LoadComponent(new Uri("/Interface;component/Resources.xaml", UriKind.Relative));
+
                 MainWindow mainWindow = new MainWindow();
                 // Shown only if LoadApp finished. A window that closed itself during loading is
                 // not shown.
