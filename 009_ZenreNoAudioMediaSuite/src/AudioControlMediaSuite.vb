@@ -682,7 +682,7 @@ Public Class AudioControlMediaSuite
                 Next
                 Me._Devices.Clear()
 
-                For Each Moh As AudioMOHMediaSuite In Me._Mohs.Values
+                For Each Moh As AudioMOH In Me._Mohs.Values
                     Moh.Dispose()
                 Next
                 Me._Mohs.Clear()

@@ -1,0 +1,202 @@
+Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports VelroTo.Common
+Imports ZenreNo.Audio
+Imports ZenreNo.Audio.MediaSuite
+
+''' <summary>The log, the audio control and the far ends that the back-end jobs are run against.</summary>
+Module JobPeers
+    ''' <summary>Starts the application log once, as the program does before any audio code runs.</summary>
+    Sub StartLog()
+        SyncLock GetType(JobPeers)
+            If Log.Instance Is Nothing Then
+                Dim folder As String = Path.Combine(Path.GetTempPath(), "ZenreNoAudioMediaSuiteTests")
+                Directory.CreateDirectory(folder)
+                Log.CreateInstance(folder, "Tests ", 1)
+            End If
+        End SyncLock
+    End Sub
+
+    ''' <summary>An audio control on loopback with RTP ports from the given range (PCMU, 20 ms packets, no ASIO).</summary>
+    Function NewControl(ByVal lowPort As Integer) As AudioControlMediaSuite
+        StartLog()
+        Return New AudioControlMediaSuite(lowPort, lowPort + 98, RTPAVPProfile.PCMU, 20, IPAddress.Loopback, TimeSpan.FromMilliseconds(200),
+                                          TimeSpan.FromMilliseconds(40), TimeSpan.FromMilliseconds(20), 10, TimeSpan.FromMilliseconds(40), Nothing, 0, False)
+    End Function
+
+    ''' <summary>The SDP a far end offers: one G.711 codec (0 PCMU or 8 PCMA) on a loopback port.</summary>
+    Function FarEndSdp(ByVal port As Integer, Optional ByVal payload As Integer = 0) As String
+        Return String.Format("v=0{0}o=peer 1 1 IN IP4 127.0.0.1{0}s=-{0}c=IN IP4 127.0.0.1{0}t=0 0{0}m=audio {1} RTP/AVP {2}{0}a=rtpmap:{2} {3}/8000{0}",
+                             vbCrLf, port, payload, If(payload = 8, "PCMA", "PCMU"))
+    End Function
+
+    ''' <summary>Waits up to ten seconds for the condition.</summary>
+    Sub WaitUntil(ByVal condition As Func(Of Boolean), ByVal what As String)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        While Not condition()
+            If watch.Elapsed.TotalSeconds > 10 Then Throw New TimeoutException(what)
+            Thread.Sleep(20)
+        End While
+    End Sub
+
+    ''' <summary>Zero crossings per second of 16-bit samples at the rate: about twice a tone's frequency.</summary>
+    Function Crossings(ByVal samples As Short(), ByVal rate As Integer) As Double
+        Dim count As Integer = 0
+        For i As Integer = 1 To samples.Length - 1
+            If (samples(i - 1) < 0) <> (samples(i) < 0) Then count += 1
+        Next
+        Return count * rate / samples.Length
+    End Function
+End Module
+
+''' <summary>A call as the program hands it to the back end: its guid, local RTP endpoint and the far end's SDP.</summary>
+Public Class JobCall
+    Implements ISession
+
+    Private ReadOnly _Guid As Guid = Guid.NewGuid()
+    Private ReadOnly _Remote As String
+
+    Public Sub New(ByVal localEndpoint As IPEndPoint, ByVal remoteSdp As String)
+        LocalAudioEndpoint = localEndpoint
+        _Remote = remoteSdp
+    End Sub
+
+    Public Event SessionEnded As EventHandler Implements ISession.SessionEnded
+    Public Event SessionUnheld As EventHandler Implements ISession.SessionUnheld
+    Public Event SessionCancelled As EventHandler Implements ISession.SessionCancelled
+
+    ''' <summary>The far end hangs up.</summary>
+    Public Sub EndCall()
+        RaiseEvent SessionEnded(Me, EventArgs.Empty)
+    End Sub
+
+    Public ReadOnly Property PhonecallSessionGuid As Guid Implements ISession.PhonecallSessionGuid
+        Get
+            Return _Guid
+        End Get
+    End Property
+    Public ReadOnly Property PhonecallRecordGuid As Guid Implements ISession.PhonecallRecordGuid
+        Get
+            Return _Guid
+        End Get
+    End Property
+    Public ReadOnly Property LocalAudioDetails As String Implements ISession.LocalAudioDetails
+        Get
+            Return Nothing
+        End Get
+    End Property
+    Public ReadOnly Property RemoteAudioDetails As String Implements ISession.RemoteAudioDetails
+        Get
+            Return _Remote
+        End Get
+    End Property
+    Public Property LocalAudioEndpoint As IPEndPoint Implements ISession.LocalAudioEndpoint
+    Public ReadOnly Property Jitter As TimeSpan Implements ISession.Jitter
+        Get
+            Return TimeSpan.FromMilliseconds(20)
+        End Get
+    End Property
+    Public ReadOnly Property Received As Boolean Implements ISession.Received
+        Get
+            Return True
+        End Get
+    End Property
+End Class
+
+''' <summary>The far end's RTP port: keeps each packet that arrives (12-byte header, no CSRCs).</summary>
+Public Class RtpSink
+    Implements IDisposable
+
+    Private ReadOnly _Socket As UdpClient
+    Public ReadOnly Packets As New ConcurrentQueue(Of Byte())
+
+    Public Sub New(ByVal port As Integer)
+        _Socket = New UdpClient(New IPEndPoint(IPAddress.Loopback, port))
+        Dim receiver As New Thread(Sub()
+                                       Try
+                                           While True
+                                               Dim from As IPEndPoint = Nothing
+                                               Packets.Enqueue(_Socket.Receive(from))
+                                           End While
+                                       Catch ex As Exception
+                                       End Try
+                                   End Sub) With {.IsBackground = True}
+        receiver.Start()
+    End Sub
+
+    ''' <summary>Drops what has arrived so far.</summary>
+    Public Sub Clear()
+        Dim packet As Byte() = Nothing
+        While Packets.TryDequeue(packet)
+        End While
+    End Sub
+
+    ''' <summary>The G.711 payloads that have arrived, decoded to 16-bit samples (payload type 8 A-law, else u-law).</summary>
+    Public Function Samples() As Short()
+        Return Packets.ToArray().SelectMany(Function(p) p.Skip(12).Select(Function(b) If((p(1) And 127) = 8, NAudio.Codecs.ALawDecoder.ALawToLinearSample(b), NAudio.Codecs.MuLawDecoder.MuLawToLinearSample(b)))).ToArray()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Socket.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' A Livewire source: RTP (payload 96) of 24-bit big-endian stereo at 48 kHz, 5 ms a packet, sent
+''' to a channel's multicast group on port 5004 over loopback; one tone on each channel.
+''' </summary>
+Public Class LivewireFeed
+    Implements IDisposable
+
+    Private _Running As Boolean = True
+    Private ReadOnly _Thread As Thread
+
+    Shared Sub New()
+        ' Multicast for the Livewire ranges goes over loopback (this sets the route; needs root).
+        Using route As Process = Process.Start(New ProcessStartInfo("ip", "route replace 239.192.0.0/15 dev lo") With {.UseShellExecute = False})
+            route.WaitForExit()
+        End Using
+    End Sub
+
+    Public Sub New(ByVal group As IPAddress, ByVal leftHz As Double, ByVal rightHz As Double)
+        _Thread = New Thread(Sub() Send(group, leftHz, rightHz)) With {.IsBackground = True}
+        _Thread.Start()
+    End Sub
+
+    Private Sub Send(ByVal group As IPAddress, ByVal leftHz As Double, ByVal rightHz As Double)
+        Using socket As New UdpClient()
+            Dim clock As Stopwatch = Stopwatch.StartNew()
+            Dim sequence As Integer = 0
+            While _Running
+                Dim packet(12 + 240 * 6 - 1) As Byte
+                packet(0) = &H80
+                packet(1) = 96
+                packet(2) = CByte((sequence >> 8) And 255)
+                packet(3) = CByte(sequence And 255)
+                Array.Copy(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(sequence * 240)), 0, packet, 4, 4)
+                packet(11) = 7
+                For frame As Integer = 0 To 239
+                    Dim n As Long = CLng(sequence) * 240 + frame
+                    For channel As Integer = 0 To 1
+                        Dim value As Integer = CInt(4000000 * Math.Sin(2 * Math.PI * If(channel = 0, leftHz, rightHz) * n / 48000))
+                        Dim at As Integer = 12 + frame * 6 + channel * 3
+                        packet(at) = CByte((value >> 16) And 255)
+                        packet(at + 1) = CByte((value >> 8) And 255)
+                        packet(at + 2) = CByte(value And 255)
+                    Next
+                Next
+                socket.Send(packet, packet.Length, New IPEndPoint(group, 5004))
+                sequence += 1
+                Dim due As Double = sequence * 5 - clock.Elapsed.TotalMilliseconds
+                If due >= 1 Then Thread.Sleep(CInt(due))
+            End While
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _Running = False
+        _Thread.Join()
+    End Sub
+End Class
