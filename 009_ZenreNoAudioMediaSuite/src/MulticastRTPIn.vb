@@ -20,7 +20,9 @@ Class MulticastRTPIn2
     Public Delegate Sub RTPReceived(ByVal source As System.Net.IPEndPoint, ByVal destination As System.Net.IPEndPoint, ByVal packet As StreamCoders.Network.RTPPacket)
 
     Public Sub New(ByVal localIP As System.Net.IPAddress, ByVal remoteIP As System.Net.IPAddress, ByVal callback As RTPReceived)
-        _LocalEP = New Net.IPEndPoint(localIP, LIVEWIREPORT)
+        ' Linux gives a socket bound to an interface address no multicast, and one bound to the
+        ' wildcard every group joined on the port; bound to its group, it gets that group alone.
+        _LocalEP = New Net.IPEndPoint(If(Environment.OSVersion.Platform = PlatformID.Unix, remoteIP, localIP), LIVEWIREPORT)
         _RemoteEP = New Net.IPEndPoint(remoteIP, LIVEWIREPORT)
 
         _MulticastUdp = New System.Net.Sockets.UdpClient

@@ -28,4 +28,42 @@ Public Class LivewireTests
             Assert.Empty(sink.Packets)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub HybridChannelsRecordToOneStereoFile()
+        RecordsStudioLeftAndCallerRight(Function(control, parameters, folder) control.CreateLWRecordDevice("A"c, "1", parameters, folder), 7101, False)
+    End Sub
+
+    <Fact>
+    Public Sub HybridChannelsRecordToOneStereoFileThroughOneSocketEach()
+        RecordsStudioLeftAndCallerRight(Function(control, parameters, folder) control.CreateLWRecordDevice2("M"c, "2", parameters, folder, IPAddress.Loopback), 7201, True)
+    End Sub
+
+    ''' <summary>A call on a hybrid's two channels for a while, then the recording that its end reports.</summary>
+    Private Shared Sub RecordsStudioLeftAndCallerRight(ByVal create As Func(Of AudioControlMediaSuite, DeviceParameters, String, AudioRecordLWDevice), ByVal studio As Integer, ByVal manual As Boolean)
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "LivewireTests", Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Using control As AudioControlMediaSuite = NewControl(32400),
+              studioFeed As New LivewireFeed(AudioRecordLWDeviceMediaSuite.GetLivewireIp(studio), 500, 500),
+              callerFeed As New LivewireFeed(AudioRecordLWDeviceMediaSuite.GetLivewireIp(studio + 1), 2000, 2000)
+            Dim recorded As RecordingAvailableEventArgs = Nothing
+            Dim device As AudioRecordLWDevice = create(control, New DeviceParameters With {.WaveIn = "LIVEWIRE", .WaveInChannel = studio, .WaveOutChannel = studio + 1}, folder)
+            AddHandler device.RecordingAvailable, Sub(s, e) recorded = e
+            Dim onAir As New JobCall(New IPEndPoint(IPAddress.Loopback, 32498), FarEndSdp(32498))
+            device.StartAudio(onAir)
+            If manual Then device.StartRecordingManual()
+            Thread.Sleep(1500)
+            device.StopAudio(onAir.PhonecallSessionGuid)
+
+            Assert.NotNull(recorded)
+            Assert.Equal(onAir.PhonecallRecordGuid, recorded.TouchedCalls(onAir.PhonecallSessionGuid))
+            Assert.Equal({24, 48000, 2}, {recorded.BitRate, recorded.SampleRate, recorded.Channels})
+            ' 24-bit little-endian frames: studio left, caller right (after the start, which may be silent).
+            Dim data As Byte() = File.ReadAllBytes(Path.Combine(folder, recorded.RecordingGuid.ToString() & ".pcm")).Skip(6 * 14400).ToArray()
+            Assert.InRange(data.Length / 6 / 48000, 0.3, 1.3)
+            Dim channel = Function(c As Integer) Enumerable.Range(0, data.Length \ 6).Select(Function(f) CShort(data(f * 6 + c * 3 + 2) * 256 + data(f * 6 + c * 3 + 1) - If(data(f * 6 + c * 3 + 2) > 127, 65536, 0))).ToArray()
+            Assert.InRange(Crossings(channel(0), 48000), 950, 1050)
+            Assert.InRange(Crossings(channel(1), 48000), 3900, 4100)
+        End Using
+    End Sub
 End Class
