@@ -669,7 +669,7 @@ Public Class AudioControlMediaSuite
 
 
     Public Overrides Function CreateAudioFileStream(ByVal name As String, ByVal supportedCodecs As System.Collections.Generic.List(Of ZenreNo.Audio.CodecDefinition.Codecs)) As ZenreNo.Audio.AudioStreamfile
-        Return Nothing
+        Return New AudioStreamFileMediaSuite(Me, supportedCodecs)
     End Function
 
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)

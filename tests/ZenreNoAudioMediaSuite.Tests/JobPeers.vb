@@ -41,6 +41,18 @@ Module JobPeers
         End While
     End Sub
 
+    ''' <summary>
+    ''' demoAudio.dat beside the program, where the demo and the diagnostics read it
+    ''' (Application.StartupPath). Under the test runner the program is the SDK's test host, so the
+    ''' file that the build put beside the tests is copied there.
+    ''' </summary>
+    Function DemoFileBesideProgram() As String
+        Dim shipped As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "demoAudio.dat")
+        Dim besideProgram As String = Path.Combine(Windows.Forms.Application.StartupPath, "demoAudio.dat")
+        If Not File.Exists(besideProgram) OrElse Not File.ReadAllBytes(besideProgram).SequenceEqual(File.ReadAllBytes(shipped)) Then File.Copy(shipped, besideProgram, True)
+        Return besideProgram
+    End Function
+
     ''' <summary>Zero crossings per second of 16-bit samples at the rate: about twice a tone's frequency.</summary>
     Function Crossings(ByVal samples As Short(), ByVal rate As Integer) As Double
         Dim count As Integer = 0
