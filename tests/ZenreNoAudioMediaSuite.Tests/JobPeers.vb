@@ -53,6 +53,14 @@ Module JobPeers
         Return besideProgram
     End Function
 
+    ''' <summary>sipp running one call of the scenario on the port; it calls the callee port when one is given.</summary>
+    Function SippPeer(ByVal scenario As String, ByVal port As Integer, Optional ByVal callee As Integer = 0) As Peer
+        Dim scenarioFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "scenarios", scenario)
+        Dim remote As String = If(callee > 0, "127.0.0.1:" & callee & " ", "")
+        Return New Peer("/bin/sh", String.Format("-c ""exec /usr/bin/sipp {0}-sf {1} -i 127.0.0.1 -p {2} -m 1 -s Demo -nostdin -timeout 30s > /dev/null""",
+                                                 remote, scenarioFile, port)).WaitForUdp(port)
+    End Function
+
     ''' <summary>Zero crossings per second of 16-bit samples at the rate: about twice a tone's frequency.</summary>
     Function Crossings(ByVal samples As Short(), ByVal rate As Integer) As Double
         Dim count As Integer = 0
