@@ -126,8 +126,9 @@ Friend Class MOHStream
 
                         ' Chunk size in bytes is rate * packet time * 2 bytes per 16-bit
                         ' sample. For example, 8000 Hz with 20 ms packets gives 8000 * 0.02 *
-                        ' 2 = 320. The first call's packet time sets the chunk for every call.
-                        data = _WaveInBuffer.GetData(CInt(_WaveIn.SampleRate * rtpOuts(0).Encoder.PacketSize.TotalSeconds * 2))
+                        ' 2 = 320. The first call's packet time sets the chunk for every call;
+                        ' with none left (the last is removed before the stream stops) none is taken.
+                        If rtpOuts.Length > 0 Then data = _WaveInBuffer.GetData(CInt(_WaveIn.SampleRate * rtpOuts(0).Encoder.PacketSize.TotalSeconds * 2))
 
                         If data IsNot Nothing Then
                             ' Holding the lock while sending makes AddCall and RemoveCall wait

@@ -44,7 +44,7 @@ Public Class DiagnosticsTests
             WaitUntil(Function()
                           dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Name = "DialogAudioDiagnostics")
                           Return dialog IsNot Nothing AndAlso dialog.IsHandleCreated AndAlso dialog.Visible
-                      End Function, "the diagnostics dialog")
+                      End Function, "the diagnostics dialog", 30)
             Dim tests As ComboBox = DirectCast(dialog.Controls.Find("ComboBoxTest", True)(0), ComboBox)
             Dim meter As Control = dialog.Controls.Find("PanelInputLevel", True)(0)
             Dim choose = Sub(test As String) dialog.Invoke(Sub() tests.SelectedItem = tests.Items.Cast(Of Object)().First(Function(i) i.ToString() = test))

@@ -32,11 +32,11 @@ Module JobPeers
                              vbCrLf, port, payload, If(payload = 8, "PCMA", "PCMU"))
     End Function
 
-    ''' <summary>Waits up to ten seconds for the condition.</summary>
-    Sub WaitUntil(ByVal condition As Func(Of Boolean), ByVal what As String)
+    ''' <summary>Waits for the condition, ten seconds unless told.</summary>
+    Sub WaitUntil(ByVal condition As Func(Of Boolean), ByVal what As String, Optional ByVal seconds As Integer = 10)
         Dim watch As Stopwatch = Stopwatch.StartNew()
         While Not condition()
-            If watch.Elapsed.TotalSeconds > 10 Then Throw New TimeoutException(what)
+            If watch.Elapsed.TotalSeconds > seconds Then Throw New TimeoutException(what)
             Thread.Sleep(20)
         End While
     End Sub

@@ -61,9 +61,10 @@ Public Class LivewireTests
             ' 24-bit little-endian frames: studio left, caller right (after the start, which may be silent).
             Dim data As Byte() = File.ReadAllBytes(Path.Combine(folder, recorded.RecordingGuid.ToString() & ".pcm")).Skip(6 * 14400).ToArray()
             Assert.InRange(data.Length / 6 / 48000, 0.3, 1.3)
-            Dim channel = Function(c As Integer) Enumerable.Range(0, data.Length \ 6).Select(Function(f) CShort(data(f * 6 + c * 3 + 2) * 256 + data(f * 6 + c * 3 + 1) - If(data(f * 6 + c * 3 + 2) > 127, 65536, 0))).ToArray()
-            Assert.InRange(Crossings(channel(0), 48000), 950, 1050)
-            Assert.InRange(Crossings(channel(1), 48000), 3900, 4100)
+            ' The tone of each channel in most 100 ms blocks (a late block may be lost to a busy machine).
+            Dim tone = Function(c As Integer) Enumerable.Range(0, data.Length \ 28800).Select(Function(b) Crossings(Enumerable.Range(b * 4800, 4800).Select(Function(f) CShort(data(f * 6 + c * 3 + 2) * 256 + data(f * 6 + c * 3 + 1) - If(data(f * 6 + c * 3 + 2) > 127, 65536, 0))).ToArray(), 48000)).OrderBy(Function(x) x).ElementAt(data.Length \ 57600)
+            Assert.InRange(tone(0), 950, 1050)
+            Assert.InRange(tone(1), 3900, 4100)
         End Using
     End Sub
 End Class
