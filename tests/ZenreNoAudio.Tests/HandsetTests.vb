@@ -5,7 +5,7 @@ Imports ZenreNo.Audio
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>A SIP phone (sipp on 127.0.0.1:5061) as the studio's handset, through 003's SIP client on port 5060.</summary>
+''' <summary>A SIP phone (sipp on 127.0.0.1:32990) as the studio's handset, through 003's SIP client on port 5060.</summary>
 Public Class HandsetTests
     <Fact>
     Public Sub PhoneRegistersIsCalledDialsAndHangsUp()
@@ -25,17 +25,17 @@ Public Class HandsetTests
             AddHandler handset.HangUp, Sub(s, e) hungUp.Add(e.SessionGuid)
             AddHandler handset.Dial, Sub(s, e) dialled.Add(e.Number)
             Try
-                Using phone As Peer = SippPeer("phone_register.xml", 5061, 5060)
+                Using phone As Peer = SippPeer("phone_register.xml", 32990, 5060)
                     Assert.Equal(0, phone.ExitCode())
                 End Using
                 Assert.True(handset.Available)
                 Dim saved As String = File.ReadAllText(ini)
                 Assert.Contains("registeredAddress=127.0.0.1", saved)
-                Assert.Contains("registeredPort=5061", saved)
+                Assert.Contains("registeredPort=32990", saved)
 
                 ' A call for the handset rings the phone, which picks up and later hangs up.
                 Dim first As New JobCall(New IPEndPoint(IPAddress.Loopback, 32906), FarEndSdp(32902, 8))
-                Using phone As Peer = SippPeer("phone_rings.xml", 5061)
+                Using phone As Peer = SippPeer("phone_rings.xml", 32990)
                     handset.StartAudio(first)
                     Assert.Equal(0, phone.ExitCode())
                 End Using
@@ -43,7 +43,7 @@ Public Class HandsetTests
                 handset.StopAudio(first.PhonecallSessionGuid)
 
                 ' The phone dials a number; the program puts the call through, then hangs up.
-                Using phone As Peer = SippPeer("phone_dials.xml", 5061, 5060)
+                Using phone As Peer = SippPeer("phone_dials.xml", 32990, 5060)
                     WaitUntil(Function() dialled.Count > 0, "the number dialled")
                     Assert.Equal("5551234", dialled(0))
                     Dim second As New JobCall(New IPEndPoint(IPAddress.Loopback, 32908), FarEndSdp(32904, 8))
