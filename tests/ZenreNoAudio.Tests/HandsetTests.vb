@@ -15,7 +15,7 @@ Public Class HandsetTests
         File.WriteAllLines(ini, {"[handset]", "username=handset"})
         Using control As AudioControlMediaSuite = NewControl(32900)
             Dim sip As New SIPClient(5060)
-            Dim handset As New AudioDeviceHandset(sip, control, IPAddress.Loopback, ini, New List(Of CodecDefinition.Codecs) From {CodecDefinition.Codecs.G711aLaw, CodecDefinition.Codecs.G711uLaw})
+            Dim handset As New AudioDeviceHandset(sip, control, IPAddress.Loopback, ini, G711)
             ' The program hands the SIP client's events to the handset.
             AddHandler sip.RegisterRequest, Sub(s, e) handset.OnRegisterRequest(e)
             AddHandler sip.Offering, Sub(s, e) handset.OnOffering(e)

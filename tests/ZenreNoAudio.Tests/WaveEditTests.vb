@@ -57,9 +57,8 @@ Public Class WaveEditTests
                                                Return saveAs IsNot Nothing
                                            End Function), "the save dialog")
         dialog.Invoke(Sub()
-                          Dim all As Func(Of Control, IEnumerable(Of Control)) = Function(c) c.Controls.Cast(Of Control)().SelectMany(Function(k) {k}.Concat(all(k)))
-                          all(saveAs).OfType(Of ComboBox)().First(Function(c) c.Text = "phonecall.wav").Text = exported
-                          all(saveAs).OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
+                          saveAs.Controls.OfType(Of ComboBox)().First(Function(c) c.Text = "phonecall.wav").Text = exported
+                          saveAs.Controls.OfType(Of Button)().First(Function(b) b.Text = "Save").PerformClick()
                       End Sub)
         WaitUntil(Function() dialog.Invoke(Function() Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Visible AndAlso f IsNot dialog)), "the export finished")
         dialog.Invoke(Sub() tool("ToolStripButtonClose").PerformClick())

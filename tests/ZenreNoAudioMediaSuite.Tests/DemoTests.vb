@@ -15,7 +15,7 @@ Public Class DemoTests
                 Assert.InRange(Crossings(heard.Samples().Skip(800).Take(4000).ToArray(), 8000), 850, 910)
                 Assert.Equal(0, caller.ExitCode())
             End Using
-            AssertQuiet(heard)
+            Assert.True(heard.Quiet())
 
             ' The demo calls out; the peer answers, listens and hangs up.
             Using callee As Peer = SippPeer("demo_callee.xml", 5061)
@@ -23,15 +23,7 @@ Public Class DemoTests
                 WaitUntil(Function() called.Packets.Count >= 25, "the demo's sound at the called peer")
                 Assert.Equal(0, callee.ExitCode())
             End Using
-            AssertQuiet(called)
+            Assert.True(called.Quiet())
         End Using
-    End Sub
-
-    ''' <summary>The sound stops once the call has been hung up.</summary>
-    Private Shared Sub AssertQuiet(ByVal sink As RtpSink)
-        Thread.Sleep(100)
-        sink.Clear()
-        Thread.Sleep(300)
-        Assert.Empty(sink.Packets)
     End Sub
 End Class

@@ -62,8 +62,9 @@ Public Class DiagnosticsTests
             WaitUntil(Function() lit() = 0, "the meter down with a silent input")
 
             WaveOutput.TakePlayed(device.WaveOut)
+            Dim before As Long = WaveOutput.PlayedBytes(device.WaveOut)
             choose("Device 1 output")
-            WaitUntil(Function() WaveOutput.PlayedBytes(device.WaveOut) > 96000, "the tone played")
+            WaitUntil(Function() WaveOutput.PlayedBytes(device.WaveOut) > before + 96000, "the tone played")
             Dim played As Byte() = WaveOutput.TakePlayed(device.WaveOut)
             Dim samples As Short() = Enumerable.Range(0, played.Length \ 2).Select(Function(i) BitConverter.ToInt16(played, 2 * i)).ToArray()
             Assert.InRange(Crossings(samples.Skip(4800).Take(24000).ToArray(), 48000), 860, 900)

@@ -11,7 +11,7 @@ Public Class FileStreamTests
         ' The one-second 440 Hz sound that ships beside the program.
         Dim file As String = DemoFileBesideProgram()
         Using control As AudioControlMediaSuite = NewControl(32500), sink As New RtpSink(32600)
-            Dim announcement As AudioStreamfile = control.CreateAudioFileStream("Announcement", New List(Of CodecDefinition.Codecs) From {CodecDefinition.Codecs.G711uLaw})
+            Dim announcement As AudioStreamfile = control.CreateAudioFileStream("Announcement", G711)
             Dim onAir As New JobCall(New IPEndPoint(IPAddress.Loopback, control.RtpPorts.GetPort("file")), FarEndSdp(32600))
 
             announcement.StartAudio(file, False, onAir)
@@ -25,10 +25,7 @@ Public Class FileStreamTests
             announcement.StartAudio(file, True, onAir)
             WaitUntil(Function() sink.Packets.Count >= 75, "the file played again")
             announcement.StopAudio()
-            Thread.Sleep(100)
-            sink.Clear()
-            Thread.Sleep(300)
-            Assert.Empty(sink.Packets)
+            Assert.True(sink.Quiet())
         End Using
     End Sub
 End Class

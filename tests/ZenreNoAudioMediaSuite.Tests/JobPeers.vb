@@ -19,6 +19,9 @@ Module JobPeers
         End SyncLock
     End Sub
 
+    ''' <summary>The codecs the jobs are given: G.711 u-law and A-law.</summary>
+    Public ReadOnly G711 As New List(Of CodecDefinition.Codecs) From {CodecDefinition.Codecs.G711uLaw, CodecDefinition.Codecs.G711aLaw}
+
     ''' <summary>An audio control on loopback with RTP ports from the given range (PCMU, 20 ms packets, no ASIO).</summary>
     Function NewControl(ByVal lowPort As Integer) As AudioControlMediaSuite
         StartLog()
@@ -41,11 +44,7 @@ Module JobPeers
         End While
     End Sub
 
-    ''' <summary>
-    ''' demoAudio.dat beside the program, where the demo and the diagnostics read it
-    ''' (Application.StartupPath). Under the test runner the program is the SDK's test host, so the
-    ''' file that the build put beside the tests is copied there.
-    ''' </summary>
+    ''' <summary>demoAudio.dat beside the program (Application.StartupPath): under the test runner, the SDK's test host.</summary>
     Function DemoFileBesideProgram() As String
         Dim shipped As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "demoAudio.dat")
         Dim besideProgram As String = Path.Combine(Windows.Forms.Application.StartupPath, "demoAudio.dat")
@@ -75,12 +74,10 @@ End Module
 Public Class JobCall
     Implements ISession
 
-    Private ReadOnly _Guid As Guid = Guid.NewGuid()
-    Private ReadOnly _Remote As String
-
     Public Sub New(ByVal localEndpoint As IPEndPoint, ByVal remoteSdp As String)
         LocalAudioEndpoint = localEndpoint
-        _Remote = remoteSdp
+        RemoteAudioDetails = remoteSdp
+        PhonecallRecordGuid = PhonecallSessionGuid
     End Sub
 
     Public Event SessionEnded As EventHandler Implements ISession.SessionEnded
@@ -92,37 +89,13 @@ Public Class JobCall
         RaiseEvent SessionEnded(Me, EventArgs.Empty)
     End Sub
 
-    Public ReadOnly Property PhonecallSessionGuid As Guid Implements ISession.PhonecallSessionGuid
-        Get
-            Return _Guid
-        End Get
-    End Property
+    Public ReadOnly Property PhonecallSessionGuid As Guid = Guid.NewGuid() Implements ISession.PhonecallSessionGuid
     Public ReadOnly Property PhonecallRecordGuid As Guid Implements ISession.PhonecallRecordGuid
-        Get
-            Return _Guid
-        End Get
-    End Property
     Public ReadOnly Property LocalAudioDetails As String Implements ISession.LocalAudioDetails
-        Get
-            Return Nothing
-        End Get
-    End Property
     Public ReadOnly Property RemoteAudioDetails As String Implements ISession.RemoteAudioDetails
-        Get
-            Return _Remote
-        End Get
-    End Property
     Public Property LocalAudioEndpoint As IPEndPoint Implements ISession.LocalAudioEndpoint
-    Public ReadOnly Property Jitter As TimeSpan Implements ISession.Jitter
-        Get
-            Return TimeSpan.FromMilliseconds(20)
-        End Get
-    End Property
-    Public ReadOnly Property Received As Boolean Implements ISession.Received
-        Get
-            Return True
-        End Get
-    End Property
+    Public ReadOnly Property Jitter As TimeSpan = TimeSpan.FromMilliseconds(20) Implements ISession.Jitter
+    Public ReadOnly Property Received As Boolean = True Implements ISession.Received
 End Class
 
 ''' <summary>The far end's RTP port: keeps each packet that arrives (12-byte header, no CSRCs).</summary>
@@ -152,6 +125,14 @@ Public Class RtpSink
         While Packets.TryDequeue(packet)
         End While
     End Sub
+
+    ''' <summary>True when nothing more arrives once what is under way has come in.</summary>
+    Public Function Quiet() As Boolean
+        Thread.Sleep(100)
+        Clear()
+        Thread.Sleep(300)
+        Return Packets.IsEmpty
+    End Function
 
     ''' <summary>The G.711 payloads that have arrived, decoded to 16-bit samples (payload type 8 A-law, else u-law).</summary>
     Public Function Samples() As Short()
@@ -197,15 +178,9 @@ Public Class LivewireFeed
                 packet(3) = CByte(sequence And 255)
                 Array.Copy(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(sequence * 240)), 0, packet, 4, 4)
                 packet(11) = 7
-                For frame As Integer = 0 To 239
-                    Dim n As Long = CLng(sequence) * 240 + frame
-                    For channel As Integer = 0 To 1
-                        Dim value As Integer = CInt(4000000 * Math.Sin(2 * Math.PI * If(channel = 0, leftHz, rightHz) * n / 48000))
-                        Dim at As Integer = 12 + frame * 6 + channel * 3
-                        packet(at) = CByte((value >> 16) And 255)
-                        packet(at + 1) = CByte((value >> 8) And 255)
-                        packet(at + 2) = CByte(value And 255)
-                    Next
+                For i As Integer = 0 To 479
+                    Dim value As Integer = CInt(4000000 * Math.Sin(2 * Math.PI * If(i Mod 2 = 0, leftHz, rightHz) * (sequence * 240.0 + i \ 2) / 48000))
+                    Array.Copy(BitConverter.GetBytes(IPAddress.HostToNetworkOrder(value)), 1, packet, 12 + 3 * i, 3)
                 Next
                 socket.Send(packet, packet.Length, New IPEndPoint(group, 5004))
                 sequence += 1

@@ -12,7 +12,7 @@ Public Class LivewireTests
         Using sink As New RtpSink(32300), feed As New LivewireFeed(AudioRecordLWDeviceMediaSuite.GetLivewireIp(7001), 1000, 3000)
             Dim parameters As New MohParameters With {.WaveInChannel = 7001, .JitterPrefetch = 40, .JitterMax = 200, .Buffer = 288000,
                                                       .BufferPrefetch = 60, .BufferMax = 1000, .BufferTruncate = 500}
-            Dim moh As AudioMOH = control.CreateAudioLWMOH("Studio hold", parameters, New List(Of CodecDefinition.Codecs) From {CodecDefinition.Codecs.G711uLaw}, IPAddress.Loopback)
+            Dim moh As AudioMOH = control.CreateAudioLWMOH("Studio hold", parameters, G711, IPAddress.Loopback)
             Dim held As New JobCall(New IPEndPoint(IPAddress.Loopback, control.RtpPorts.GetPort("held")), FarEndSdp(32300))
             moh.AddRecipient(held)
 
@@ -22,10 +22,7 @@ Public Class LivewireTests
 
             ' Closing the back end ends the hold music.
             control.Dispose()
-            Thread.Sleep(100)
-            sink.Clear()
-            Thread.Sleep(300)
-            Assert.Empty(sink.Packets)
+            Assert.True(sink.Quiet())
         End Using
     End Sub
 

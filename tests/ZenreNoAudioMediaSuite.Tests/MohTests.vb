@@ -11,8 +11,7 @@ Public Class MohTests
     Public Sub HoldMusicReachesEachCallUntilItIsRemovedOrEnds()
         WaveInput.SetTone("Line In (USB Audio CODEC) (2)", 1000, 0.5)
         Using control As AudioControlMediaSuite = NewControl(32000), first As New RtpSink(32100), second As New RtpSink(32102)
-            Dim moh As AudioMOH = control.CreateAudioMOH("Hold music", New MohParameters With {.WaveIn = "Line In (USB Audio CODEC) (2)"},
-                                                         New List(Of CodecDefinition.Codecs) From {CodecDefinition.Codecs.G711uLaw, CodecDefinition.Codecs.G711aLaw})
+            Dim moh As AudioMOH = control.CreateAudioMOH("Hold music", New MohParameters With {.WaveIn = "Line In (USB Audio CODEC) (2)"}, G711)
             Dim callA As New JobCall(New IPEndPoint(IPAddress.Loopback, control.RtpPorts.GetPort("A")), FarEndSdp(32100, 0))
             Dim callB As New JobCall(New IPEndPoint(IPAddress.Loopback, control.RtpPorts.GetPort("B")), FarEndSdp(32102, 8))
             moh.AddRecipient(callA)
@@ -23,17 +22,12 @@ Public Class MohTests
             Assert.InRange(Crossings(second.Samples(), 8000), 1900, 2100)
 
             moh.RemoveRecipient(callA.PhonecallSessionGuid)
-            Thread.Sleep(100)
-            first.Clear()
+            Assert.True(first.Quiet())
             second.Clear()
             WaitUntil(Function() second.Packets.Count >= 10, "hold music at the call still held")
-            Assert.Empty(first.Packets)
 
             callB.EndCall()
-            Thread.Sleep(100)
-            second.Clear()
-            Thread.Sleep(300)
-            Assert.Empty(second.Packets)
+            Assert.True(second.Quiet())
         End Using
     End Sub
 End Class
