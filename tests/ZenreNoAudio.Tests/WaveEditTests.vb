@@ -18,15 +18,21 @@ Public Class WaveEditTests
 
         Dim dialog As DialogWaveEdit = Nothing
         Dim analysed As Integer = 0
+        Dim failure As Exception = Nothing
         Dim ui As New Thread(Sub()
-                                 Dim form As New DialogWaveEdit(recording, 16, 48000, 2, New WaveEditPlayerMediaSuite("Speakers (USB Audio CODEC)", 0, TimeSpan.FromMilliseconds(200), TimeSpan.FromMilliseconds(40), Nothing))
-                                 AddHandler form.AudioSoundEditor1.WaveAnalysisDone, Sub(s, e) Interlocked.Increment(analysed)
-                                 dialog = form
-                                 form.ShowDialog()
+                                 Try
+                                     Dim form As New DialogWaveEdit(recording, 16, 48000, 2, New WaveEditPlayerMediaSuite("Speakers (USB Audio CODEC)", 0, TimeSpan.FromMilliseconds(200), TimeSpan.FromMilliseconds(40), Nothing))
+                                     AddHandler form.AudioSoundEditor1.WaveAnalysisDone, Sub(s, e) Interlocked.Increment(analysed)
+                                     dialog = form
+                                     form.ShowDialog()
+                                 Catch ex As Exception
+                                     failure = ex
+                                 End Try
                              End Sub)
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        WaitUntil(Function() analysed = 1, "the recording loaded", 30)
+        WaitUntil(Function() analysed = 1 OrElse failure IsNot Nothing, "the recording loaded", 30)
+        Assert.Null(failure)
         Dim editor As AudioSoundEditor.AudioSoundEditor = dialog.AudioSoundEditor1
         Dim tools As ToolStrip = DirectCast(dialog.Controls.Find("ToolStrip1", True)(0), ToolStrip)
         Dim tool = Function(name As String) If(tools.Items(name), tools.Items.OfType(Of ToolStripDropDownButton)().Select(Function(d) d.DropDownItems(name)).First(Function(i) i IsNot Nothing))
