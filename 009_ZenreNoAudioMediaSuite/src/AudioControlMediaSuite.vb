@@ -669,7 +669,7 @@ Public Class AudioControlMediaSuite
 
 
     Public Overrides Function CreateAudioFileStream(ByVal name As String, ByVal supportedCodecs As System.Collections.Generic.List(Of ZenreNo.Audio.CodecDefinition.Codecs)) As ZenreNo.Audio.AudioStreamfile
-        Return Nothing
+        Return New AudioStreamFileMediaSuite(Me, supportedCodecs)
     End Function
 
     Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
@@ -682,7 +682,7 @@ Public Class AudioControlMediaSuite
                 Next
                 Me._Devices.Clear()
 
-                For Each Moh As AudioMOHMediaSuite In Me._Mohs.Values
+                For Each Moh As AudioMOH In Me._Mohs.Values
                     Moh.Dispose()
                 Next
                 Me._Mohs.Clear()
