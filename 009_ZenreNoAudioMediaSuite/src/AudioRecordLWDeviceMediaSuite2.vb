@@ -1,9 +1,8 @@
 Imports System.Net
 
 ''' <summary>
-''' The Livewire call recorder on LWRecordStream2, which joins each feed with its own UDP
-''' socket on the given local address. Calls are recorded only when StartRecordingManual is
-''' called.
+''' The Livewire call recorder on LWRecordStream2, which receives each feed with its own UDP
+''' socket. Calls are recorded only when StartRecordingManual is called.
 ''' </summary>
 Public Class AudioRecordLWDeviceMediaSuite2
     Inherits AudioRecordLWDeviceMediaSuite

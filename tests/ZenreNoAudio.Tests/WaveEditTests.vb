@@ -8,7 +8,7 @@ Imports Xunit
 Public Class WaveEditTests
     <Fact>
     Public Sub EditsARecordedCallAndExportsIt()
-        StartLog()
+        EnsureLog()
         ' A recorded call: two seconds of raw 16-bit stereo at 48 kHz, the presenter left, the caller right.
         Dim folder As String = Path.Combine(Path.GetTempPath(), "WaveEditTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)

@@ -9,14 +9,10 @@ Imports ZenreNo.Audio.MediaSuite
 Module CallAudioKit
     Public Const Mic As String = "Line In (USB Audio CODEC)"
     Public Const Speakers As String = "Speakers (USB Audio CODEC)"
-    Private _started As Boolean
 
-    ''' <summary>Starts the application log once, as the program does before any audio code runs; the microphone is silent.</summary>
-    Sub EnsureLog()
-        SyncLock GetType(CallAudioKit)
-            If Not _started Then Log.CreateInstance(NewFolder(), "Tests ", 1)
-            _started = True
-        End SyncLock
+    ''' <summary>Starts the application log once, as the program does before any audio code runs, and silences the microphone.</summary>
+    Sub ResetAudio()
+        EnsureLog()
         StreamCoders.Wave.WaveInput.SetSource(Mic, Nothing)
     End Sub
 
@@ -30,15 +26,6 @@ Module CallAudioKit
     Function NewDevice(ByVal control As Char, ByVal codecs As CodecDefinition.Codecs(), Optional ByVal recordFolder As String = Nothing) As AudioDeviceMediaSuite
         Return New AudioDeviceMediaSuite(control, "Test", Mic, 0, Speakers, 0, NewFolder(), recordFolder, TimeSpan.FromMilliseconds(100),
                                          TimeSpan.FromMilliseconds(20), TimeSpan.FromMilliseconds(50), 2, TimeSpan.FromMilliseconds(20), codecs.ToList(), Nothing)
-    End Function
-
-    Function WaitUntil(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim clock As Stopwatch = Stopwatch.StartNew()
-        While Not condition()
-            If clock.ElapsedMilliseconds > 5000 Then Return False
-            Thread.Sleep(20)
-        End While
-        Return True
     End Function
 
     Function ToSamples(ByVal pcm As Byte()) As Short()

@@ -7,7 +7,7 @@ Imports Xunit
 ''' <summary>Job 1: a call's audio between the stand-in sound card and an RTP peer on loopback.</summary>
 Public Class CallAudioTests
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     <Theory>
@@ -21,9 +21,9 @@ Public Class CallAudioTests
             Dim session As New TestSession(peer.Sdp(), port)
             device.StartAudio(session)
             ' The first half second (warming up) is left out of the measures.
-            Assert.True(WaitUntil(Function() peer.Packets.Length >= 25), "packets from the device")
+            WaitUntil(Function() peer.Packets.Length >= 25, "packets from the device")
             WaveOutput.TakePlayed(Speakers)
-            Assert.True(WaitUntil(Function() peer.Packets.Length >= 50), "packets from the device")
+            WaitUntil(Function() peer.Packets.Length >= 50, "packets from the device")
             Assert.All(peer.Packets, Sub(p) Assert.Equal(CInt(peer.Codec.Payload), p.PayloadType))
             Assert.True(ToneShare(peer.Heard(25), 1000, peer.Rate) > 0.8, "the microphone's tone at the far end")
             Assert.True(ToneShare(ToSamples(WaveOutput.TakePlayed(Speakers)), 440, 48000) > 0.8, "the far end's tone on the speakers")
@@ -48,14 +48,14 @@ Public Class CallAudioTests
             Dim one As New TestSession(first.Sdp(), 31030), two As New TestSession(second.Sdp(), 31034)
             device.StartAudio(one)
             device.StartAudio(two)
-            Assert.True(WaitUntil(Function() first.Packets.Length >= 50 AndAlso second.Packets.Length >= 50), "packets to both calls")
+            WaitUntil(Function() first.Packets.Length >= 50 AndAlso second.Packets.Length >= 50, "packets to both calls")
             Dim heardByFirst As Short() = first.Heard(25), heardBySecond As Short() = second.Heard(25)
             Assert.True(ToneShare(heardByFirst, 1000, 8000) > 0.3 AndAlso ToneShare(heardByFirst, 700, 8000) > 0.2, "studio and second caller at the first")
             Assert.True(ToneShare(heardBySecond, 1000, 8000) > 0.3 AndAlso ToneShare(heardBySecond, 440, 8000) > 0.2, "studio and first caller at the second")
             Assert.True(ToneShare(heardByFirst, 440, 8000) < 0.02 AndAlso ToneShare(heardBySecond, 700, 8000) < 0.02, "no caller hears itself")
             device.StopAudio(one.PhonecallSessionGuid)
             Dim count As Integer = second.Packets.Length
-            Assert.True(WaitUntil(Function() second.Packets.Length > count + 10), "the second call goes on")
+            WaitUntil(Function() second.Packets.Length > count + 10, "the second call goes on")
             device.StopAudio(two.PhonecallSessionGuid)
         End Using
     End Sub

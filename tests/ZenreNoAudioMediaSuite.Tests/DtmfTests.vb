@@ -6,7 +6,7 @@ Imports Xunit
 ''' <summary>Job 6: DTMF digits sent into a call are heard, and detected, at the far end.</summary>
 Public Class DtmfTests
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     <Fact>
@@ -15,14 +15,14 @@ Public Class DtmfTests
         Using device As AudioDeviceMediaSuite = NewDevice("D"c, {g711}), peer As New RtpPeer(31072, 31070, g711)
             Dim session As New TestSession(peer.Sdp(), 31070)
             device.StartAudio(session)
-            Assert.True(WaitUntil(Function() peer.Packets.Length >= 5), "packets from the device")
+            WaitUntil(Function() peer.Packets.Length >= 5, "packets from the device")
             ' RFC 4733 event numbers: 1, 5 and 11 for '#'; 100 ms each, 10 dB below full scale.
             For Each digit As SByte In {1, 5, 11}
                 device.SendDTMF(digit, 100, 10)
                 Threading.Thread.Sleep(150)
             Next
             Dim count As Integer = peer.Packets.Length
-            Assert.True(WaitUntil(Function() peer.Packets.Length >= count + 10))
+            WaitUntil(Function() peer.Packets.Length >= count + 10, "packets after the digits")
             device.StopAudio(session.PhonecallSessionGuid)
 
             Dim pcm As Short() = peer.Heard(0)

@@ -8,23 +8,12 @@ Imports ZenreNo.Audio.MediaSuite
 
 ''' <summary>The log, the audio control and the far ends that the back-end jobs are run against.</summary>
 Module JobPeers
-    ''' <summary>Starts the application log once, as the program does before any audio code runs.</summary>
-    Sub StartLog()
-        SyncLock GetType(JobPeers)
-            If Log.Instance Is Nothing Then
-                Dim folder As String = Path.Combine(Path.GetTempPath(), "ZenreNoAudioMediaSuiteTests")
-                Directory.CreateDirectory(folder)
-                Log.CreateInstance(folder, "Tests ", 1)
-            End If
-        End SyncLock
-    End Sub
-
     ''' <summary>The codecs the jobs are given: G.711 u-law and A-law.</summary>
     Public ReadOnly G711 As New List(Of CodecDefinition.Codecs) From {CodecDefinition.Codecs.G711uLaw, CodecDefinition.Codecs.G711aLaw}
 
     ''' <summary>An audio control on loopback with RTP ports from the given range (PCMU, 20 ms packets, no ASIO).</summary>
     Function NewControl(ByVal lowPort As Integer) As AudioControlMediaSuite
-        StartLog()
+        EnsureLog()
         Return New AudioControlMediaSuite(lowPort, lowPort + 98, RTPAVPProfile.PCMU, 20, IPAddress.Loopback, TimeSpan.FromMilliseconds(200),
                                           TimeSpan.FromMilliseconds(40), TimeSpan.FromMilliseconds(20), 10, TimeSpan.FromMilliseconds(40), Nothing, 0, False)
     End Function

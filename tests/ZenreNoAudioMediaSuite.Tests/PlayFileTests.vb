@@ -7,7 +7,7 @@ Public Class PlayFileTests
     Private Const Headphones As String = "Headphones (USB Audio CODEC)"
 
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     ''' <summary>A 16-bit mono WAV file of a 500 Hz tone: 0.3 s at 16 kHz, fifteen 20 ms pieces.</summary>
@@ -38,15 +38,15 @@ Public Class PlayFileTests
             Dim before As Long = WaveOutput.PlayedBytes(Headphones)
             ' 0.3 s played at 48 kHz, 16-bit mono.
             player.StartAudio(file, False)
-            Assert.True(WaitUntil(Function() WaveOutput.PlayedBytes(Headphones) - before >= 28800), "the file played")
+            WaitUntil(Function() WaveOutput.PlayedBytes(Headphones) - before >= 28800, "the file played")
             Dim played As Short() = ToSamples(WaveOutput.TakePlayed(Headphones))
             Assert.True(ToneShare(played.Skip(2400).ToArray(), 500, 48000) > 0.9, "the file's tone")
             ' It ends by itself, and a later start plays it once more from its beginning.
-            Assert.True(WaitUntil(Function()
-                                      player.StartAudio(file, False)
-                                      Return WaveOutput.PlayedBytes(Headphones) - before > 28800
-                                  End Function), "started again")
-            Assert.True(WaitUntil(Function() WaveOutput.PlayedBytes(Headphones) - before >= 57600), "played again")
+            WaitUntil(Function()
+                          player.StartAudio(file, False)
+                          Return WaveOutput.PlayedBytes(Headphones) - before > 28800
+                      End Function, "started again")
+            WaitUntil(Function() WaveOutput.PlayedBytes(Headphones) - before >= 57600, "played again")
             Threading.Thread.Sleep(200)
             Assert.Equal(57600L, WaveOutput.PlayedBytes(Headphones) - before)
         End Using

@@ -6,7 +6,7 @@ Imports Xunit
 ''' <summary>Job 5: a call recorded, automatically ("A") or from a manual start, as 48 kHz 16-bit stereo PCM.</summary>
 Public Class RecordingTests
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     ''' <summary>
@@ -28,11 +28,11 @@ Public Class RecordingTests
             device.StartAudio(session)
             Dim unrecorded As Integer = 0
             If control = "M"c Then
-                Assert.True(WaitUntil(Function() peer.Packets.Length >= 10))
+                WaitUntil(Function() peer.Packets.Length >= 10, "packets before recording")
                 unrecorded = peer.Packets.Length
                 device.StartRecordingManual()
             End If
-            Assert.True(WaitUntil(Function() peer.Packets.Length >= unrecorded + 50), "packets from the device")
+            WaitUntil(Function() peer.Packets.Length >= unrecorded + 50, "packets from the device")
             device.StopAudio(session.PhonecallSessionGuid)
             Threading.Thread.Sleep(100)
 

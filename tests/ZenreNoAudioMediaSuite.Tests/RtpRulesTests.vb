@@ -6,7 +6,7 @@ Imports Xunit
 ''' <summary>The rules call audio rests on: the RTP port pool and the jitter buffer.</summary>
 Public Class RtpRulesTests
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     ''' <summary>Every second port from the low end, handed out from the front, freed ports back at the end, each once.</summary>

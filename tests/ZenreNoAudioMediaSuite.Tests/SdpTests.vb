@@ -9,7 +9,7 @@ Public Class SdpTests
     Private Shared ReadOnly Endpoint As New IPEndPoint(IPAddress.Loopback, 31040)
 
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     Private Shared Function Payloads(ByVal sdp As String) As String

@@ -4,7 +4,7 @@ Imports Xunit
 ''' <summary>Job 3: the sound-card lists as 005's settings fill them, and the check of chosen channels.</summary>
 Public Class SoundDeviceTests
     Public Sub New()
-        EnsureLog()
+        ResetAudio()
     End Sub
 
     <Fact>

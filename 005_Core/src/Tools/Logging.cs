@@ -89,7 +89,16 @@ namespace Core.Tools
                 // the time filter in LogRequired handles the rest.
                 if (DateTime.TryParse(dateString, out fileDate) && (lastLogServerReceived == null || lastLogServerReceived == null || fileDate.Date.CompareTo(((DateTime)lastLogServerReceived).Date) >= 0))
                 {
-                    string[] lines = File.ReadAllLines(logFilePath);
+                    // Read while the program's log writer may append to the same file: sharing
+                    // write access keeps its lines from being turned away while the file is read.
+                    var read = new List<string>();
+                    using (var reader = new StreamReader(new FileStream(logFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)))
+                    {
+                        string text;
+                        while ((text = reader.ReadLine()) != null)
+                            read.Add(text);
+                    }
+                    string[] lines = read.ToArray();
 
                     int count = lines.Length;
                     for (int l = 0; l < lines.Length; l++)
