@@ -29,7 +29,8 @@ namespace Core.Tests
         {
             File.WriteAllBytes(_installer, new byte[] { 0x4D, 0x5A, 1, 2 });
             _cloud = new CloudService.CloudService(User, Password, "2.2.0.0", _installer);
-            var config = new ConfigModel { VxIPAddress = Address.ToString(), Server = Cloud.ServerType.LOCAL, SecureToken = "",
+            // Written to the INI as the settings dialogs do, for the engine to read.
+            new ConfigModel { VxIPAddress = Address.ToString(), Server = Cloud.ServerType.LOCAL, SecureToken = "",
                 CountryCode = "", AreaCode = "", EnableUSBHeadset = true };
             new IniFile(Path.Combine(ProgramFolder, "xscreen2.ini")).Write("testing", "VersionOverride", "2.1.0.0");
         }
@@ -103,8 +104,6 @@ namespace Core.Tests
         public void EndedCallsAreLoggedAndCallersLookedUp()
         {
             MainModel engine = Online(Start());
-            var changes = new BlockingCollection<LineModel>();
-            engine.BrabevexModel.RefreshLinesChanged += (s, e) => { if (s is LineModel line) changes.Add(line); };
 
             FarEnd("ring studio.line#1 remote=\"5551234\"");
             WaitFor(() => engine.BrabevexModel.Lines[0].State == LineModelState.RingingIn, "ringing");
