@@ -49,6 +49,10 @@ namespace PrideVex
         {
             _closing = true;
             _signalDataQueued.Set();
+            if (_logWriter != null)
+            {
+                _logWriter.Join();
+            }
             _logWriter = null;
         }
 
@@ -117,6 +121,11 @@ namespace PrideVex
 
                     if (_closing)
                     {
+                        FileLogWriterEntry remaining;
+                        while (_lines.TryDequeue(out remaining))
+                        {
+                            WriteEntry(remaining);
+                        }
                         return;
                     }
                     _signalDataQueued.WaitOne(5000);
@@ -159,7 +168,14 @@ namespace PrideVex
 
         private void WriteEmergencyLine(string text)
         {
-            File.AppendAllText(_emergencyLogFileName, string.Format("{0}\r\n", text));
+            try
+            {
+                File.AppendAllText(_emergencyLogFileName, string.Format("{0}\r\n", text));
+            }
+            catch (Exception exception)
+            {
+                Trace.WriteLine(string.Format("Failed to write to {0} - {1}", _emergencyLogFileName, exception.Message));
+            }
         }
 
         private void CheckOldLogs(string searchPattern)
