@@ -308,7 +308,10 @@ namespace PrideVex.Network
                 if (ex is ObjectDisposedException || ex is IOException)
                     Disconnected?.Invoke(this, EventArgs.Empty);
                 else
+                {
                     Log.General.WriteError("An general error occurred receiving data from client {0} {1}", ToString(), ex.ToString());
+                    Disconnected?.Invoke(this, EventArgs.Empty);
+                }
             }
         }
 
