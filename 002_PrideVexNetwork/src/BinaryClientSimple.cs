@@ -155,9 +155,9 @@ namespace PrideVex.Network
                 {
                     int byteCount = _netStrm.EndRead(ar);
                     DataEventHandler handler = Data;
-                    if (handler != null && byteCount > 0)
+                    if (byteCount > 0)
                     {
-                        handler(this, _byReceived);
+                        handler?.Invoke(this, _byReceived);
                         StartReading();
                     }
                     else
