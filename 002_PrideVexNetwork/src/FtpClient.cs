@@ -33,7 +33,7 @@ namespace PrideVex.Network
         {
             FtpWebRequest request = (FtpWebRequest)WebRequest.Create(_ftpUri);
             request.UsePassive = _usePassive;
-            request.UseBinary = false;
+            request.UseBinary = true;
             request.Method = WebRequestMethods.Ftp.UploadFile;
             request.KeepAlive = true; // so we can get back the response
             request.ContentLength = fileBytes.Length;
@@ -67,7 +67,7 @@ namespace PrideVex.Network
         public byte[] DownloadBinaryFile(string filePath)
         {
             // Get the object used to communicate with the server.
-            FtpWebRequest request = (FtpWebRequest)WebRequest.Create($@"{_ftpUri}{filePath}");
+            FtpWebRequest request = (FtpWebRequest)WebRequest.Create($@"{_ftpUri}/{filePath}");
             request.UsePassive = _usePassive;
             request.UseBinary = true;
             request.Method = WebRequestMethods.Ftp.DownloadFile;
