@@ -49,7 +49,7 @@ namespace PrideVex.Network
             public Int32 Index;
             public AdapterType Type;
             public Int32 DhcpEnabled;
-            public Int32 CurrentIpAddress;
+            public IntPtr CurrentIpAddress;
             public IPAddrString IpAddressList;
             public IPAddrString GatewayList;
             public IPAddrString DhcpServer;
