@@ -56,17 +56,22 @@ namespace PrideVex.Network
             
             if (response != null)
             {
-                StatusCode = response.StatusCode;
-                if (response.ContentLength <= 0)
-                    return StatusCode.ToString();
+                using (response)
+                {
+                    StatusCode = response.StatusCode;
+                    if (response.ContentLength == 0)
+                        return StatusCode.ToString();
 
-                var encoding = Encoding.GetEncoding("utf-8");
-                var responseStream = response.GetResponseStream();
-                if (responseStream == null)
-                    return StatusCode.ToString();
+                    var encoding = Encoding.GetEncoding("utf-8");
+                    var responseStream = response.GetResponseStream();
+                    if (responseStream == null)
+                        return StatusCode.ToString();
 
-                var responseStreamReader = new StreamReader(responseStream, encoding);
-                ResponseJson = responseStreamReader?.ReadToEnd();
+                    using (var responseStreamReader = new StreamReader(responseStream, encoding))
+                    {
+                        ResponseJson = responseStreamReader?.ReadToEnd();
+                    }
+                }
             }
             else
             {
