@@ -124,7 +124,7 @@ namespace PrideVex.Network
         {
             // After Close the client is null, so a pending read completes here without raising any
             // event.
-            if (!CheckTcp()) return;
+            if (_tcp == null) return;
 
             try
             {
@@ -168,7 +168,7 @@ namespace PrideVex.Network
         {
             try
             {
-                _tcp?.GetStream().Close();
+                _stream?.Close();
                 _tcp?.Close();
                 // Once the fields are null, SendPacket and SendPacketAsync throw
                 // NullReferenceException.
