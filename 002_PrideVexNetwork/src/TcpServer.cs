@@ -33,7 +33,18 @@ namespace PrideVex.Network
                 // Stop completes the pending accept. This check returns before EndAcceptTcpClient,
                 // so the loop is not re-armed.
                 if (_listener == null || _disposed) return;
-                var tcp = _listener.EndAcceptTcpClient(ar); 
+                TcpClient tcp;
+                try
+                {
+                    tcp = _listener.EndAcceptTcpClient(ar);
+                }
+                catch (SocketException e)
+                {
+                    // A failed accept does not end the loop. The next accept is posted here.
+                    Log.General.WriteError("{0} - {1}", ToString(), e.ToString());
+                    _listener.BeginAcceptTcpClient(AcceptTcpClient, null);
+                    return;
+                }
                 
                 // Handler exceptions are caught here, so a bad handler does not end the accept
                 // loop.
