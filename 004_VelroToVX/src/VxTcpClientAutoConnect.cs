@@ -8,6 +8,7 @@ namespace VelroTo.VX
     {
         #region Private Variables
         private System.Timers.Timer _retryConnectionTimer = new System.Timers.Timer(3000); 
+        private readonly object _retryLock = new object();
         #endregion
 
         #region Constructors
@@ -40,17 +41,22 @@ namespace VelroTo.VX
         /// </summary>
         public override void Disconnect() {
             base.Disconnect();
-            _retryConnectionTimer.Stop();
+            // Waits for a running retry to end, so that the retry cannot start the timer again.
+            lock (_retryLock) {
+                _retryConnectionTimer.Stop();
+            }
         }  
         #endregion
 
         #region Private Events
         private void _retryConnectionTimer_Elapsed(object sender, System.Timers.ElapsedEventArgs e) {
             // Stopped while Connect runs so that overlapping timer ticks don't start parallel
-            // attempts.
-            _retryConnectionTimer.Stop();
-            if (!Connect()) {
-                _retryConnectionTimer.Start();
+            // attempts. Connect's own Disconnect takes the lock on this thread.
+            lock (_retryLock) {
+                _retryConnectionTimer.Stop();
+                if (!Connect()) {
+                    _retryConnectionTimer.Start();
+                }
             }
         }  
         #endregion
