@@ -458,14 +458,16 @@ namespace VelroTo.VX {
                         try {
                             //create the argument list
                             List<VxStudioLineStateChangedEventArgs> argumentList = new List<VxStudioLineStateChangedEventArgs>();
+                            int lineIndex = 0;
                             foreach (string lineEntry in lineList) {
+                                lineIndex++;
                                 string[] items = lineEntry.Split(',');
                                 // Entries are used only if they have at least nine fields, because
                                 // fields 0, 1, 4, 5 and 8 are read: line state, call state, phone
                                 // number, hybrid and direction.
                                 if (items.Length >= 9) {
                                     //extract the data
-                                    VxStudioLineStateChangedEventArgs stateChangeData = new VxStudioLineStateChangedEventArgs(lineList.IndexOf(lineEntry) + 1, //we must maintain indexes for backwards compatibility reasons
+                                    VxStudioLineStateChangedEventArgs stateChangeData = new VxStudioLineStateChangedEventArgs(lineIndex, //we must maintain indexes for backwards compatibility reasons
                                         (VxStudioLineStateChangedEventArgs.VxLineState)Enum.Parse(typeof(VxStudioLineStateChangedEventArgs.VxLineState), items[0]), //Line-State
                                         (VxStudioLineStateChangedEventArgs.VxCallState)Enum.Parse(typeof(VxStudioLineStateChangedEventArgs.VxCallState), items[1]), //Call-State
                                         Convert.ToInt32(items[5]), //hybrid
@@ -551,7 +553,8 @@ namespace VelroTo.VX {
                 //keep the part before the remote address
                 remotePhoneNumber = remotePhoneNumber.Split('@')[0];
                 //keep the part after the first colon
-                remotePhoneNumber = remotePhoneNumber.Split(':')[1];
+                if (remotePhoneNumber.Contains(":"))
+                    remotePhoneNumber = remotePhoneNumber.Split(':')[1];
             }
             return remotePhoneNumber;
         }
@@ -755,7 +758,7 @@ namespace VelroTo.VX {
             // The casts to object keep these null checks from calling this operator again.
             if ((object)studio1 == null || (object)studio2 == null)
                 return false;
-            return studio1.StudioID == studio2.StudioID && (object)studio1.Address == (object)studio2.Address;
+            return studio1.StudioID == studio2.StudioID && object.Equals(studio1.Address, studio2.Address);
         }
 
         /// <summary>
