@@ -118,7 +118,7 @@ namespace Core.Brabevex.Recording
                 return null;
             }
 
-            var returnData = _bufferStore.Take(length);
+            var returnData = _bufferStore.Take(length).ToArray();
 
             if (clear && _bufferStore.Count > length)
             {
