@@ -73,13 +73,14 @@ namespace Core.Brabevex.Recording
                 return overallLength;
             }
 
+            int end = Math.Min(offset + count, data.Length);
             int csrcCount = data[offset++] & 0x0F;
 
             var newRTPMessage = new RtpMessage
             {
-                _version = data[offset] >> 6,
-                _isPadded = Convert.ToBoolean((data[offset] >> 5) & 0x01),
-                _hasExtension = Convert.ToBoolean((data[offset] >> 4) & 0x01),
+                _version = data[offset - 1] >> 6,
+                _isPadded = Convert.ToBoolean((data[offset - 1] >> 5) & 0x01),
+                _hasExtension = Convert.ToBoolean((data[offset - 1] >> 4) & 0x01),
                 _csrcCount = csrcCount,
                 IsMarker = Convert.ToBoolean(data[offset] >> 7)
             };
@@ -108,18 +109,17 @@ namespace Core.Brabevex.Recording
                                                                | data[offset++]);
             }
 
-            // Skips the extension by adding one byte read after the fixed header and CSRCs. The
+            // Skips the 4-byte extension header and the 32-bit words its length field declares. The
             // result is clamped so Array.Copy never runs past the end.
             if (newRTPMessage._hasExtension)
             {
-                offset++;
-                if (offset < data.Length)
-                    offset += data[offset];
-                offset = Math.Min(offset, data.Length);
+                if (offset + 4 <= end)
+                    offset += 4 + 4 * ((data[offset + 2] << 8) | data[offset + 3]);
+                offset = Math.Min(offset, end);
             }
 
             // Everything left is treated as payload, including any padding.
-            newRTPMessage.Payload = new byte[data.Length - offset];
+            newRTPMessage.Payload = new byte[Math.Max(0, end - offset)];
             Array.Copy(data, offset, newRTPMessage.Payload, 0, newRTPMessage.Payload.Length);
 
             message = newRTPMessage;
@@ -149,7 +149,7 @@ namespace Core.Brabevex.Recording
         
         #region PROPERTIES
 
-        public int Version { get; set; }
+        public int Version { get { return _version; } set { _version = value; } }
 
         public bool IsMarker { get; set; }
 
