@@ -70,7 +70,10 @@ namespace Core.Brabevex.Recording
         public void Dispose()
         {
             _log?.WriteLine("Disposing LiveWire Recorder");
-            StopRecording();
+            if (IsRecording)
+            {
+                StopRecording();
+            }
             _udpClientCaller.Close();
             _udpClientStudio.Close();
             _incomingBytesCaller.Clear();
@@ -84,6 +87,7 @@ namespace Core.Brabevex.Recording
 
         public void StartRecording(string studioName, string showName, int deviceID)
         {
+            IsRecording = true;
             if (!_callerStartReceiving)
             {
                 _udpClientCaller.BeginReceive(ReceiveMulticastCaller, _udpClientCaller);
@@ -101,7 +105,6 @@ namespace Core.Brabevex.Recording
             _udpClientStudio.JoinMulticastGroup(_multicastAddressStudio, IPAddress.Parse(_localIpLw));
             _udpClientCaller.JoinMulticastGroup(_multicastAddressCaller, IPAddress.Parse(_localIpLw));
 
-            IsRecording = true;
             // Packets can arrive before the file is open; Save ignores them until Start sets its
             // running flag.
             Recorder?.Start(studioName, showName, deviceID);
@@ -174,6 +177,19 @@ namespace Core.Brabevex.Recording
             catch (Exception ex)
             {
                 _log?.WriteError(ex.ToString());
+                try
+                {
+                    if (IsRecording && _udpClientStudio?.Client != null && _udpClientStudio.Client.IsBound)
+                    {
+                        _udpClientStudio.BeginReceive(ReceiveMulticastStudio, _udpClientStudio);
+                        return;
+                    }
+                }
+                catch (Exception ex2)
+                {
+                    _log?.WriteError(ex2.ToString());
+                }
+                _studioStartReceiving = false;
             }
         }
 
@@ -206,6 +222,19 @@ namespace Core.Brabevex.Recording
             catch (Exception ex)
             {
                 _log?.WriteError(ex.ToString());
+                try
+                {
+                    if (IsRecording && _udpClientCaller?.Client != null && _udpClientCaller.Client.IsBound)
+                    {
+                        _udpClientCaller.BeginReceive(ReceiveMulticastCaller, _udpClientCaller);
+                        return;
+                    }
+                }
+                catch (Exception ex2)
+                {
+                    _log?.WriteError(ex2.ToString());
+                }
+                _callerStartReceiving = false;
             }
         }
         #endregion
