@@ -139,8 +139,8 @@ namespace Core.Brabevex
         }
 
         /// <summary>
-        /// If the server has the capability to return the I field in the find command, we know that the remote number is in the format '[address]@[number]:[port]'.
-        /// This will strip out just the number to use.
+        /// If the server has the capability to return the I field in the find command, we know that the remote number is in the format '[scheme]:[number]@[address]:[port]'.
+        /// This will strip out just the number to use; with no scheme, the part before the '@' is the number.
         /// </summary>
         /// <param name="remote"></param>
         /// <returns></returns>
@@ -149,7 +149,8 @@ namespace Core.Brabevex
             if (Studio.ServerCapsContainsI && !string.IsNullOrEmpty(remote) && remote.Contains("@") && remote.Contains(":"))
             {
                 remote = remote.Split('@')[0];
-                remote = remote.Split(':')[1];
+                if (remote.Contains(":"))
+                    remote = remote.Split(':')[1];
             }
             return remote;
         }
