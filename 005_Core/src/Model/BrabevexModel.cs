@@ -275,7 +275,7 @@ namespace Core.Model
 
 				// The log is built from the pre-change line, which still holds the answer time,
 				// details and recordings. A line leaving Busy writes no log.
-				if (updatedLine.State == LineModelState.Idle && stateChangedLine.State != LineModelState.Busy)
+				if (updatedLine.State == LineModelState.Idle && stateChangedLine.State != LineModelState.Busy && stateChangedLine.State != LineModelState.Idle)
 				{
 					SaveCallItemLog(stateChangedLine);
 				}
