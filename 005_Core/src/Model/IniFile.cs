@@ -62,9 +62,9 @@ namespace Core.Model
         {
             Boolean retVal = defaultValue;
             StringBuilder sb = new StringBuilder(255);
-            // A missing key yields "false", so a missing key reads as false whatever the default
-            // is. The default is returned only when the stored text is neither a bool nor 0 or 1.
-            GetPrivateProfileString(Section, Key, "false", sb, 255, path);
+            // A missing key yields the default's text, so a missing key reads as the default.
+            // The default is also returned when the stored text is neither a bool nor 0 or 1.
+            GetPrivateProfileString(Section, Key, defaultValue.ToString(), sb, 255, path);
             Boolean result;
             if (Boolean.TryParse(sb.ToString(), out result))
             {
