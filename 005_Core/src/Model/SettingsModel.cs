@@ -100,8 +100,8 @@ namespace Core.Model
             _Config.Chatname = Chatname;
             _Config.SoundCardIn = SoundCardIn;
             _Config.SoundCardOut = SoundCardOut;
-            // Throws if PhoneSystemIP was never set.
-            _Config.VxIPAddress = PhoneSystemIP.ToString();
+            // An unset PhoneSystemIP is saved as an empty string.
+            _Config.VxIPAddress = PhoneSystemIP?.ToString() ?? "";
             _Config.EmailAddress = AccountEmail;
             _Config.TwentyFourHourClock = TwentyFourHourClock;
             _Config.LocalIPAddress = LocalIPAddress;
