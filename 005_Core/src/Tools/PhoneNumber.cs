@@ -94,7 +94,7 @@ namespace Core.Tools
             {
                 return number;
             }
-            else if (number.StartsWith(LongDistanceCode))
+            else if (LongDistanceCode != null && number.StartsWith(LongDistanceCode))
             {
                 // The long-distance prefix is swapped for the country code, so "0201234" with
                 // LongDistanceCode "0" and CountryCode "44" becomes "44201234".
