@@ -1010,7 +1010,7 @@ namespace Interface.ViewModel
                 {
                     // Under 10 minutes the display counts down. For example, 4.5 minutes shows
                     // ScheduleTime 00:04:30 in the Countdown state.
-                    if (nextSchedule.TotalMinutes < 10)
+                    if (nextSchedule.TotalMinutes < 10 && nextSchedule.TotalMinutes >= 1)
                     {
                         ScheduleTime = nextSchedule;
                         NextScheduleState = ScheduleState.Countdown;
