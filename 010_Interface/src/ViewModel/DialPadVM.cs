@@ -35,7 +35,8 @@ namespace Interface.ViewModel
                     {
                         // DTMF tones as this number is typed in, get the last character in the string, and send it as a dtmf tone
                         char character = e.NewValue.ToString().LastOrDefault();
-                        thisObj.DialCommand.Execute(character);
+                        if (character != default(char))
+                            thisObj.DialCommand.Execute(character);
                     }
                 }
             })));
