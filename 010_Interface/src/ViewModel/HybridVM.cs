@@ -115,6 +115,8 @@ namespace Interface.ViewModel
 
         public void UpdateModel(HybridModel model)
         {
+            if (Model != null)
+                Model.RecordingChanged -= Model_RecordingChanged;
             Model = model;
 
             State = model.State;
@@ -138,9 +140,8 @@ namespace Interface.ViewModel
                 CallerName = CallerLocation = "";
             }
 
-            // Each call adds another handler, so calling UpdateModel twice with the same model
-            // runs Model_RecordingChanged twice per event, and a replaced model keeps a handler
-            // pointing at this view model.
+            // The handler on any previous model was removed above, so only the current model
+            // holds a single handler pointing at this view model.
             model.RecordingChanged += Model_RecordingChanged;
             Recording = model.Recording;
             // Anything above RecordingMode.None counts as permission for manual recording, so this
@@ -273,10 +274,12 @@ namespace Interface.ViewModel
 
         /// <summary>
         /// The dial pad and every command are disposed here before the base class. The handler
-        /// added to Model.RecordingChanged is not removed.
+        /// added to Model.RecordingChanged is removed.
         /// </summary>
         public override void Dispose()
         {
+            if (Model != null)
+                Model.RecordingChanged -= Model_RecordingChanged;
             DialPad?.Dispose();
             
             HybridHoldCommand?.Dispose();
