@@ -105,12 +105,12 @@ namespace Interface.ViewModel
 				TimeSpan ts = TimeSpan.Parse((string)para);
 				int day = SelectedTime.Day;
 				SelectedTime = SelectedTime.Add(ts);
-				// Moving forward keeps the date. Example: "01:00" added to 23:30 gives 00:30 on
+				// Moving either way keeps the date. Example: "01:00" added to 23:30 gives 00:30 on
 				// the next day, which is moved back to 00:30 on the original day. Each set also
 				// re-runs the SelectedTime callback.
 				if (SelectedTime.Day != day)
 				{
-					SelectedTime = SelectedTime.AddDays(-1);
+					SelectedTime = SelectedTime.AddDays(ts < TimeSpan.Zero ? 1 : -1);
 				}				
 			});
 
