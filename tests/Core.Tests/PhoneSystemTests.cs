@@ -218,6 +218,9 @@ namespace Core.Tests
                 FarEnd("hangup studio.line#2");
                 Assert.True(pending.TryTake(out PhoneCallRecordDTO record, 10000));
                 Assert.Equal(new object[] { "5557777", "Carol", "Morning Show", 2, true }, new object[] { record.Number, record.Name, record.SipExtension, record.LinePosition, record.OnAir });
+                // A later notice for the idle line, here a comment, ends no call.
+                FarEnd("set studio.line#2 comment=\"next week\"");
+                Assert.False(pending.TryTake(out record, 2000));
             }
         }
     }
