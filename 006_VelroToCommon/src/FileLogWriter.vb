@@ -98,6 +98,9 @@ Class FileLogWriter
                 End Try
 
                 If _closed Then
+                    While _queueSync.Count > 0
+                        WriteLine(CType(_queueSync.Dequeue, FileLogWriterEntry))
+                    End While
                     Return
                 End If
 
@@ -169,6 +172,7 @@ Class FileLogWriter
     Public Sub Close()
         _closed = True
         _messageReady.Set() ' release thread
+        If _thread IsNot Nothing Then _thread.Join()
         _thread = Nothing
     End Sub
 
