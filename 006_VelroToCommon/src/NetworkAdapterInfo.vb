@@ -31,7 +31,7 @@ Public Class NetworkAdapterInfo
         Public Index As Integer
         Public Type As AdapterType
         Public DhcpEnabled As Integer
-        Public CurrentIpAddress As Integer
+        Public CurrentIpAddress As IntPtr
         Public IpAddressList As IP_ADDR_STRING
         Public GatewayList As IP_ADDR_STRING
         Public DhcpServer As IP_ADDR_STRING
