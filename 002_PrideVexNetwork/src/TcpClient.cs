@@ -117,8 +117,8 @@ namespace PrideVex.Network
             try
             {
                 // Close sets _tcp to null, so a read that completes after Close is dropped here
-                // without EndRead.
-                if (_tcp == null || !_tcp.Connected)
+                // without EndRead. A read that failed on a dropped link goes on to EndRead.
+                if (_tcp == null)
                 {
                     TcpClientLog.WriteWarning(ToString() + " - not connected - aborting received data");
                     return;
@@ -196,7 +196,7 @@ namespace PrideVex.Network
             try
             {
                 // The stream is closed before the client. Each step tolerates an earlier disposal.
-                _tcp.GetStream().Close();
+                _stream?.Close();
             }
             catch (ObjectDisposedException ) { /* stream may have been closed */ }
 

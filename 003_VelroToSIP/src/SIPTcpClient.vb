@@ -168,7 +168,7 @@ Public Class SIPTcpClient
         ' ==============================================================================
 
         If (_TcpClient IsNot Nothing) Then
-            _TcpClient.GetStream.Close()
+            _Stream.Close()
             _TcpClient.Close()
             _TcpClient = Nothing
             _Stream = Nothing

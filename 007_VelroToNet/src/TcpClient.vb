@@ -135,11 +135,12 @@ Public Class TcpClient
 
     Private Sub ClientReceiveData(ByVal ar As IAsyncResult)
 
-        'Only receive data when there is no error and connected
+        'Only receive data while the client is open
         Try
             ' After Close sets _Connection to Nothing, a pending read ends here without
-            ' raising Disconnected.
-            If _Connection Is Nothing OrElse Not _Connection.Connected Then
+            ' raising Disconnected. A read that failed on a dropped link goes on to EndRead,
+            ' which reports the disconnect.
+            If _Connection Is Nothing Then
                 _log.WriteWarning(ToString() & " - not connected - aborting received data")
                 Return
             End If
@@ -195,7 +196,7 @@ Public Class TcpClient
     ''' </summary>
     Public Sub Close()
         If Not _Connection Is Nothing Then
-            Try : _Connection.GetStream.Close()
+            Try : _ClStream?.Close()
             Catch ex As ObjectDisposedException : End Try
             Try : _Connection.Close()
             Catch ex As ObjectDisposedException : End Try
