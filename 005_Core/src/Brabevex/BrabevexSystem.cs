@@ -472,7 +472,8 @@ namespace Core.Brabevex
 
 		/// <summary>
 		/// Only when ServerCapsContainsI is set and both '@' and ':' are present. For example,
-		/// "sip:5551234@host" gives "5551234". Anything else is returned unchanged.
+		/// "sip:5551234@host" and "5551234@host:5060" give "5551234". Anything else is returned
+		/// unchanged.
 		/// </summary>
 		private string GetPhoneNumber(string remote)
 		{
@@ -481,7 +482,8 @@ namespace Core.Brabevex
 				if (!string.IsNullOrEmpty(remote) && remote.Contains("@") && remote.Contains(":"))
 				{
 					remote = remote.Split('@')[0];
-					remote = remote.Split(':')[1];
+					if (remote.Contains(":"))
+						remote = remote.Split(':')[1];
 				}
 			}
 			return remote;
