@@ -123,7 +123,7 @@ namespace Core.Brabevex.Recording
             if (clear && _bufferStore.Count > length)
             {
                 _bufferStore.Clear();
-                return returnData.ToArray();
+                return returnData;
             }
 
             var origBuffer = _bufferStore.ToArray();
@@ -134,7 +134,7 @@ namespace Core.Brabevex.Recording
             System.Buffer.BlockCopy(origBuffer, length, newBuffer, 0, newBufferLength);
 
             _bufferStore = newBuffer.ToList();
-            return returnData.ToArray();
+            return returnData;
         }
 
         private byte[] GetAllDataP()
