@@ -69,7 +69,7 @@ namespace PrideVex.Network
 
                     using (var responseStreamReader = new StreamReader(responseStream, encoding))
                     {
-                        ResponseJson = responseStreamReader?.ReadToEnd();
+                        ResponseJson = responseStreamReader.ReadToEnd();
                     }
                 }
             }
