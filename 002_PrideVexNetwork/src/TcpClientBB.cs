@@ -181,22 +181,6 @@ namespace PrideVex.Network
             }
         }
 
-        private bool CheckTcp()
-        {
-            try
-            {
-                if (_tcp != null && _tcp.Connected)
-                    return true;
-                _log.WriteWarning($"{ToString()} - not connected - aborting received data");
-            }
-            catch (Exception exception)
-            {
-                _log.WriteLine(exception.ToString());
-            }
-            return false;
-        }
-
-
         public override string ToString()
         {
             return $"{base.ToString()} - {Tag}";
