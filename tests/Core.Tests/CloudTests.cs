@@ -275,6 +275,9 @@ namespace Core.Tests
 
             // The client's own lines of this connection reach the program's log file shortly.
             Func<LoggingLineDTO, bool> welcome = l => l.Logger == Logger.CloudComms && l.Message.Contains("Welcome to cloud") && l.DateTimeUTC >= start;
+            // Under Mono the writer's append fails while the log is open for reading, so the line
+            // is given time to reach the file before the log is read.
+            Thread.Sleep(1000);
             List<LoggingLineDTO> lines = Logging.GetLogs(request);
             for (DateTime deadline = DateTime.Now.AddSeconds(10); !lines.Any(welcome) && DateTime.Now < deadline; lines = Logging.GetLogs(request))
                 Thread.Sleep(100);
@@ -293,6 +296,8 @@ namespace Core.Tests
         {
             string mark = Guid.NewGuid().ToString("N");
             Log.General.WriteError("Failed " + mark + "\r\nat Core.Cloud.SignalR.ListCallLogs()");
+            // As above, the entry is given time to reach the file before the log is read.
+            Thread.Sleep(1000);
             LoggingLineDTO entry = null;
             // The log writer may not have written the whole entry yet when its first line is there.
             for (DateTime deadline = DateTime.Now.AddSeconds(10); entry?.Message.Contains("ListCallLogs()") != true && DateTime.Now < deadline; Thread.Sleep(100))
