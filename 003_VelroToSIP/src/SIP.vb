@@ -22,14 +22,15 @@ Public Class SIPStyleUriParser
            ''' <summary>Returns a hash code for a given string</summary>
 		Public Overloads Function GetHashCode(ByVal obj As String) As Integer Implements IEqualityComparer(Of String).GetHashCode
 			Dim strObj As String = obj
-			' Lowercasing makes names that differ only in case hash alike, as Equals requires.
-			Return strObj.ToLower().GetHashCode()
+			' Hashing the unescaped name with the comparison Equals uses makes names that differ
+			' only in case or escaping hash alike, as Equals requires.
+			Return StringComparer.InvariantCultureIgnoreCase.GetHashCode(Uri.UnescapeDataString(strObj))
 		End Function
 	End Class
 
        ''' <summary>
        ''' Named groups are numbered by position (Scheme 1, User1 2, User2 3, Host 4, Port 5).
-       ''' Equals and GetComponents read them by number, so adding or reordering groups shifts
+       ''' GetComponents reads them by number, so adding or reordering groups shifts
        ''' every lookup.
        ''' </summary>
        Private Shared URIpattern As Regex = New Regex("(?<Scheme>\w+)\:(?:(?<User1>[\w-\+\.%\*]+)\:)?(?:(?<User2>[\w-\+\.%\*]+)@)?(?<Host>[\w-\+\.]+)(?:\:(?<Port>[\d]+))?")
@@ -98,21 +99,21 @@ Public Class SIPStyleUriParser
 		Dim sipUriA As Uri = CType(objA, Uri)
 		Dim sipUriB As Uri = CType(objB, Uri)
 		' Schemes are later compared with ordinal Equals, so "SIP" and "sip" differ.
-		Dim matchA As Match = URIpattern.Match(sipUriA.OriginalString)
-		Dim matchB As Match = URIpattern.Match(sipUriB.OriginalString)
+		Dim matchA As Match = If(sipUriA.OriginalString.Contains("@"), URIpattern, URIpatternI).Match(sipUriA.OriginalString)
+		Dim matchB As Match = If(sipUriB.OriginalString.Contains("@"), URIpattern, URIpatternI).Match(sipUriB.OriginalString)
 		'Check scheme
 		If Not matchA.Groups(1).Value.Equals(matchB.Groups(1).Value) Then
 			Return False
 		End If
 		'Check users
-		Dim userA As String = Uri.UnescapeDataString(matchA.Groups(2).Value & matchA.Groups(3).Value)
-		Dim userB As String = Uri.UnescapeDataString(matchB.Groups(2).Value & matchB.Groups(3).Value)
+		Dim userA As String = Uri.UnescapeDataString(matchA.Groups("User1").Value & matchA.Groups("User2").Value)
+		Dim userB As String = Uri.UnescapeDataString(matchB.Groups("User1").Value & matchB.Groups("User2").Value)
 		If Not userA.Equals(userB) Then
 			Return False
 		End If
 		'Case insensitive comparison for remote host
-		userA = Uri.UnescapeDataString(matchA.Groups(4).Value & matchA.Groups(5).Value)
-		userB = Uri.UnescapeDataString(matchB.Groups(4).Value & matchB.Groups(5).Value)
+		userA = Uri.UnescapeDataString(matchA.Groups("Host").Value & matchA.Groups("Port").Value)
+		userB = Uri.UnescapeDataString(matchB.Groups("Host").Value & matchB.Groups("Port").Value)
 		If Not userA.Equals(userB, StringComparison.InvariantCultureIgnoreCase) Then
 			Return False
 		End If
@@ -152,7 +153,7 @@ Public Class SIPStyleUriParser
 					Return False
 				End If
 			Else 'If something is missing
-					Select Case unescapedParamNameA
+					Select Case unescapedParamNameA.ToLowerInvariant()
 					Case "user", "ttl", "method", "transport"
 						Return False
 					Case Else
@@ -170,7 +171,7 @@ Public Class SIPStyleUriParser
 					Return False
 				End If
 			Else 'If something is missing
-					Select Case unescapedParamNameB
+					Select Case unescapedParamNameB.ToLowerInvariant()
 					Case "user", "ttl", "method", "transport"
 						Return False
 					Case Else
@@ -272,7 +273,7 @@ Public Class SIPStyleUriParser
 						End If
 					Next
 					If retString.Length > 0 Then
-						Return System.Uri.UnescapeDataString(retString.Remove(retString.Length - 1))
+						Return retString.Remove(retString.Length - 1)
 					End If
 				End If
 				Return ""
@@ -292,7 +293,7 @@ Public Class SIPStyleUriParser
 				' back unchanged, while a ";lr" parameter would be dropped.
 				Return GetComponents(uri, UriComponents.Scheme, format) & ":" & GetComponents(uri, UriComponents.UserInfo, format) & GetComponents(uri, UriComponents.HostAndPort, format) & GetComponents(uri, UriComponents.PathAndQuery, format)
 			Case UriComponents.StrongAuthority
-				Return GetComponents(uri, UriComponents.UserInfo, format) & ":" & GetComponents(uri, UriComponents.StrongPort, format)
+				Return GetComponents(uri, UriComponents.UserInfo, format) & GetComponents(uri, UriComponents.Host, format) & ":" & GetComponents(uri, UriComponents.StrongPort, format)
 			Case UriComponents.StrongPort
 				Return GetComponents(uri, UriComponents.Port, format)
 			Case UriComponents.UserInfo
@@ -337,7 +338,7 @@ Public Class SIPStyleUriParser
 			' A header without "=" throws IndexOutOfRangeException, and text after a second
 			' "=" is dropped. A repeated name throws ArgumentException. Empty entries, as from
 			' a trailing "&", are kept and also lack a value.
-			dicHeaders.Add(nameValue(0), nameValue(1))
+			dicHeaders.Add(nameValue(0), Uri.UnescapeDataString(nameValue(1)))
 		Next
 		Return dicHeaders
 	End Function
