@@ -12,7 +12,7 @@ Public MustInherit Class SIPInDialogRequest
         ' The request URI and Route set both come from the same dialog routes, so the two
         ' helpers must agree on strict-router handling.
         MyBase.New(method, GetRequestUri(dialog), dialog, contact, sequenceNumber)
-        Headers.AddRange(GetRouteHeaders(dialog.Routes, GetRequestUri(dialog)))
+        Headers.AddRange(GetRouteHeaders(dialog.Routes, dialog.TargetUri))
     End Sub
 
     ''' <summary>
