@@ -31,7 +31,9 @@ Public Class SIPPrackRequest
     Public Sub New(ByVal session As SIPSession, transaction As SIPTransaction, response As SIPResponse)
         MyBase.New(RequestMethod.Prack, transaction.Request.RequestUri)
         Headers.Add(transaction.Request.FirstVia)
-        Headers.Add(transaction.Request.FirstRouteHeader)
+        If Not TypeOf transaction.Request Is SIPInviteRequest OrElse response.RecordRouteHeaders.Count = 0 Then
+            Headers.Add(transaction.Request.FirstRouteHeader)
+        End If
         Headers.Add(response.ToHeader)
         Headers.Add(transaction.Request.FromHeader)
         Headers.Add(transaction.Request.CallIdHeader)
