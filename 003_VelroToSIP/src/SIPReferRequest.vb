@@ -20,8 +20,8 @@ Public Class SIPReferRequest
         MyBase.New(RequestMethod.Refer, dialog, contact, dialog.GetNextSequenceNumber())
         Headers.Insert(0, via)
         Headers.Add(New SIPStandardHeader("Refer-To", String.Format("{0}", referTo)))
-        ' Referred-By repeats the contact's formatted value.
-        Headers.Add(New SIPContactHeader("Referred-By", contact.Value))
+        ' Referred-By carries the supplied referrer URI.
+        Headers.Add(New SIPContactHeader("Referred-By", String.Format("<{0}>", referredBy)))
         Headers.Add(New SIPStandardHeader("Supported", "replaces"))
     End Sub
 End Class
