@@ -451,7 +451,11 @@ Public Class SIPTransaction
 
         If (Request.FirstVia IsNot Nothing) AndAlso (Not (Request.FirstVia.Maddr) Is Nothing) Then
 
-            response.SendTo = New Net.IPEndPoint(Net.IPAddress.Parse(Request.FirstVia.Maddr), receivedFrom.Port)
+            Dim MaddrAddress As Net.IPAddress = Nothing
+            If Not Net.IPAddress.TryParse(Request.FirstVia.Maddr, MaddrAddress) Then
+                MaddrAddress = Net.Dns.GetHostAddresses(Request.FirstVia.Maddr)(0)
+            End If
+            response.SendTo = New Net.IPEndPoint(MaddrAddress, receivedFrom.Port)
 
         ElseIf (Request.FirstVia IsNot Nothing) AndAlso (Request.FirstVia.Received IsNot Nothing) Then
 
@@ -516,12 +520,12 @@ Public Class SIPTransaction
     ''' <param name="response"></param>
     ''' <remarks></remarks>
     Public Sub SignalResponseReceived(ByVal response As SIPResponse)
+        _Responses.Add(response)
         If (response.Provisional) Then
             Me.State = TransactionState.provisional
         Else
             Me.State = TransactionState.completed
         End If
-        _Responses.Add(response)
         _ReceivedResponse.Set()
     End Sub
 
