@@ -34,7 +34,7 @@ Public MustInherit Class SIPTransport
     ''' </remarks>
     Public Shared ReadOnly Property T2 As Integer
         Get
-            Return 2000
+            Return 4000
         End Get
     End Property
     ''' <summary>
@@ -232,10 +232,12 @@ Friend Class SIPTransportTCP
     Private tcpListener As TcpListener
     Private sipPort As Integer
     Private clients As New List(Of SIPTcpClient)
+    Private clientsLock As New Object
 
     Public Sub New(ByVal localPort As Integer)
         sipPort = localPort
         Init()
+        _ClientCheckTimer.Start()
     End Sub
 
     Private Sub Init()
@@ -252,7 +254,12 @@ Friend Class SIPTransportTCP
         Dim clientw As New SIPTcpClient(client)
         AddClient(clientw)
         ' Connect is synchronous and blocks the caller until connected or failed.
-        client.Connect(destination)
+        Try
+            client.Connect(destination)
+        Catch
+            ClientDisconnected(clientw)
+            Throw
+        End Try
         clientw.SendPacket(dgram)
     End Sub
 
@@ -288,11 +295,15 @@ Friend Class SIPTransportTCP
             End If 'tcpListener is nothing - close SIP client was called
         Catch ex As ObjectDisposedException 'stop receiving due close of object
             'do nothing
+        Catch ex As Exception
+            SIPClient.Log.WriteError("tcpListener_ConnectionReceivedAsync - {0}", ex.ToString)
         End Try
     End Sub
 
     Private Sub AddClient(ByVal sipClient As SIPTcpClient)
-        clients.Add(sipClient)
+        SyncLock clientsLock
+            clients.Add(sipClient)
+        End SyncLock
         AddHandler sipClient.DataReceived, AddressOf client_DataReceived
         AddHandler sipClient.Disconnected, AddressOf ClientDisconnected
     End Sub
@@ -304,17 +315,20 @@ Friend Class SIPTransportTCP
         ' The base class stops the worker first, so no queued packet is raised while sockets
         ' are torn down.
         MyBase.Close()
+        _ClientCheckTimer.Stop()
         If Not tcpListener Is Nothing Then
             tcpListener.Stop()
             tcpListener = Nothing
         End If
 
-        If Not clients Is Nothing Then
-            For Each Client As SIPTcpClient In clients
-                Client.Dispose()
-            Next
-            clients = Nothing
-        End If
+        SyncLock clientsLock
+            If Not clients Is Nothing Then
+                For Each Client As SIPTcpClient In clients
+                    Client.Dispose()
+                Next
+                clients = Nothing
+            End If
+        End SyncLock
     End Sub
 
     Public Overrides ReadOnly Property UnreliableTransport() As Boolean
@@ -336,7 +350,9 @@ Friend Class SIPTransportTCP
         ' further into it.
         RemoveHandler client.DataReceived, AddressOf client_DataReceived
         RemoveHandler client.Disconnected, AddressOf ClientDisconnected
-        clients.Remove(client)
+        SyncLock clientsLock
+            clients.Remove(client)
+        End SyncLock
         client.Dispose()
     End Sub
 
@@ -354,7 +370,10 @@ Friend Class SIPTransportTCP
 
         ' The loop works on a snapshot because ClientDisconnected removes entries from clients
         ' during the loop.
-        Dim clientArr As SIPTcpClient() = clients.ToArray
+        Dim clientArr As SIPTcpClient()
+        SyncLock clientsLock
+            clientArr = clients.ToArray
+        End SyncLock
         For i As Integer = 0 To clientArr.Length - 1
             Dim client As SIPTcpClient = clientArr(i)
             If client.ClientExpired Then
@@ -426,6 +445,9 @@ Friend Class SIPTransportUDP
         If udpClient Is Nothing Then
             ' Sending while disabled re-creates the socket, which also restarts reception.
             Init()
+            If udpClient Is Nothing Then
+                Exit Sub
+            End If
         End If
         udpClient.Send(dgram, dgram.Length, destination)
     End Sub
