@@ -41,10 +41,11 @@ Partial Public Class SIPViaHeader
             End If
             'SIP/2.0/TCP nm.example.com:5060;branch=z9hG4bK776sgdkse 
 
-            _transportProtocol = value.Substring("SIP/2.0".Length + 1, 3)
-            ' The rest of the value starts at index 12, after "SIP/2.0/", three letters and
+            Dim spaceIndex As Integer = value.IndexOf(" "c, "SIP/2.0".Length + 1)
+            _transportProtocol = value.Substring("SIP/2.0".Length + 1, spaceIndex - "SIP/2.0".Length - 1)
+            ' The rest of the value starts after "SIP/2.0/", the transport name and
             ' one space.
-            Dim rest As String = value.Substring("SIP/2.0".Length + 5)
+            Dim rest As String = value.Substring(spaceIndex + 1)
 
             Dim params As String() = rest.Split(";"c)
             _sentBy = params(0).Trim
@@ -76,7 +77,8 @@ Partial Public Class SIPViaHeader
     ''' </summary>
     Public ReadOnly Property EndPoint() As IPEndPoint
         Get
-            Dim index As Integer = _sentBy.IndexOf(":")
+            Dim index As Integer = _sentBy.LastIndexOf(":")
+            If index < _sentBy.LastIndexOf("]") Then index = -1
             Dim host As String
             Dim port As Integer
             If index >= 0 Then
@@ -87,7 +89,7 @@ Partial Public Class SIPViaHeader
                 ' With no port given, 5060 is used.
                 port = 5060
             End If
-            Dim hostentry As IPAddress() = Dns.GetHostAddresses(host)
+            Dim hostentry As IPAddress() = Dns.GetHostAddresses(host.TrimStart("["c).TrimEnd("]"c))
             If hostentry.Length > 0 Then
                 Return New IPEndPoint(hostentry(0), port)
             Else
