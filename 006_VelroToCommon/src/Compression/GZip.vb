@@ -70,8 +70,9 @@ Public NotInheritable Class GZip
                     ' "b.log".
                     message.Body = jobsBuilder.ToString()
                 End If
-                Dim smtpClient As New SmtpClient(mailServer)
-                smtpClient.Send(message)
+                Using smtpClient As New SmtpClient(mailServer)
+                    smtpClient.Send(message)
+                End Using
             End Using
         Finally
             ' Runs after the message is disposed, which releases the attachments' hold on the temp
