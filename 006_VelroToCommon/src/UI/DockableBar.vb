@@ -442,6 +442,7 @@ Namespace UI
                     Select Case Value
                         Case ABEdge.ABE_UNKNOWN
                             ABSendMessage(ABMsg.ABM_REMOVE)
+                            ABSendMessage(ABMsg.ABM_NEW)
                         Case ABEdge.ABE_FLOAT
                             Dim rcPos As RECT
 
@@ -461,7 +462,7 @@ Namespace UI
                         Case Else
                             ' A zero result means the shell refused the auto-hide registration, so
                             ' this bar stops rolling.
-                            If m_bRollUnroll And ABSetAutoHideBar(Me.Edge, True) = 0 Then
+                            If m_bRollUnroll AndAlso ABSetAutoHideBar(Me.Edge, True) = 0 Then
                                 m_bRollUnroll = False
                                 MessageBox.Show("There is already an auto hidden window on this edge." & vbCrLf & _
                                                 "Only one auto hidden window is allowed on each edge.", _
@@ -949,8 +950,8 @@ Namespace UI
             Dim dw As Int32 = GetMessagePos()
             Dim pt As POINTS
 
-            pt.x = CShort(dw And &H7FFF)
-            pt.y = CShort((dw And &H7FFF0000) \ &H10000)
+            pt.x = CShort((dw << 16) >> 16)
+            pt.y = CShort(dw >> 16)
             Return pt
         End Function
 
