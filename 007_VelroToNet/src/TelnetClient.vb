@@ -24,6 +24,7 @@ Public Class TelnetClient
     ''' </summary>
     Dim bytMessageBuffer(32766) As Byte
     Dim sbMsgEcho As New System.Text.StringBuilder
+    Private ReadOnly am_EchoLock As New Object
     Dim sbMsgSession As New System.Text.StringBuilder
 
     Public Sub New(ByVal Address As IPAddress, ByVal Port As Integer, ByVal CommandTimeout As Integer)
@@ -88,7 +89,9 @@ Public Class TelnetClient
 
                     _log.WriteVerbose("{0} - Received: '{1}'", ToString(), strReceived)
                     ' Store the data received.
-                    Me.sbMsgEcho.Append(strReceived)
+                    SyncLock Me.am_EchoLock
+                        Me.sbMsgEcho.Append(strReceived)
+                    End SyncLock
                     Me.sbMsgSession.Append(strReceived)
                 End If
 
@@ -173,6 +176,7 @@ Public Class TelnetClient
     ''' replaces the socket.
     ''' </summary>
     Public Sub Connect()
+        If Me.am_socket IsNot Nothing Then Me.am_socket.Close()
         Me.am_socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
         Me.am_socket.Connect(New IPEndPoint(Me.am_IPAddress, Me.am_Port)) 'connect to the remote host
         Dim cb As New AsyncCallback(AddressOf Me.OnReceivedData)
@@ -183,9 +187,7 @@ Public Class TelnetClient
     ''' Must follow Connect; before that the socket is Nothing.
     ''' </summary>
     Public Sub Disconnect()
-        If Me.am_socket.Connected Then
-            Me.am_socket.Close()
-        End If
+        Me.am_socket.Close()
     End Sub
 
     ''' <summary>
@@ -197,15 +199,20 @@ Public Class TelnetClient
         Dim dtTimeOut As Long = Date.Now.AddSeconds(CDbl(Me.am_Timeout)).Ticks
         Dim dtNow As Long = 0
 
-        While sbMsgEcho.ToString.ToLower.IndexOf(DataToWaitFor.ToLower) = -1
+        While True
+            SyncLock Me.am_EchoLock
+                If sbMsgEcho.ToString.ToLower.IndexOf(DataToWaitFor.ToLower) <> -1 Then
+                    ' Clearing stops the same prompt from matching the next wait.
+                    sbMsgEcho = New System.Text.StringBuilder
+                    Return True
+                End If
+            End SyncLock
             dtNow = Date.Now.Ticks
             If dtNow > dtTimeOut Then
                 Throw New TimeoutException("Timed Out waiting for : " & DataToWaitFor)
             End If
             Thread.Sleep(1)
         End While
-        ' Clearing stops the same prompt from matching the next wait.
-        sbMsgEcho = New System.Text.StringBuilder
         Return True
     End Function
 
@@ -228,11 +235,13 @@ Public Class TelnetClient
             End If
             Thread.Sleep(1)
 
-            For intLoop As Integer = 0 To DataToWaitFor.Length - 1
-                If sbMsgEcho.ToString.ToLower.IndexOf(DataToWaitFor(intLoop).ToLower) <> -1 Then
-                    Index = intLoop
-                End If
-            Next
+            SyncLock Me.am_EchoLock
+                For intLoop As Integer = 0 To DataToWaitFor.Length - 1
+                    If sbMsgEcho.ToString.ToLower.IndexOf(DataToWaitFor(intLoop).ToLower) <> -1 Then
+                        Index = intLoop
+                    End If
+                Next
+            End SyncLock
         End While
         Return Index
     End Function
