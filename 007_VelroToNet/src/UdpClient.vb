@@ -107,6 +107,7 @@ Public Class UdpClient
             Catch iex As Exception
                 'cant use the logging object because the error may relate to that object
                 System.Diagnostics.Trace.WriteLine(ex.ToString)
+                System.Diagnostics.Trace.WriteLine(iex.ToString)
             End Try
         End Try
     End Sub
