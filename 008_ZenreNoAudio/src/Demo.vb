@@ -229,6 +229,9 @@ Public MustInherit Class Demo
 	End Sub
 
 	Public Sub Close()
+		Me._Timer.Stop()
+		Me._Timer.Dispose()
+
 		If (Not Me._DummyClient Is Nothing) Then
 			Me._DummyClient.Close()
 		End If
