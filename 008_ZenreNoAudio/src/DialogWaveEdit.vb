@@ -30,10 +30,15 @@ Public Class DialogWaveEdit
     Private _ProgessDialog As DialogWaveProgress
 
     ''' <summary>
-    ''' Key and value are both the marker position in milliseconds. SortedList keeps the combo in
-    ''' ascending time order.
+    ''' Key is the marker position in milliseconds, value is the id of its vertical line.
+    ''' SortedList keeps the combo in ascending time order.
     ''' </summary>
     Private _Markers As New SortedList(Of Integer, Integer)
+
+    ''' <summary>
+    ''' Last vertical line id given to a marker. Id 0 is the playback position line.
+    ''' </summary>
+    Private _NextMarkerLineId As Short = 0
 
     Private _WaveAnalysisActive As Boolean
 
@@ -176,6 +181,12 @@ Public Class DialogWaveEdit
         _ProgessDialog.ShowDialog()
     End Sub
 
+    Private Sub CloseProgress()
+        If _ProgessDialog IsNot Nothing Then
+            _ProgessDialog.Dispose()
+        End If
+    End Sub
+
     Protected Sub OutputDevice_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Stop before switching output. Only the clicked device stays checked.
         Me.StopPlayback()
@@ -259,9 +270,8 @@ Public Class DialogWaveEdit
                         Throw New NotImplementedException
                 End Select
 
-                ' Export completes later and reports through SoundExportDone. The modified flag is
-                ' cleared here as soon as the export call returns.
-                _Modified = False
+                ' Export completes later and reports through SoundExportDone, which clears the
+                ' modified flag once the export has succeeded.
                 Return True
             Else
                 ' Returning False makes FormClosing cancel the close.
@@ -370,14 +380,16 @@ Public Class DialogWaveEdit
             ' SortedList.Add throws on a duplicate key, so each position gets only one marker and
             ' one line.
             If Not _Markers.ContainsKey(nSelBegin) Then
-                Me.AudioSoundEditor1.DisplayWaveformAnalyzer.VerticalLineAdd(CShort(nSelBegin), CShort(nSelBegin), Drawing.Color.Yellow, AudioSoundEditor.enumWaveformLineModes.AE_LINE_MARKER, CShort(1))
-                _Markers.Add(nSelBegin, nSelBegin)
+                _NextMarkerLineId = CShort(_NextMarkerLineId + 1)
+                Me.AudioSoundEditor1.DisplayWaveformAnalyzer.VerticalLineAdd(_NextMarkerLineId, nSelBegin, Drawing.Color.Yellow, AudioSoundEditor.enumWaveformLineModes.AE_LINE_MARKER, CShort(1))
+                _Markers.Add(nSelBegin, _NextMarkerLineId)
             End If
         Else
             ' With no selection the marker goes at the start of the sound.
             If Not _Markers.ContainsKey(0) Then
-                Me.AudioSoundEditor1.DisplayWaveformAnalyzer.VerticalLineAdd(0, 0, Drawing.Color.Yellow, AudioSoundEditor.enumWaveformLineModes.AE_LINE_MARKER, CShort(1))
-                _Markers.Add(0, 0)
+                _NextMarkerLineId = CShort(_NextMarkerLineId + 1)
+                Me.AudioSoundEditor1.DisplayWaveformAnalyzer.VerticalLineAdd(_NextMarkerLineId, 0, Drawing.Color.Yellow, AudioSoundEditor.enumWaveformLineModes.AE_LINE_MARKER, CShort(1))
+                _Markers.Add(0, _NextMarkerLineId)
             End If
         End If
 
@@ -392,8 +404,8 @@ Public Class DialogWaveEdit
     Private Sub RemoveMarker()
         If ToolStripComboBoxMarkers.SelectedItem IsNot Nothing Then
             Dim m As Marker = ToolStripComboBoxMarkers.SelectedItem
+            Me.AudioSoundEditor1.DisplayWaveformAnalyzer.VerticalLineRemove(CShort(_Markers(m.Position)))
             _Markers.Remove(m.Position)
-            Me.AudioSoundEditor1.DisplayWaveformAnalyzer.VerticalLineRemove(CShort(m.Position))
             Me.AudioSoundEditor1.DisplayWaveformAnalyzer.Refresh()
             _Modified = True
 
@@ -435,11 +447,10 @@ Public Class DialogWaveEdit
         If _Modified Then
             Select Case MessageBox.Show("Save modified audio?", Application.ProductName, MessageBoxButtons.YesNoCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1)
                 Case Windows.Forms.DialogResult.Yes
-                    ' Save returns False when the dialog is cancelled or an exception was caught.
-                    ' The form then stays open.
-                    If Not Save() Then
-                        e.Cancel = True
-                    End If
+                    ' The export finishes later, so the form stays open. Once SoundExportDone
+                    ' reports success the modified flag is clear and closing no longer asks.
+                    Save()
+                    e.Cancel = True
                 Case Windows.Forms.DialogResult.No
                 Case Windows.Forms.DialogResult.Cancel
                     e.Cancel = True
@@ -505,6 +516,7 @@ Public Class DialogWaveEdit
                     InsertMarker()
                 Case Keys.Delete
                     _Player.DeleteSelection()
+                    _Modified = True
                 Case Keys.Enter
                     _Player.PlayFromStart()
             End Select
@@ -533,6 +545,8 @@ Public Class DialogWaveEdit
         ' Export success is silent. Only a failure code is shown.
         If e.nResult <> AudioSoundEditor.enumErrorCodes.AUDIOEDITOR_ERROR_OK Then
             MessageBox.Show(String.Format("Export failed - {0}", e.nResult), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Else
+            _Modified = False
         End If
     End Sub
 
@@ -568,9 +582,8 @@ Public Class DialogWaveEdit
             CheckEditorError(AudioSoundEditor1.DisplayWaveformAnalyzer.AnalyzeFullSound(), "DisplayWaveformAnalyzer.AnalyzeFullSound")
         Catch ex As Exception
             ' Closes the progress dialog when starting the analysis fails.
-            If _ProgessDialog IsNot Nothing Then
-                Me.BeginInvoke(New MethodInvoker(AddressOf _ProgessDialog.Dispose))
-            End If
+            _WaveAnalysisActive = False
+            Me.BeginInvoke(New MethodInvoker(AddressOf CloseProgress))
             MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
@@ -738,7 +751,8 @@ Public Class DialogWaveEdit
             CheckEditorError(AudioSoundEditor1.DisplayWaveformAnalyzer.SetDisplayRange(0, -1), "DisplayWaveformAnalyzer.SetDisplayRange")
 
             ' Level changes and normalize return early while this flag is set. It is set when an
-            ' edit or load finishes and when analysis starts, and it is cleared only here.
+            ' edit or load finishes and when analysis starts, and it is cleared here or when the
+            ' analysis fails to start.
             _WaveAnalysisActive = False
 
             'Disable normalize if no peak has been found
