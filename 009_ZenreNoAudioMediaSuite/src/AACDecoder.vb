@@ -36,11 +36,17 @@ Public Class AACDecoder
 
 
 			Case Else
+				_Decoder.Dispose()
+				_Decoder = Nothing
 				Throw New NotSupportedException(String.Format("AAC Profile '{0}' is not supported", codec.AACProfile.ToString))
 		End Select
 		' Init takes the codec's AACConfig. A False result throws, so the constructor never
 		' returns an uninitialised decoder.
-		If _Decoder.Init(codec.AACConfig) = False Then Throw New ApplicationException("Failed to initalise decoder")
+		If _Decoder.Init(codec.AACConfig) = False Then
+			_Decoder.Dispose()
+			_Decoder = Nothing
+			Throw New ApplicationException("Failed to initalise decoder")
+		End If
 		AudioControl.Log.WriteLine(
 			"AAC Decoder initalised - Config:{0}, Bits:{1}, Channels{2}, Sample rate:{3}, Spectral Band Replication:{4}, Parametric-Sound:{5}",
 			codec.AACConfig,
