@@ -30,13 +30,17 @@ Public Class AsioIn
     Public Sub New(ByVal asio As Asio, ByVal device As String)
         _Asio = asio
         Dim rxChannels As New Dictionary(Of String, BlueWave.Interop.Asio.Channel)
-        ' Only one duplicate is handled: the second channel with a name gets " (2)", and a
-        ' third would make Dictionary.Add throw ArgumentException.
+        ' Duplicate names are numbered: the second channel with a name gets " (2)", the third
+        ' " (3)", and so on.
         For Each chan In asio.Driver.InputChannels
             Dim name As String = chan.Name
             ' SOMETIMES ASIO sidplay out the same device under multiple channels
             If rxChannels.ContainsKey(name) Then
-                rxChannels.Add(name & " (2)", chan)
+                Dim suffix As Integer = 2
+                While rxChannels.ContainsKey(name & " (" & suffix & ")")
+                    suffix += 1
+                End While
+                rxChannels.Add(name & " (" & suffix & ")", chan)
             Else
                 rxChannels.Add(name, chan)
             End If
@@ -147,6 +151,7 @@ Public Class AsioIn
         ' callbacks no longer reach this instance.
         _Asio = Nothing
         _Buffer = Nothing
+        _SamplesAvailable.Close()
     End Sub
 
     Public Overrides Function GetData() As Byte()
