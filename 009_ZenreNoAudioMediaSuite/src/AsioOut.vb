@@ -24,7 +24,11 @@ Public Class AsioOut
             Dim name As String = chan.Name
             ' SOMETIMES ASIO sidplay out the same device under multiple channels
             If txChannels.ContainsKey(name) Then
-                txChannels.Add(name & " (2)", chan)
+                Dim suffix As Integer = 2
+                While txChannels.ContainsKey(name & " (" & suffix & ")")
+                    suffix += 1
+                End While
+                txChannels.Add(name & " (" & suffix & ")", chan)
             Else
                 txChannels.Add(name, chan)
             End If
@@ -36,9 +40,9 @@ Public Class AsioOut
 
         _Buffer = New ByteStreamBuffer(ToString, _Asio.SampleRate * Me.BitsPerSample / 8, _Asio.BufferSize, TimeSpan.MaxValue, TimeSpan.MaxValue)
         _SampleSizeBytes = 2
-        ' The limit uses a fixed 48000 samples per second: a 0.5 s maxBufferSize allows 24000
+        ' The limit uses the driver sample rate: at 48 kHz a 0.5 s maxBufferSize allows 24000
         ' queued samples.
-        _MaxQueueSamples = 48000 * maxBufferSize.TotalSeconds
+        _MaxQueueSamples = _Asio.SampleRate * maxBufferSize.TotalSeconds
     End Sub
 
     ''' <summary>
@@ -134,6 +138,7 @@ Public Class AsioOut
     Public Overrides Sub Enqueue(ByVal buffer() As Byte)
         ' The size is taken before this buffer is added, so the queue can exceed the limit by
         ' up to one buffer.
+        If _Buffer Is Nothing Then Exit Sub
         Dim QSize As Long = _Buffer.BufferCount / _SampleSizeBytes
         ' Over the limit the whole buffer is dropped and no level is raised.
         If QSize > _MaxQueueSamples Then
@@ -156,7 +161,7 @@ Public Class AsioOut
             If Not _Cleared AndAlso QSize <= 0 Then
                 AudioControl.LogWaveOut.WriteWarning(String.Format("{0} -  Enqueued {1} samples, queue empty", ToString, buffer.Length / _SampleSizeBytes))
             ElseIf AudioControl.LogWaveOut.Level >= TraceLevel.Verbose Then
-                AudioControl.LogWaveOut.WriteVerbose(String.Format("{0} - Enqueued {1} samples, samples in queue {2}({4:0}ms)/{3} max", ToString, buffer.Length / _SampleSizeBytes, QSize, _MaxQueueSamples, QSize / 96))
+                AudioControl.LogWaveOut.WriteVerbose(String.Format("{0} - Enqueued {1} samples, samples in queue {2}({4:0}ms)/{3} max", ToString, buffer.Length / _SampleSizeBytes, QSize, _MaxQueueSamples, QSize * 1000.0 / _Asio.SampleRate))
             End If
             _Cleared = False
         End If
@@ -188,10 +193,20 @@ Public Class AsioOut
     ''' Change the device being displayed out
     ''' </summary>
     Public Overrides Sub ChangeOutput(ByVal deviceName As String, ByVal channel As Integer)
+        Dim names As New HashSet(Of String)
         For Each chan In _Asio.Driver.OutputChannels
-            ' This matches the driver's own names, so the first of duplicate names wins and
-            ' the " (2)" names do not match.
-            If chan.Name = deviceName Then
+            Dim name As String = chan.Name
+            ' Duplicate names are numbered as the constructor numbers them: " (2)", " (3)" and
+            ' so on.
+            If names.Contains(name) Then
+                Dim suffix As Integer = 2
+                While names.Contains(name & " (" & suffix & ")")
+                    suffix += 1
+                End While
+                name &= " (" & suffix & ")"
+            End If
+            names.Add(name)
+            If name = deviceName Then
                 ' Choosing the current channel changes nothing and keeps the queue.
                 If chan Is _DriverChannel Then Exit Sub
                 _Asio.ClearBuffer(_DriverChannel)
