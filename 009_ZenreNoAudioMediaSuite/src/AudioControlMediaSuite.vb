@@ -692,6 +692,11 @@ Public Class AudioControlMediaSuite
                 Next
                 Me._LWRecordDevices.Clear()
 
+                For Each Device As AudioRecordLWDevice In Me._LWRecordDevices2.Values
+                    Device.Dispose()
+                Next
+                Me._LWRecordDevices2.Clear()
+
                 ' The ASIO driver is released last, because devices and MOHs were handed it when
                 ' they were created.
                 If _AsioDriver IsNot Nothing Then
@@ -742,6 +747,7 @@ Public Class AudioControlMediaSuite
                 For Each driver As InstalledDriver In BlueWave.Interop.Asio.AsioDriver.InstalledDrivers
                     asioList.Add(driver.Name)
                 Next
+                asioKey.Close()
             End If
             Return asioList
         End Get
