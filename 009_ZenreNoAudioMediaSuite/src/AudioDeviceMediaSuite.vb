@@ -184,6 +184,7 @@ Public Class AudioDeviceMediaSuite
                 _Calls.Add(phonecall.PhonecallSessionGuid, call1)
                 AssociateCall(phonecall)
                 ' One silence filler per new call, running until the first RTP packet arrives.
+                abortSilentSend.Reset()
                 Dim silenceThread As Thread = New Thread(AddressOf FillInputBuffer) With {.IsBackground = True}
                 silenceThread.Start()
                 Log.General.WriteLine("Beginning to send silence to In buffer")
@@ -304,6 +305,7 @@ Public Class AudioDeviceMediaSuite
 
                 ' when the last call is removed - stop the stream
                 If _Calls.Count = 0 Then
+                    abortSilentSend.Set()
                     Try
                         ' The temp recording is moved or deleted only after the stream has
                         ' stopped.
@@ -369,6 +371,15 @@ Public Class AudioDeviceMediaSuite
         End If
 
         RemoveCallsEventHandlers()
+
+        If _checkCallTimer IsNot Nothing Then
+            RemoveHandler _checkCallTimer.Elapsed, AddressOf ClearOrphanedCalls
+            _checkCallTimer.Stop()
+            _checkCallTimer.Dispose()
+        End If
+        DisposeWavePlayer()
+        abortSilentSend.Set()
+        abortSilentSend.Close()
 
     End Sub
 
@@ -443,14 +454,16 @@ Public Class AudioDeviceMediaSuite
         _canStartTimer = False
         _checkCallTimer.Stop()
         Log.General.WriteLine("{0} - Orhpaned timer fired", Me.ToString)
-        Dim orphanedArray As Guid() = _orphanedCalls.ToArray
-        For i As Integer = 0 To orphanedArray.Count - 1
-            Me.StopAudio(orphanedArray(i))
-        Next
-        If _orphanedCalls.Count > 0 Then
-            _checkCallTimer.Start()
-            Log.General.WriteLine("{0} - Orhpaned timer started", Me.ToString)
-        End If
+        SyncLock _callSync
+            Dim orphanedArray As Guid() = _orphanedCalls.ToArray
+            For i As Integer = 0 To orphanedArray.Count - 1
+                Me.StopAudio(orphanedArray(i))
+            Next
+            If _orphanedCalls.Count > 0 Then
+                _checkCallTimer.Start()
+                Log.General.WriteLine("{0} - Orhpaned timer started", Me.ToString)
+            End If
+        End SyncLock
         _canStartTimer = True
     End Sub
 End Class
