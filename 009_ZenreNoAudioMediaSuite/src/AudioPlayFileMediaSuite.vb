@@ -34,8 +34,15 @@ Public Class AudioPlayFileMediaSuite
             ' do nothing if already playing
             If _PlayStream Is Nothing Then
                 Log.General.WriteLine("StartAudio {0}", "PlayFile")
+                ' The field is set first, as its PlayEnd handler is hooked only once it is.
                 _PlayStream = New FilePlayStream("Play", fileName, _WaveOut)
-                _PlayStream.StartStream(playLoop)
+                Try
+                    _PlayStream.StartStream(playLoop)
+                Catch
+                    ' A stream that failed to start is released, so a later StartAudio plays.
+                    StopAudio()
+                    Throw
+                End Try
             End If
         Catch ex As Exception
             Log.General.WriteError("{0} - StartAudio - {1}", Me.ToString, ex.ToString)

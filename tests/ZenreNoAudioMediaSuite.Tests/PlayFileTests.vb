@@ -10,15 +10,15 @@ Public Class PlayFileTests
         ResetAudio()
     End Sub
 
-    ''' <summary>A 16-bit mono WAV file of a 500 Hz tone: 0.3 s at 16 kHz, fifteen 20 ms pieces.</summary>
-    Private Shared Function ToneFile() As String
+    ''' <summary>A 16-bit mono WAV file of a 500 Hz tone: 0.3 s at 16 kHz, fifteen 20 ms pieces (its header says stereo for 2 channels).</summary>
+    Private Shared Function ToneFile(Optional ByVal channels As Integer = 1) As String
         Dim file As String = Path.Combine(NewFolder(), "ring.wav")
         Using writer As New BinaryWriter(New FileStream(file, FileMode.Create))
             writer.Write("RIFF".ToCharArray())
             writer.Write(36 + 9600)
             writer.Write("WAVEfmt ".ToCharArray())
             ' PCM, mono, 16000 Hz, 32000 bytes/s, 2-byte blocks of 16 bits; then the data chunk.
-            For Each value As Integer In {16, 1 + (1 << 16), 16000, 32000, 2 + (16 << 16)}
+            For Each value As Integer In {16, 1 + (channels << 16), 16000, 32000 * channels, 2 * channels + (16 << 16)}
                 writer.Write(value)
             Next
             writer.Write("data".ToCharArray())
@@ -49,6 +49,10 @@ Public Class PlayFileTests
             WaitUntil(Function() WaveOutput.PlayedBytes(Headphones) - before >= 57600, "played again")
             Threading.Thread.Sleep(200)
             Assert.Equal(57600L, WaveOutput.PlayedBytes(Headphones) - before)
+            ' A file it cannot play (stereo) is let go, so the next start plays.
+            player.StartAudio(ToneFile(2), False)
+            player.StartAudio(file, False)
+            WaitUntil(Function() WaveOutput.PlayedBytes(Headphones) - before >= 86400, "played after a stereo file")
         End Using
     End Sub
 End Class
