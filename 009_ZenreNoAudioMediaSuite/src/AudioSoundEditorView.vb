@@ -119,10 +119,9 @@ Public Class WaveEditPlayerMediaSuite
                             Dim item As New MediaSuiteToolstripMenuItem(String.Format("{0} (Channel {1})", dev.Name, j + 1), dev.Name, j)
                             ToolStripDropDownButtonDevice.DropDownItems.Add(item)
                             AddHandler item.Click, deviceSelected
-                            ' A wave output is preselected only when the device string passed
-                            ' to the constructor equals the item text exactly, in the form
-                            ' "Name (Channel n)".
-                            If item.Text = _PlaybackDevice Then
+                            ' A wave output is preselected when its device name and channel
+                            ' number equal those passed to the constructor.
+                            If dev.Name = _PlaybackDevice AndAlso j = _PlaybackChannel Then
                                 returnValue = item
                             End If
                         Next
@@ -177,6 +176,7 @@ Public Class WaveEditPlayerMediaSuite
                 _ClockTime = Now
                 _RunStream.Set()
             Else
+                StopStream()
                 Exit Sub
             End If
         Else
@@ -300,6 +300,7 @@ Public Class WaveEditPlayerMediaSuite
             Dim waittime As TimeSpan
             Dim buffer As Byte(), monoF As Single(), monoAudioBuffer As Byte()
             Dim stereoAudio As Pan.StereoChannelsF
+            Dim done As Boolean
             While True
                 _RunStream.WaitOne() 'Pause here, until something happens
                 SyncLock _StreamLock
@@ -307,8 +308,10 @@ Public Class WaveEditPlayerMediaSuite
                     ' mixes it down to mono. With 1920 bytes, 3840 bytes in gives 960 frames,
                     ' or 20 ms at 48 kHz, and 1920 bytes go out. A fresh array is zeroed, so a
                     ' short read at the end of the file is padded with silence.
+                    If _TempFileReader Is Nothing Then Continue While
                     monoAudioBuffer = New Byte(_BufferBytes * 2 - 1) {}
                     _TempFileReader.Read(monoAudioBuffer, 0, _BufferBytes * 2)
+                    done = _TempFile.Position >= _TempFile.Length OrElse _TempFile.Position >= _EndPosition
                     stereoAudio = Pan.SplitJointStereoF(16, monoAudioBuffer)
                     _Mix.ClearBuffers()
                     _Mix.AddBuffer(stereoAudio.Left)
@@ -320,10 +323,10 @@ Public Class WaveEditPlayerMediaSuite
                     ' holds the lock.
                     Editor.ParentForm.BeginInvoke(New MethodInvoker(AddressOf SetPlaybackHead))
                 End SyncLock
-                ' This check runs outside the lock on purpose. Invoke waits for OnSoundDone on
+                ' This call runs outside the lock on purpose. Invoke waits for OnSoundDone on
                 ' the UI thread, which takes _StreamLock in StopStream, so holding the lock
                 ' here would deadlock.
-                If _TempFile.Position >= _TempFile.Length OrElse _TempFile.Position >= _EndPosition Then
+                If done Then
                     Editor.ParentForm.Invoke(New MethodInvoker(AddressOf OnSoundDone))
                 End If
 
