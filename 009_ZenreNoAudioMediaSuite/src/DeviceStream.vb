@@ -70,7 +70,9 @@ Friend Class DeviceStream
 
 								AudioControl.Log.WriteVerbose("ProcessIncomingCommandQueue {0} - message(s) waiting but not signaled")
 							End If
-							item = _CallRecordingBuffer.Dequeue
+							SyncLock _CallRecordingBuffer
+								item = _CallRecordingBuffer.Dequeue
+							End SyncLock
 						Else
 							Exit While
 						End If
@@ -152,6 +154,8 @@ Friend Class DeviceStream
 						_ToneData.Enqueue(sample)
 					Next
 				End SyncLock
+				' The tone is mixed into the shared microphone feed, so it is queued once.
+				Exit For
 			Next
 
 		End SyncLock
@@ -223,6 +227,7 @@ Friend Class DeviceStream
 								_WaveInBuffer.Add(waveIn48k)
 							End If
 						End If
+						SyncLock _RtpCall
 						' Every call is paced by the first call's packet size.
 						If Now >= _WaveInClockTime AndAlso _RtpCall.Count > 0 Then
 							slept = _RtpCall(0).Encoder.PacketSize
@@ -279,11 +284,14 @@ Friend Class DeviceStream
 								If _RecordFileStream IsNot Nothing Then
 									' The recording holds the microphone without tones and the
 									' playback mix of the callers.
-									_CallRecordingBuffer.Enqueue(New CallRecordingBufferObjects(wavein8, waveOut48k))
+									SyncLock _CallRecordingBuffer
+										_CallRecordingBuffer.Enqueue(New CallRecordingBufferObjects(wavein8, waveOut48k))
+									End SyncLock
 									_CallRecordingBufferSignal.Set()
 								End If
 							End If
 						End If
+						End SyncLock
 					End SyncLock
 					' Time left until the next packet is due. It is negative when the loop is
 					' running late.
