@@ -218,13 +218,14 @@ Public Class DialogAudioDiagnostics
                 scale = CSng(Math.Log10(max / CDbl(Short.MaxValue)) * 10)
                 scale = scale + 46
                 Dim level As Single = scale / 46
-                Dim RectHeight As Integer = CInt(level * e.ClipRectangle.Height)
+                Dim panelRect As Rectangle = Me.PanelInputLevel.ClientRectangle
+                Dim RectHeight As Integer = CInt(level * panelRect.Height)
 
                 ' Create a gradient brush for the full height of the meter
-                Using brush As New LinearGradientBrush(New Point(e.ClipRectangle.Left, e.ClipRectangle.Bottom), New Point(e.ClipRectangle.Left, e.ClipRectangle.Top), Color.Lime, Color.Red)
+                Using brush As New LinearGradientBrush(New Point(panelRect.Left, panelRect.Bottom), New Point(panelRect.Left, panelRect.Top), Color.Lime, Color.Red)
 
                     ' Then set a rect covering just the bottom nth, n=level
-                    Dim RectLevel As New Rectangle(e.ClipRectangle.Left, e.ClipRectangle.Height - RectHeight, e.ClipRectangle.Width, RectHeight)
+                    Dim RectLevel As New Rectangle(panelRect.Left, panelRect.Bottom - RectHeight, panelRect.Width, RectHeight)
 
                     ' Draw the meter
                     e.Graphics.FillRectangle(brush, RectLevel)
