@@ -8,7 +8,7 @@ Imports VelroTo.Common
 Public Class JitterBuffer
 	Implements IDisposable
 
-	Private _JitterBuffer As New SortedList(Of UInteger, RTPFrame)
+	Private _JitterBuffer As New SortedList(Of UInteger, RTPFrame)(New RtpTimestampComparer)
     Private _RtpClockStart As Date
 	Private _Prefetch As TimeSpan
     Private _MaxJitter As TimeSpan
@@ -150,8 +150,8 @@ Public Class JitterBuffer
 
             Dim FirstTimestamp As UInteger = RtpFrames(0).Timestamp
             Dim LastTimestamp As UInteger = RtpFrames(_JitterBuffer.Count - 1).Timestamp
-            ' Keys are sorted ascending, so this unsigned difference is not negative.
-            Dim TimestampDiff As UInteger = LastTimestamp - FirstTimestamp
+            ' Keys are sorted in wrapping timestamp order, so the difference is taken modulo 2^32.
+            Dim TimestampDiff As UInteger = CUInt((CLng(LastTimestamp) - CLng(FirstTimestamp)) And &HFFFFFFFFL)
             Dim Span As TimeSpan = TimeSpan.FromSeconds(TimestampDiff / _TimeCodeSampleRate)
 
             Return Span
@@ -186,6 +186,20 @@ Public Class JitterBuffer
     Public Overrides Function ToString() As String
         Return String.Format("JitterBuffer {0}", _Description)
     End Function
+
+    ''' <summary>
+    ''' Orders RTP timestamps so that a timestamp past the 32-bit wrap sorts after older ones.
+    ''' </summary>
+    Private Class RtpTimestampComparer
+        Implements IComparer(Of UInteger)
+
+        Public Function Compare(ByVal x As UInteger, ByVal y As UInteger) As Integer Implements IComparer(Of UInteger).Compare
+            Dim Diff As Long = (CLng(x) - CLng(y)) And &HFFFFFFFFL
+            If Diff = 0 Then Return 0
+            If Diff < &H80000000L Then Return 1
+            Return -1
+        End Function
+    End Class
 
 #Region "IDisposable Support"
     Private disposedValue As Boolean = False        ' To detect redundant calls

@@ -28,7 +28,7 @@ Public Class RtpRulesTests
         Return New RTPPacket With {.SequenceNumber = CUShort(sequence), .Timestamp = timestamp, .PayloadType = 8, .SSRC = 1, .DataPointer = New Byte(159) {}}
     End Function
 
-    ''' <summary>Frames come out in timestamp order, packets of one timestamp together, the oldest dropped past the jitter allowed.</summary>
+    ''' <summary>Frames come out in timestamp order, also across its wrap, packets of one timestamp together, the oldest dropped past the jitter allowed.</summary>
     <Fact>
     Public Sub JitterBufferReordersGroupsAndDropsTheOldest()
         Using buffer As New JitterBuffer("test", TimeSpan.Zero, TimeSpan.FromMilliseconds(40), 8000, 100)
@@ -48,6 +48,14 @@ Public Class RtpRulesTests
             Next
             Assert.Equal(6, CInt(buffer.GetCompleteFrame().LowestSequenceNumber))
             Assert.Equal(1UI, buffer.DiscardedFrames)
+        End Using
+
+        ' Two frames 20 ms apart either side of the 32-bit timestamp wrap: in order, none dropped.
+        Using buffer As New JitterBuffer("test", TimeSpan.Zero, TimeSpan.FromMilliseconds(40), 8000, 100)
+            buffer.Add(Packet(2, 64UI))
+            buffer.Add(Packet(1, UInteger.MaxValue - 95UI))
+            Assert.Equal({1, 2}, {CInt(buffer.GetCompleteFrame().LowestSequenceNumber), CInt(buffer.GetCompleteFrame().LowestSequenceNumber)})
+            Assert.Equal(0UI, buffer.DiscardedFrames)
         End Using
     End Sub
 End Class
