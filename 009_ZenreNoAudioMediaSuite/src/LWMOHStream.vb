@@ -81,7 +81,7 @@ Friend Class LWMOHStream
 
             'keep 2 bytes in every 6 to convert to 16bit 48k
             Dim newBufferLength As Integer = CInt((audio24bit48k.Length / 2 / 3) * 2)
-            Dim audio16bit48k(newBufferLength) As Byte
+            Dim audio16bit48k(newBufferLength - 1) As Byte
 
             Dim i As Integer = 0
             For x As Integer = 0 To audio24bit48k.Length - 1 Step 6
@@ -271,7 +271,6 @@ Friend Class LWMOHStream
             ' is 2880 bytes, doubled to 5760, which is six bytes per sample period as
             ' EncodeAndSend reads them.
             Dim waveDateBytesPer20msec As Integer = CInt(144000 * waveInClockSpan.TotalSeconds) * 2
-            Dim moh24BitDateBytesPer20msec As Integer = CInt(144000 * waveInClockSpan.TotalSeconds)
 
             While True
                 _RunStream.WaitOne()
@@ -316,7 +315,7 @@ Friend Class LWMOHStream
                                 _InsufficientDataCount += 1
                                 AudioControl.LogWaveIn.WriteWarning("{0} - Insufficient MOH RTP data buffered (required:{1} bytes, available:{2} bytes) - filling", Me.ToString, waveDateBytesPer20msec, _Buffer.BufferCount)
                                 'filll with silence
-                                ReDim alwaysMusicBackground(moh24BitDateBytesPer20msec - 1)
+                                ReDim alwaysMusicBackground(waveDateBytesPer20msec - 1)
                                 ' The zero-filled block becomes silence after the byte pick in
                                 ' EncodeAndSend. Restarting the clock from Now drops any
                                 ' backlog, so the next step comes 20 ms from here.
@@ -413,6 +412,16 @@ Friend Class LWMOHStream
             _Streaming.Abort()
             _Streaming = Nothing
         End If
+
+        SyncLock _RtpOuts
+            For Each rtpOutAndEncoder As RTPOutAndEncoder In _RtpOuts.Values
+                rtpOutAndEncoder.Dispose()
+            Next
+            _RtpOuts.Clear()
+        End SyncLock
+
+        If _RtpMOHFeed IsNot Nothing Then _RtpMOHFeed.Dispose()
+        If _MultiCastRtp IsNot Nothing Then _MultiCastRtp.Dispose()
     End Sub
 
 #Region " IDisposable Support "
