@@ -64,7 +64,7 @@ Friend Class LWRTPIn
 			If RtpFrame.LowestSequenceNumber <> _SequenceNumber + 1 AndAlso _SequenceNumber <> Nothing AndAlso _SequenceNumber <> UInt16.MaxValue Then AudioControl.Log.WriteWarning("{0} - previous packet sequence number {1}. This packet sequence number {2}", ToString, _SequenceNumber, RtpFrame.LowestSequenceNumber)
 			' Keeps the last sequence number in the frame. Example: a frame starting at 100
 			' with 3 packets stores 102, so 103 is expected next.
-			_SequenceNumber = RtpFrame.LowestSequenceNumber + RtpFrame.PacketCount - 1
+			_SequenceNumber = CUInt((RtpFrame.LowestSequenceNumber + RtpFrame.PacketCount - 1) And &HFFFF)
 
 			If _CurrentLoss > 0 Then
 
