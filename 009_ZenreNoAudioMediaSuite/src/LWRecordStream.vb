@@ -105,14 +105,16 @@ Friend Class LWRecordStream
     End Sub
 
     Public Sub StartRecording()
-        If _RecordFileStream IsNot Nothing Then _RecordFileStream.Dispose()
-        Try
-            ' FileMode.Create truncates an existing file of the same name, so each call starts
-            ' a fresh recording. A failure to open is logged, not thrown.
-            _RecordFileStream = New IO.FileStream(_RecordFileName, IO.FileMode.Create, IO.FileAccess.Write)
-        Catch Ex As Exception
-            Log.General.WriteError("{0} - Creating record file stream - {1}", Me.ToString, Ex.ToString)
-        End Try
+        SyncLock _StreamLock
+            If _RecordFileStream IsNot Nothing Then _RecordFileStream.Dispose() : _RecordFileStream = Nothing
+            Try
+                ' FileMode.Create truncates an existing file of the same name, so each call starts
+                ' a fresh recording. A failure to open is logged, not thrown.
+                _RecordFileStream = New IO.FileStream(_RecordFileName, IO.FileMode.Create, IO.FileAccess.Write)
+            Catch Ex As Exception
+                Log.General.WriteError("{0} - Creating record file stream - {1}", Me.ToString, Ex.ToString)
+            End Try
+        End SyncLock
     End Sub
 #End Region
 
