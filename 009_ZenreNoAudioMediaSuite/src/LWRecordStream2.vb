@@ -103,14 +103,16 @@ Friend Class LWRecordStream2
         Log.General.WriteLine("{0} - Started LWRecord stream", Me.ToString)
     End Sub
     Public Sub StartRecording()
-        If _RecordFileStream IsNot Nothing Then _RecordFileStream.Dispose()
-        Try
-            ' FileMode.Create overwrites an earlier recording with this name. Errors are
-            ' logged, not rethrown.
-            _RecordFileStream = New IO.FileStream(_RecordFileName, IO.FileMode.Create, IO.FileAccess.Write)
-        Catch Ex As Exception
-            Log.General.WriteError("{0} - Creating record file stream - {1}", Me.ToString, Ex.ToString)
-        End Try
+        SyncLock _StreamLock
+            If _RecordFileStream IsNot Nothing Then _RecordFileStream.Dispose() : _RecordFileStream = Nothing
+            Try
+                ' FileMode.Create overwrites an earlier recording with this name. Errors are
+                ' logged, not rethrown.
+                _RecordFileStream = New IO.FileStream(_RecordFileName, IO.FileMode.Create, IO.FileAccess.Write)
+            Catch Ex As Exception
+                Log.General.WriteError("{0} - Creating record file stream - {1}", Me.ToString, Ex.ToString)
+            End Try
+        End SyncLock
     End Sub
 #End Region
 
