@@ -90,9 +90,8 @@ Friend Class MOHStream
         _Streaming = New Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = (ToString() & " streaming")
         _Streaming.Priority = Threading.ThreadPriority.Highest
-        _Streaming.Start()
-
         _ClockTime = Now
+        _Streaming.Start()
     End Sub
 
     Private Sub RunStream()
@@ -117,24 +116,26 @@ Friend Class MOHStream
 
                         Dim data As Byte() = Nothing
                         Dim rtpOuts As RTPOutAndEncoder()
+                        Dim packetSize As TimeSpan
 
                         'Only hold the lock on the rtp outs dictionary whilst we collect the relevant members
                         SyncLock _RtpOuts
                             ReDim rtpOuts(_RtpOuts.Count - 1)
                             _RtpOuts.Values.CopyTo(rtpOuts, 0)
+                            If rtpOuts.Length > 0 Then packetSize = rtpOuts(0).Encoder.PacketSize
                         End SyncLock
 
                         ' Chunk size in bytes is rate * packet time * 2 bytes per 16-bit
                         ' sample. For example, 8000 Hz with 20 ms packets gives 8000 * 0.02 *
                         ' 2 = 320. The first call's packet time sets the chunk for every call;
                         ' with none left (the last is removed before the stream stops) none is taken.
-                        If rtpOuts.Length > 0 Then data = _WaveInBuffer.GetData(CInt(_WaveIn.SampleRate * rtpOuts(0).Encoder.PacketSize.TotalSeconds * 2))
+                        If rtpOuts.Length > 0 Then data = _WaveInBuffer.GetData(CInt(_WaveIn.SampleRate * packetSize.TotalSeconds * 2))
 
                         If data IsNot Nothing Then
                             ' Holding the lock while sending makes AddCall and RemoveCall wait
                             ' until this round of sends is done.
                             SyncLock _RtpOuts
-                                For Each ro In rtpOuts
+                                For Each ro In _RtpOuts.Values
                                     ro.EncodeAndSend(data)
                                 Next ro
                             End SyncLock
@@ -171,6 +172,7 @@ Friend Class MOHStream
     Public Sub StopStream()
         If _Streaming IsNot Nothing Then
             _Streaming.Abort()
+            _Streaming.Join()
             _Streaming = Nothing
         End If
     End Sub
@@ -186,11 +188,13 @@ Friend Class MOHStream
     Private Sub CleanUp()
         StopStream()
 
-        For Each rtpOut In _RtpOuts.Values
-            rtpOut.Dispose()
-        Next rtpOut
+        SyncLock _RtpOuts
+            For Each rtpOut In _RtpOuts.Values
+                rtpOut.Dispose()
+            Next rtpOut
 
-        _RtpOuts.Clear()
+            _RtpOuts.Clear()
+        End SyncLock
     End Sub
     Private disposedValue As Boolean = False        ' To detect redundant calls
 
