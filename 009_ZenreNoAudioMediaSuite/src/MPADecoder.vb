@@ -8,10 +8,16 @@ Public Class MPADecoder
 
 	Public Sub New(ByVal codec As CodecDefinition)
 		_Decoder = New StreamCoders.Decoder.MP3Decoder
-		_Decoder.BitsPerSample = 16
-		_Decoder.Channels = CInt(codec.Channels)
-		_Decoder.SampleRate = CInt(codec.SampleRate)
-		If _Decoder.Init() = False Then Throw New ApplicationException("Failed to initalise decoder")
+		Try
+			_Decoder.BitsPerSample = 16
+			_Decoder.Channels = CInt(codec.Channels)
+			_Decoder.SampleRate = CInt(codec.SampleRate)
+			If _Decoder.Init() = False Then Throw New ApplicationException("Failed to initalise decoder")
+		Catch
+			_Decoder.Dispose()
+			_Decoder = Nothing
+			Throw
+		End Try
 
 	End Sub
 
