@@ -42,9 +42,13 @@ Public Class MPAEncoder
 			Case 3
 				_PacketSize = TimeSpan.FromSeconds(1152 / _Enc.InputSampleFrequency)
 			Case Else
+				CleanUp()
 				Throw New NotSupportedException
 		End Select
-		If _Enc.Init = False Then Throw New ApplicationException("Failed to initalise encoder")
+		If _Enc.Init = False Then
+			CleanUp()
+			Throw New ApplicationException("Failed to initalise encoder")
+		End If
 	End Sub
 
 	Public Overrides ReadOnly Property BitsPerSample() As Integer
