@@ -189,15 +189,17 @@ Class MulticastRTPIn
 
         ' Only one listener per group is allowed. A second join for the same address throws
         ' before membership is changed, so it is never added twice.
-        If _Listeners.ContainsKey(address) Then
-            Throw New ApplicationException("Already listening")
-        End If
+        SyncLock _Listeners
+            If _Listeners.ContainsKey(address) Then
+                Throw New ApplicationException("Already listening")
+            End If
 
-        AudioControl.LogMulticast.WriteLine("JoinMulticastGroup {0}", address)
+            AudioControl.LogMulticast.WriteLine("JoinMulticastGroup {0}", address)
 
-        Dim m As System.Net.Sockets.MulticastOption = New System.Net.Sockets.MulticastOption(address, _localIP)
-        _MulticastUdp.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.AddMembership, m)
-        _Listeners.Add(address, callback)
+            Dim m As System.Net.Sockets.MulticastOption = New System.Net.Sockets.MulticastOption(address, _localIP)
+            _MulticastUdp.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.AddMembership, m)
+            _Listeners.Add(address, callback)
+        End SyncLock
     End Sub
     Public Sub DropMulticastGroup(ByVal address As System.Net.IPAddress)
         AudioControl.LogMulticast.WriteLine("DropMulticastGroup {0}", address)
@@ -205,7 +207,9 @@ Class MulticastRTPIn
         Dim m As System.Net.Sockets.MulticastOption = New System.Net.Sockets.MulticastOption(address, _localIP)
         _MulticastUdp.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropMembership, m)
 
-        _Listeners.Remove(address)
+        SyncLock _Listeners
+            _Listeners.Remove(address)
+        End SyncLock
     End Sub
 
     Public Sub BeginReceive()
@@ -244,7 +248,11 @@ Class MulticastRTPIn
 
                             ' Dispatch is by destination address. Traffic for a group with no
                             ' listener, or for a unicast address, is logged and dropped.
-                            If _Listeners.TryGetValue(fromHeader.DestinationIp, listener) Then
+                            Dim found As Boolean
+                            SyncLock _Listeners
+                                found = _Listeners.TryGetValue(fromHeader.DestinationIp, listener)
+                            End SyncLock
+                            If found Then
 
                                 Dim udp As UdpHeader = New UdpHeader(fromHeader.Data)
                                 ' Other UDP traffic sent to the same group is ignored; only
@@ -396,7 +404,7 @@ Public Class TcpHeader
         Dim fragTemp As Byte() = New Byte(1) {}
         Array.Copy(ipData, 6, fragTemp, 0, 2)
         'Cut off the most significant 3 bits from the 16-bit short
-        fragTemp(0) = CType(fragTemp(0) And 63, Byte)
+        fragTemp(0) = CType(fragTemp(0) And 31, Byte)
         'Convert to little-endian
         Array.Reverse(fragTemp)
         Me.FragmentOffset = BitConverter.ToUInt16(fragTemp, 0)
