@@ -32,7 +32,7 @@ Public Class PCMDecoder
 			Dim ret(buffer.Length - 1) As Byte
 			' Swaps each byte pair and expects whole 16-bit samples, so the length should be
 			' even.
-			For a As Integer = 0 To buffer.Length - 1 Step 2
+			For a As Integer = 0 To buffer.Length - 2 Step 2
 				ret(a + 1) = buffer(a)
 				ret(a) = buffer(a + 1)
 			Next
