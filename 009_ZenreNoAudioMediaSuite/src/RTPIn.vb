@@ -46,6 +46,7 @@ Public Class RTPIn
         SyncLock _JitterBuffer
             _JitterBuffer.Reset()
 
+            _SequenceNumber = 0
             _TotalLoss = 0
             _CurrentLoss = 0
             ' Nothing sets DateTime.MinValue (year 1), which GetNextBuffer reads as "no frame
@@ -106,7 +107,7 @@ Public Class RTPIn
             End If
             ' Keeps the highest sequence number in the frame, for example lowest 100 with 3
             ' packets gives 102.
-            _SequenceNumber = CUInt(frame.LowestSequenceNumber + frame.PacketCount - 1)
+            _SequenceNumber = CUInt((frame.LowestSequenceNumber + frame.PacketCount - 1) And &HFFFF)
             If _CurrentLoss > 0 Then
                 ' Verbose only while no frame has been returned yet and fewer than 10 packets are
                 ' lost. Otherwise it logs a warning.
