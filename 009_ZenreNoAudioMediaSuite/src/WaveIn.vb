@@ -48,8 +48,8 @@ Friend Class WaveIn
         ' The mask bit follows the zero-based channel: channel 0 gives 1, channel 3 gives 8.
         _Win.ChannelMask = CType(2 ^ channel, StreamCoders.Devices.AudioChannel)
         _Win.SampleRate = 48000
-        ' CleanUp checks _Win for Nothing, so a device that failed here is never stopped or
-        ' disposed.
+        ' CleanUp checks _Win for Nothing, so a device that fails here is dropped before the
+        ' throw; one that fails to open is disposed first.
         If Not _Win.Init() Then
             _Win = Nothing
             Throw New ApplicationException(String.Format("WaveInput could not be initalised", deviceName))
@@ -57,6 +57,7 @@ Friend Class WaveIn
         ' A null or empty name skips OpenDevice; only a named device is opened.
         If Not String.IsNullOrEmpty(deviceName) Then
             If Not _Win.OpenDevice(deviceName) Then
+                _Win.Dispose()
                 _Win = Nothing
                 Throw New ApplicationException(String.Format("Device '{0}' could not be opened. Check it is not in use by another application or ASIO driver.", deviceName))
             End If
