@@ -23,9 +23,8 @@ Friend Class WaveInLevelStream
         _Streaming = New Threading.Thread(AddressOf RunStream) With {.IsBackground = True}
         _Streaming.Name = (ToString() & " streaming")
         _Streaming.Priority = Threading.ThreadPriority.Highest
-        _Streaming.Start()
-
         _ClockTime = Now
+        _Streaming.Start()
     End Sub
 
     Private Sub RunStream()
