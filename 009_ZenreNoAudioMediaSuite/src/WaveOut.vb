@@ -33,6 +33,7 @@ Partial Class WaveOut
 
 
         If String.IsNullOrEmpty(deviceName) = False AndAlso _Wout.OpenDevice(deviceName) = False Then
+            _Wout.Dispose()
             _Wout = Nothing
             Throw New ApplicationException(String.Format("Device '{0}' could not be opened. Check it is not in use by another application or ASIO driver.", deviceName))
         End If
