@@ -442,6 +442,8 @@ Public Class WavFileIn
             CloseFile()
             Throw New ApplicationException("Error reading from file")
         End If
+        ' Move past the end of the fmt chunk so the data chunk search starts at a chunk header.
+        SafeNativeMethods.mmioAscend(_hmmio, mmckinfoSubChunk, 0)
     End Sub
 
 
