@@ -33,12 +33,16 @@ Public Class AACEncoder
 				_Enc.Profile = StreamCoders.Encoder.AACProfiles.LOW
 				_Enc.SBR = True
 			Case Else
+				CleanUp()
 				Throw New NotSupportedException(String.Format("AAC Profile '{0}' is not supported", codec.AACProfile.ToString))
 		End Select
 		' Each AAC frame holds 1024 samples, so at 48000 Hz the packet lasts 1024 / 48000 ≈
 		' 21.3 ms.
 		_PacketSize = TimeSpan.FromSeconds(1024 / _Enc.InputSampleFrequency)
-		If _Enc.Init = False Then Throw New ApplicationException("Failed to initalise encoder")
+		If _Enc.Init = False Then
+			CleanUp()
+			Throw New ApplicationException("Failed to initalise encoder")
+		End If
 		Dim random As New Random()
 		' The SSRC is random in 0 to 65534.
 		_FrameCreator.SSRC = CUShort(random.Next(0, 65535))
