@@ -64,8 +64,9 @@ Namespace Compression
                     If String.IsNullOrEmpty(body) Then
                         msg.Body = sb.ToString
                     End If
-                    Dim smtp As New SmtpClient(mailServer)
-                    smtp.Send(msg)
+                    Using smtp As New SmtpClient(mailServer)
+                        smtp.Send(msg)
+                    End Using
                 End Using
             Finally
                 Try
