@@ -4,7 +4,7 @@ Imports ZenreNo.Audio
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>Job 1: a call's audio between the stand-in sound card and an RTP peer on loopback.</summary>
+''' <summary>A call's audio between the stand-in sound card and an RTP peer on loopback.</summary>
 Public Class CallAudioTests
     Public Sub New()
         ResetAudio()

@@ -3,7 +3,7 @@ Imports ZenreNo.Audio
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>Job 6: DTMF digits sent into a call are heard, and detected, at the far end.</summary>
+''' <summary>DTMF digits sent into a call are heard, and detected, at the far end.</summary>
 Public Class DtmfTests
     Public Sub New()
         ResetAudio()

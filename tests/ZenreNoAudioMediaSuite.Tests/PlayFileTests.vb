@@ -2,7 +2,7 @@ Imports StreamCoders.Wave
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>Job 4: a WAV file played to a sound-card output (a ringing tone, an output test).</summary>
+''' <summary>A WAV file played to a sound-card output (a ringing tone, an output test).</summary>
 Public Class PlayFileTests
     Private Const Headphones As String = "Headphones (USB Audio CODEC)"
 

@@ -3,7 +3,7 @@ Imports ZenreNo.Audio
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>Job 5: a call recorded, automatically ("A") or from a manual start, as 48 kHz 16-bit stereo PCM.</summary>
+''' <summary>A call recorded, automatically ("A") or from a manual start, as 48 kHz 16-bit stereo PCM.</summary>
 Public Class RecordingTests
     Public Sub New()
         ResetAudio()

@@ -3,7 +3,7 @@ Imports ZenreNo.Audio
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>Job 2: the SDP offer with its codec fallbacks and direction, and the choice of codec from the far end's SDP.</summary>
+''' <summary>The SDP offer with its codec fallbacks and direction, and the choice of codec from the far end's SDP.</summary>
 Public Class SdpTests
     Private Shared ReadOnly Opus As New CodecDefinition(CodecDefinition.Codecs.Opus, RTPAVPProfile.Opus, 8000, 16000, 1)
     Private Shared ReadOnly Endpoint As New IPEndPoint(IPAddress.Loopback, 31040)

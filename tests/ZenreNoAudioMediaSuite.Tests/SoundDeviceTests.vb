@@ -1,7 +1,7 @@
 Imports ZenreNo.Audio.MediaSuite
 Imports Xunit
 
-''' <summary>Job 3: the sound-card lists as 005's settings fill them, and the check of chosen channels.</summary>
+''' <summary>The sound-card lists as 005's settings fill them, and the check of chosen channels.</summary>
 Public Class SoundDeviceTests
     Public Sub New()
         ResetAudio()
