@@ -30,8 +30,7 @@ Public Class PCMDecoder
 		If _BigEndian = True Then
 			'swap byte order
 			Dim ret(buffer.Length - 1) As Byte
-			' Swaps each byte pair and expects whole 16-bit samples, so the length should be
-			' even.
+			' Swaps each byte pair. A stray last byte of an odd length is left as zero.
 			For a As Integer = 0 To buffer.Length - 2 Step 2
 				ret(a + 1) = buffer(a)
 				ret(a) = buffer(a + 1)
