@@ -29,22 +29,7 @@ Public Class AsioIn
     ''' </summary>
     Public Sub New(ByVal asio As Asio, ByVal device As String)
         _Asio = asio
-        Dim rxChannels As New Dictionary(Of String, BlueWave.Interop.Asio.Channel)
-        ' Duplicate names are numbered: the second channel with a name gets " (2)", the third
-        ' " (3)", and so on.
-        For Each chan In asio.Driver.InputChannels
-            Dim name As String = chan.Name
-            ' SOMETIMES ASIO sidplay out the same device under multiple channels
-            If rxChannels.ContainsKey(name) Then
-                Dim suffix As Integer = 2
-                While rxChannels.ContainsKey(name & " (" & suffix & ")")
-                    suffix += 1
-                End While
-                rxChannels.Add(name & " (" & suffix & ")", chan)
-            Else
-                rxChannels.Add(name, chan)
-            End If
-        Next
+        Dim rxChannels As Dictionary(Of String, BlueWave.Interop.Asio.Channel) = Helper.ChannelsByName(asio.Driver.InputChannels)
         ' Throws unless device matches a key exactly, including any " (2)" suffix; the default
         ' dictionary comparer is case-sensitive.
         If rxChannels.TryGetValue(device, _DriverChannel) = False AndAlso _DriverChannel Is Nothing Then

@@ -19,20 +19,7 @@ Public Class AsioOut
     ''' </summary>
     Public Sub New(ByVal asio As Asio, ByVal device As String, ByVal maxBufferSize As TimeSpan, ByVal preQueue As TimeSpan)
         _Asio = asio
-        Dim txChannels As New Dictionary(Of String, BlueWave.Interop.Asio.Channel)
-        For Each chan In asio.Driver.OutputChannels
-            Dim name As String = chan.Name
-            ' SOMETIMES ASIO sidplay out the same device under multiple channels
-            If txChannels.ContainsKey(name) Then
-                Dim suffix As Integer = 2
-                While txChannels.ContainsKey(name & " (" & suffix & ")")
-                    suffix += 1
-                End While
-                txChannels.Add(name & " (" & suffix & ")", chan)
-            Else
-                txChannels.Add(name, chan)
-            End If
-        Next
+        Dim txChannels As Dictionary(Of String, BlueWave.Interop.Asio.Channel) = Helper.ChannelsByName(asio.Driver.OutputChannels)
         ' Throws unless device matches a key exactly, including any " (2)" suffix.
         If txChannels.TryGetValue(device, _DriverChannel) = False AndAlso _DriverChannel Is Nothing Then
             Throw New ApplicationException(String.Format("ASIO (driver '{0}') Device '{1}' not found", _Asio.Driver.DriverName, device))
@@ -193,27 +180,15 @@ Public Class AsioOut
     ''' Change the device being displayed out
     ''' </summary>
     Public Overrides Sub ChangeOutput(ByVal deviceName As String, ByVal channel As Integer)
-        Dim names As New HashSet(Of String)
-        For Each chan In _Asio.Driver.OutputChannels
-            Dim name As String = chan.Name
-            ' Duplicate names are numbered as the constructor numbers them: " (2)", " (3)" and
-            ' so on.
-            If names.Contains(name) Then
-                Dim suffix As Integer = 2
-                While names.Contains(name & " (" & suffix & ")")
-                    suffix += 1
-                End While
-                name &= " (" & suffix & ")"
-            End If
-            names.Add(name)
-            If name = deviceName Then
-                ' Choosing the current channel changes nothing and keeps the queue.
-                If chan Is _DriverChannel Then Exit Sub
-                _Asio.ClearBuffer(_DriverChannel)
-                _DriverChannel = chan
-                Exit Sub
-            End If
-        Next
+        ' The names are numbered as the constructor numbers them.
+        Dim chan As BlueWave.Interop.Asio.Channel = Nothing
+        If Helper.ChannelsByName(_Asio.Driver.OutputChannels).TryGetValue(deviceName, chan) Then
+            ' Choosing the current channel changes nothing and keeps the queue.
+            If chan Is _DriverChannel Then Exit Sub
+            _Asio.ClearBuffer(_DriverChannel)
+            _DriverChannel = chan
+            Exit Sub
+        End If
         ' When no channel matches, the current channel stays in use.
         Throw New ApplicationException(String.Format("ASIO device {0} not found", deviceName))
     End Sub

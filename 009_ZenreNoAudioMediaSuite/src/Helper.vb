@@ -922,6 +922,27 @@ Public NotInheritable Class Helper
     End Function
 
     ''' <summary>
+    ''' Keys ASIO channels by name as the device lists below number them: SOMETIMES ASIO sidplay
+    ''' out the same device under multiple channels, so the second of a name gets " (2)", the
+    ''' third " (3)", and so on. The keys are case-sensitive.
+    ''' </summary>
+    Friend Shared Function ChannelsByName(ByVal channels As IEnumerable(Of BlueWave.Interop.Asio.Channel)) As Dictionary(Of String, BlueWave.Interop.Asio.Channel)
+        Dim result As New Dictionary(Of String, BlueWave.Interop.Asio.Channel)
+        For Each chan In channels
+            Dim name As String = chan.Name
+            If result.ContainsKey(name) Then
+                Dim suffix As Integer = 2
+                While result.ContainsKey(name & " (" & suffix & ")")
+                    suffix += 1
+                End While
+                name &= " (" & suffix & ")"
+            End If
+            result.Add(name, chan)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
     ''' Lists capture sources keyed by display name: each ASIO input channel as a mono entry named
     ''' "ASIO:" plus the channel name, then each wave input device under its own name. Repeated
     ''' names get a numeric suffix starting at 2, e.g. a second "ASIO:X" becomes "ASIO:X (2)" and
