@@ -115,21 +115,20 @@ Friend Class MOHStream
                     If Not _WaveInBuffer.Prefetching Then
 
                         Dim data As Byte() = Nothing
-                        Dim rtpOuts As RTPOutAndEncoder()
+                        Dim firstOut As RTPOutAndEncoder
                         Dim packetSize As TimeSpan
 
                         'Only hold the lock on the rtp outs dictionary whilst we collect the relevant members
                         SyncLock _RtpOuts
-                            ReDim rtpOuts(_RtpOuts.Count - 1)
-                            _RtpOuts.Values.CopyTo(rtpOuts, 0)
-                            If rtpOuts.Length > 0 Then packetSize = rtpOuts(0).Encoder.PacketSize
+                            firstOut = _RtpOuts.Values.FirstOrDefault()
+                            If firstOut IsNot Nothing Then packetSize = firstOut.Encoder.PacketSize
                         End SyncLock
 
                         ' Chunk size in bytes is rate * packet time * 2 bytes per 16-bit
                         ' sample. For example, 8000 Hz with 20 ms packets gives 8000 * 0.02 *
                         ' 2 = 320. The first call's packet time sets the chunk for every call;
                         ' with none left (the last is removed before the stream stops) none is taken.
-                        If rtpOuts.Length > 0 Then data = _WaveInBuffer.GetData(CInt(_WaveIn.SampleRate * packetSize.TotalSeconds * 2))
+                        If firstOut IsNot Nothing Then data = _WaveInBuffer.GetData(CInt(_WaveIn.SampleRate * packetSize.TotalSeconds * 2))
 
                         If data IsNot Nothing Then
                             ' Holding the lock while sending makes AddCall and RemoveCall wait
