@@ -8,9 +8,10 @@ namespace VelroTo.VX {
         /// <summary>
         /// Pending commands keyed by transaction id. The receive handler resolves an entry and a
         /// waiting sender reads it back, so every access from a sender goes through
-        /// _commWaitProviderLock.
+        /// _commWaitProviderLock. The receive handler cannot take that lock while a sender waits
+        /// in it, so the table itself is a concurrent one.
         /// </summary>
-        private readonly Dictionary<int, VxMessageInfo> _commWaitProvider = new Dictionary<int, VxMessageInfo>();
+        private readonly IDictionary<int, VxMessageInfo> _commWaitProvider = new System.Collections.Concurrent.ConcurrentDictionary<int, VxMessageInfo>();
         public const int VX_SERVER_PORT = 20518;
 
         public enum BrabevexSystemType {
@@ -343,14 +344,13 @@ namespace VelroTo.VX {
         }
 
         /// <summary>
-        /// The entry is marked only after it has been sent and outside the lock, so a fast reply
-        /// can arrive while it is still Incomplete.
+        /// The entry is marked before it is sent, so the reply, however fast, removes it.
         /// </summary>
         public void SendMessage(string message, string successPrefix = "", string failurePrefix = "") {
 
-            int _id = SendMessage(new VxMessageInfo(message, successPrefix, failurePrefix));
-            _commWaitProvider[_id].ResponseStatus = VxResponseStatus.FireAndForget;
-            Log.WriteVerbose("marking message {0} as fire & forget", _commWaitProvider[_id].ToString());
+            var msgInfo = new VxMessageInfo(message, successPrefix, failurePrefix) { ResponseStatus = VxResponseStatus.FireAndForget };
+            SendMessage(msgInfo);
+            Log.WriteVerbose("marking message {0} as fire & forget", msgInfo.ToString());
         }
 
         /// <summary>
