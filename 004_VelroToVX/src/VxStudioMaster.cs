@@ -41,7 +41,6 @@ namespace VelroTo.VX
                     {
                         List<string> subLine = SplitList(line);
                         if (subLine.Count == 1) { continue; }
-                        int port = subLine[5] == null ? 0 : int.Parse(subLine[5].Trim());
 
                         string XMLCallAttributes = "";
                         // A line missing from m_portsInLineAssociation counts as unassociated.
@@ -50,9 +49,10 @@ namespace VelroTo.VX
 
                         try
                         {
-                            // Unknown state text makes Enum.Parse throw, and the inner catch drops
-                            // only this line's event. Only fields 0, 1, 4 and 5 of the entry are
-                            // read.
+                            // Unknown state text, a missing field or a port that is no number
+                            // throws, and the inner catch drops only this line's event. Only fields
+                            // 0, 1, 4 and 5 of the entry are read.
+                            int port = subLine[5] == null ? 0 : int.Parse(subLine[5].Trim());
                             RaiseOnLineStateChanged(
                                 new VxStudioLineStateChangedEventArgs(i,
                                                                      (VxStudioLineStateChangedEventArgs.VxLineState)Enum.Parse(typeof(VxStudioLineStateChangedEventArgs.VxLineState), subLine[0].Trim()),
