@@ -32,6 +32,10 @@ namespace Core.Tests
             using (var model = Connect())
             {
                 model.RefreshLineStates();
+                // A port that is taken at one update is tried again at the next.
+                var taken = InNamespace(() => { var listener = new TcpListener(System.Net.IPAddress.Any, 20518); listener.Start(); return listener; });
+                InNamespace(() => model.UpdateVoiceDevice(LicenseType.None));
+                taken.Stop();
                 InNamespace(() => model.UpdateVoiceDevice(LicenseType.None));
                 using (var phone = InNamespace(() => new DeskPhone()))
                 {

@@ -323,6 +323,7 @@ namespace Core.Brabevex
 					catch (Exception ex)
 					{
 						Log.General.WriteError("Cannot listen for vsets on port 20518. Error: {0}", ex.ToString());
+						_vsetListener = null;
 						VSet?.Dispose();
 						VSet = null;
 					}
@@ -347,7 +348,7 @@ namespace Core.Brabevex
 					_vsetListener.Stop();
 					_vsetListenerToken?.Cancel();
 
-					_vsetListener = null;
+						_vsetListener = null;
 					if (VSet != null)
 					{
 						VSet.Dispose();
