@@ -23,6 +23,10 @@ Public Class ExecuteCommandLine
             p.StartInfo.FileName = filename
             p.StartInfo.Arguments = arguments
             p.Start()
+            ' Nothing is written to the command and its errors are not returned: input ends at
+            ' once and the errors are drained, so neither can hold the command up.
+            p.StandardInput.Close()
+            p.BeginErrorReadLine()
 
             p.WaitForExit(5000)
 

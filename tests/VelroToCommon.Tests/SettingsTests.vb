@@ -28,12 +28,14 @@ Public Class IniFileTests
         Assert.Equal(8000, IniFile.GetIniSetting(file, "Audio", "Rate", 8000))
         Assert.Equal("", IniFile.GetIniSetting(file, "Video", "Device"))
         Assert.Equal(Drawing.Color.Empty, IniFile.GetIniSettingRGB(file, "Clock", "Colour"))
+        IniFile.SaveIniSetting(file, "Audio", "Gain", "")
+        Assert.Equal(0.5F, IniFile.GetIniSetting(file, "Audio", "Gain", 0.5F))
     End Sub
 
     <Fact>
     Public Sub AsyncSaveIsWrittenInTheBackground()
         Dim file As String = Path.Combine(NewFolder(), "settings.ini")
-        IniFile.SaveIniSettingAsync(file, "Clock", "Format", "24h")
+        Assert.True(IniFile.SaveIniSettingAsync(file, "Clock", "Format", "24h"))
 
         Dim value As String = ""
         For i As Integer = 1 To 50
@@ -76,6 +78,10 @@ Public Class HelperTests
     <Fact>
     Public Sub ExecutesCommandLines()
         Assert.Equal("on air" & vbLf, ExecuteCommandLine.ExecuteReadOutput("echo", "on air"))
+        ' A command that reads its input and writes much to its errors still ends with its output.
+        Dim reads = Threading.Tasks.Task.Run(Function() ExecuteCommandLine.ExecuteReadOutput("sh", "-c ""cat; head -c 200000 /dev/zero >&2; echo done"""))
+        Assert.True(reads.Wait(20000))
+        Assert.Equal("done" & vbLf, reads.Result)
 
         Dim marker As String = Path.Combine(NewFolder(), "ran")
         ExecuteCommandLine.Execute("touch", marker)

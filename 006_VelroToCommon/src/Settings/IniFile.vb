@@ -100,7 +100,10 @@ Namespace Settings
                                           ByVal pSection As String, _
                                           ByVal pKey As String, _
                                           ByVal pDefault As Single) As Single
-            Return Single.Parse(GetIniSetting(pIniFile, pSection, pKey, pDefault.ToString(Globalization.CultureInfo.InvariantCulture)), Globalization.NumberFormatInfo.InvariantInfo)
+            Dim value As Single
+            ' A key that is present but empty or no number gives the default.
+            If Single.TryParse(GetIniSetting(pIniFile, pSection, pKey, pDefault.ToString(Globalization.CultureInfo.InvariantCulture)), Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.NumberFormatInfo.InvariantInfo, value) Then Return value
+            Return pDefault
         End Function
 
         Public Shared Function GetIniSetting(ByVal pIniFile As String, _
@@ -190,6 +193,7 @@ Namespace Settings
                     ini.Enqueue(New IniEntry(pIniFile, pSection, pKey, pValue))
                 End SyncLock
                 waitEvent.Set()
+                Return True
             End If
         End Function
 
@@ -202,6 +206,7 @@ Namespace Settings
                     ini.Enqueue(New IniEntry(pIniFile, pSection, pKey, pValue.ToString(Globalization.CultureInfo.InvariantCulture)))
                 End SyncLock
                 waitEvent.Set()
+                Return True
             End If
         End Function
 
