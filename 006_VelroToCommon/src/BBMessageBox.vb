@@ -201,9 +201,10 @@ Public Class BBMessageBox
         ' With the designer sizes a one-line message gives 18 + 32 + 59 + 10 + 38 + 10 = 167;
         ' wrapped text grows this until the label's 400 height limit.
         Me.Height = LabelMessage.Height + LabelMessage.Top + Panel1.Height + TopMargin + Button2.Height + TopMargin
-        ' The label's size limits keep its width between 305 and 1000; a minimum-width label gives
-        ' 305 + 65 = 370 with an icon, or 305 + 16 = 321 without one.
-        Me.Width = LabelMessage.Width + LabelMessage.Left
+        ' The label's size limits keep its width between 305 and 1000. The inside width is the
+        ' label's right edge or the three right-anchored buttons' span, whichever is wider, plus
+        ' the side margin: 305 + 65 + 16 = 386 with an icon, 355 + 16 = 371 without one.
+        Me.ClientSize = New Size(Math.Max(LabelMessage.Right, Panel1.Width - Button1.Left) + sideMargin, Me.ClientSize.Height)
     End Sub
 
     ''' <summary>

@@ -35,6 +35,17 @@ Public Class DialogTests
 
         Assert.Equal(DialogResult.No, result)
         Assert.Equal("Yes", focused)
+
+        ' Without an icon the text and all three buttons still lie inside the dialog.
+        Dim inside As Boolean = False
+        WhenShown("BBMessageBox", Sub(form)
+                                      Dim buttons = form.Controls.Find("Panel1", True)(0).Controls.Cast(Of Button)()
+                                      inside = buttons.All(Function(b) b.Left >= 0 AndAlso b.Right <= form.ClientSize.Width) AndAlso
+                                          Find(Of Label)(form, "LabelMessage").Right <= form.ClientSize.Width
+                                      buttons.First(Function(b) b.Text = "Abort").PerformClick()
+                                  End Sub)
+        BBMessageBox.Show("Drop line 3?", "Lines", MessageBoxButtons.AbortRetryIgnore, MessageBoxIcon.None, MessageBoxDefaultButton.Button1)
+        Assert.True(inside)
     End Sub
 
     ''' <summary>Fills in the sender and presses Send in the e-mail dialog.</summary>
