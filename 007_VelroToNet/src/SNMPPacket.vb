@@ -159,8 +159,9 @@ Public Class SNMPPacket
 
             Case ASN1Type.OctetString
                 Try
-                    Dim length = bin.ReadByte()
-                    Dim chars = bin.ReadChars(CInt(length))
+                    Dim length As Integer = bin.ReadByte(), adjustment As Integer
+                    DecodeSequenceLength(length, adjustment, bin)
+                    Dim chars = Text.Encoding.UTF8.GetChars(bin.ReadBytes(length))
                     Return New String(chars)
                 Catch ex As Exception
                     Log.General.WriteError(ex.ToString)
@@ -195,25 +196,27 @@ Public Class SNMPPacket
             Case ASN1Type.TimeTicks
                 Dim length = bin.ReadByte()
                 If length = 5 Then Return bin.ReadBytes(5)
+                ' Time ticks count hundredths of a second; the value is returned in minutes.
                 If length = 4 Then
-                    Dim vb4 = bin.ReadUInt32
-                    Dim t4 = TimeSpan.FromSeconds(vb4)
+                    Dim vb4 As Long = System.Net.IPAddress.NetworkToHostOrder(bin.ReadInt32) And &HFFFFFFFFL
+                    Dim t4 = TimeSpan.FromSeconds(vb4 / 100)
                     Return t4.TotalMinutes
                 End If
                 If length = 3 Then
                     Dim bytes = bin.ReadBytes(3)
                     Dim vb3 = 65536 * bytes(0) + 256 * bytes(1) + bytes(2)
-                    Dim t3 = TimeSpan.FromSeconds(vb3)
+                    Dim t3 = TimeSpan.FromSeconds(vb3 / 100)
                     Return t3.TotalMinutes ' (From Days to Milliseconds)
                 End If
                 If length = 2 Then
                     Dim bytes = bin.ReadBytes(2)
                     Dim vb2 As Integer = (CInt(bytes(0)) << 8) Or (bytes(1))
-                    Return vb2
+                    Dim t2 = TimeSpan.FromSeconds(vb2 / 100)
+                    Return t2.TotalMinutes
                 End If
                 If length = 1 Then
                     Dim vb1 As Integer = bin.ReadByte
-                    Dim t = TimeSpan.FromSeconds(vb1)
+                    Dim t = TimeSpan.FromSeconds(vb1 / 100)
                     Return t.TotalMinutes
                 End If
                 Throw New NotSupportedException("Invalid timeticks length")

@@ -110,7 +110,9 @@ Public Class SnmpTests
     <Fact>
     Public Sub GetsValuesAndReportsAnUnknownName()
         Dim config As String = Path.Combine(Path.GetTempPath(), "velroto-snmpd.conf")
-        File.WriteAllText(config, "rocommunity public 127.0.0.1" & vbLf & "sysLocation Studio A" & vbLf)
+        ' The contact is longer than 127 bytes (a long-form length) and not all ASCII.
+        Dim contact As String = String.Concat(Enumerable.Repeat("Régie, ", 20)) & "studio desk"
+        File.WriteAllText(config, "rocommunity public 127.0.0.1" & vbLf & "sysLocation Studio A" & vbLf & "sysContact " & contact & vbLf)
         Dim memTotal As Integer = CInt(File.ReadAllLines("/proc/meminfo").First(Function(l) l.StartsWith("MemTotal:")).Split(" "c).First(Function(p) p.Length > 0 AndAlso Char.IsDigit(p(0))))
         Dim agent As New IPEndPoint(IPAddress.Loopback, 16161)
 
@@ -120,15 +122,20 @@ Public Class SnmpTests
             AddHandler client.Received, Sub(s, e) replies.Add(e.Packet)
             Dim reply As SNMPPacket = Nothing
 
-            ' sysLocation (a string) and hrMemorySize (a four-byte integer, in kB)
+            ' sysLocation (a string), hrMemorySize (a four-byte integer, in kB), sysContact and
+            ' hrSystemUptime (time ticks, returned in minutes)
             client.Send(New SNMPPacket("public", New Pdu(SNMPPacket.SNMPCommand.GetRequestPDU, 300,
-                New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.1.6.0"), Nothing), New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.25.2.2.0"), Nothing))), agent)
+                New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.1.6.0"), Nothing), New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.25.2.2.0"), Nothing),
+                New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.1.4.0"), Nothing), New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.25.1.1.0"), Nothing))), agent)
             Assert.True(replies.TryTake(reply, 5000))
             Assert.Equal(SNMPPacket.SNMPCommand.GetResponsePDU, reply.Pdu.Type)
             Assert.Equal(300, reply.Pdu.Id)
             Assert.Equal(Pdu.PduErrorStatus.noError, reply.Pdu.ErrorStatus)
             Assert.Equal("Studio A", reply.Pdu.Vars(0).Value)
             Assert.Equal(memTotal, reply.Pdu.Vars(1).Value)
+            Assert.Equal(contact, reply.Pdu.Vars(2).Value)
+            Dim upMinutes As Double = Double.Parse(File.ReadAllText("/proc/uptime").Split(" "c)(0), Globalization.CultureInfo.InvariantCulture) / 60
+            Assert.InRange(CDbl(reply.Pdu.Vars(3).Value), upMinutes - 0.1, upMinutes + 0.1)
 
             client.Send(New SNMPPacket("public", New Pdu(SNMPPacket.SNMPCommand.GetRequestPDU, 301, New VarBind(SNMPPacket.ToUid("1.3.6.1.2.1.99.0"), Nothing))), agent)
             Assert.True(replies.TryTake(reply, 5000))
