@@ -94,7 +94,7 @@ Public Class AudioDeviceHandset : Inherits AudioDevice
         End If
 
         _HandsetSip = sipClient
-        _Auth = New SIPAuthenticationDetails("Solo", "solo", "solo", "password", My.Computer.Name, remoteEndPoint, localEndPoint)
+        _Auth = New SIPAuthenticationDetails("Solo", "solo", "solo", IniFile.GetIniSetting(handsetIniFile, "handset", "password", "password"), My.Computer.Name, remoteEndPoint, localEndPoint)
 
         ' set auto-answer to 0 seconds (immediate)
         If IniFile.GetIniSetting(handsetIniFile, "handset", "AutoAnswer", "1") = "1" Then
