@@ -7,8 +7,7 @@ Public Class Asio
 
     ''' <summary>
     ''' Values match the ASIO sample type codes so channel SampleType can be cast directly. Setup
-    ''' accepts only Int16LSB, Int24LSB and Int32LSB, and clearing handles only Int32LSB and
-    ''' Int16LSB.
+    ''' accepts only Int16LSB, Int24LSB and Int32LSB, and clearing handles the same three.
     ''' </summary>
     Public Enum SampleType As Integer
         ''' <summary>16 bit, most significant byte first (motorola/big endian)</summary>
@@ -234,6 +233,10 @@ Public Class Asio
                             Case SampleType.ASIOSTInt32LSB
                                 For i As Integer = 0 To c.BufferSize - 1
                                     c.Buffer32(i) = 0
+                                Next
+                            Case SampleType.ASIOSTInt24LSB
+                                For i As Integer = 0 To c.BufferSize - 1
+                                    c.Buffer24(i) = 0
                                 Next
                             Case SampleType.ASIOSTInt16LSB
                                 For i As Integer = 0 To c.BufferSize - 1
