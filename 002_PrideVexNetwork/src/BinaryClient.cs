@@ -211,8 +211,10 @@ namespace PrideVex.Network
                 {
                     List<byte> lengthBuffer = new List<byte> { _receivedBuffer[3], _receivedBuffer[2], _receivedBuffer[1], _receivedBuffer[0] };
                     _expectedPacketLength = Convert.ToInt32(BitConverter.ToUInt32(lengthBuffer.ToArray(), 0));
+                    // A length this big is refused: reading stops and the client reports itself
+                    // disconnected, rather than buffering whatever the peer sends.
                     if (_expectedPacketLength > 101000)
-                        Log.General.WriteWarning("{0} - expected packet length seems big! ({1} bytes)", ToString(), _expectedPacketLength);
+                        throw new InvalidDataException(string.Format("{0} - expected packet length is too big ({1} bytes)", ToString(), _expectedPacketLength));
                     //remove the length bytes from the front of the received buffer
                     _receivedBuffer.RemoveRange(0, 4);
                     if (Log.General.Level == System.Diagnostics.TraceLevel.Verbose)
